@@ -1,0 +1,14 @@
+/*
+ * Chooses whether a hydrate inhibitor concentration is read as mass or molar percent.
+ */
+namespace ThermoFAST.HydrateInhibitor
+{
+    /// <summary>
+    /// This enumeration defines the concentration basis types for hydrate inhibitor formulations.
+    /// </summary>
+    public enum ConcentrationBasis
+    {
+        Mass = 1,  // weight percent
+        Molar   // molar percent
+    }
+}

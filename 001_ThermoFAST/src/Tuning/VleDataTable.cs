@@ -1,0 +1,136 @@
+/*
+ * Holds vapour-liquid equilibrium (VLE) measurement rows for tuning. Each row has weight,
+ * temperature, pressure and liquid, vapour and overall fraction pairs. PopulateFromString reads
+ * free-form tab-separated text and, for six-column rows, derives the other component from the
+ * tuning variable. ToString, Save, Load and ImportTsv use the base table's nine-column layout.
+ */
+using System;
+using System.Linq;
+using ThermoFAST.Physical;
+
+namespace ThermoFAST.Tuning
+{
+    /// <summary>
+    /// Manages a VLE experimental dataset used for tuning and provides methods of calculating and
+    /// comparing against experimental values.
+    /// </summary>
+    public class VleDataTable : TuningDataTable
+    {
+        /// <summary>
+        /// A constructor that defines the reference to the underlying calculator to be used.
+        /// </summary>
+        /// <param name="calculator">The driving calculator</param>
+        public VleDataTable(TFCalculator calculator) : base(calculator) { }
+
+        /// <summary>
+        /// Populates the data set from a string supplied from either the terminal or the graphical
+        /// user interface. Each row is on a new line and holds either 6 or 9 tab-separated values.
+        /// With 6 values: weight, temperature, pressure, then the liquid, vapour and overall
+        /// composition of the component selected by the tuning variable; the other component is
+        /// derived. With 9 values: weight, temperature, pressure, then both components' liquid,
+        /// vapour and overall compositions.
+        /// </summary>
+        /// <param name="data">The data to populate the internal dataset from</param>
+        public override void PopulateFromString(string data)
+        {
+            // Existing rows are removed first. A line that doesn't parse is skipped on its own
+            // rather than ending the read.
+            Clear();
+
+            string[] lines = data.Split('\n');
+
+            foreach (string line in lines)
+            {
+                string[] columns = line.Split('\t');
+
+                double weight, temperature, pressure, liquidComposition1, liquidComposition2, vapourComposition1, vapourComposition2, overallComposition1, overallComposition2;
+                // For six-cell rows the tuning variable decides which component the fractions
+                // belong to, and the other is one minus it: a liquid fraction of 0.25 gives 0.75
+                // for the other component.
+                if (columns.Length == 6)
+                {
+                    if (calculator.TuningCalculator.VleTuningVariable == TuningVariable.LiquidFractionComponent1 ||
+                        calculator.TuningCalculator.VleTuningVariable == TuningVariable.VapourFractionComponent1)
+                    {
+                        //Expect weight, T, P, liquid composition, vapour composition, overall composition of component 1
+                        if (!double.TryParse(columns[0], out weight) || !double.TryParse(columns[1], out temperature) ||
+                            !double.TryParse(columns[2], out pressure) || !double.TryParse(columns[3], out liquidComposition1) ||
+                            !double.TryParse(columns[4], out vapourComposition1) || !double.TryParse(columns[5], out overallComposition1))
+                            continue;
+
+                        liquidComposition2 = (1.0d - liquidComposition1);
+                        vapourComposition2 = (1.0d - vapourComposition1);
+                        overallComposition2 = (1.0d - overallComposition1);
+                    }
+                    else
+                    {
+                        //Expect weight, T, P, liquid composition, vapour composition, overall composition of component 2
+                        if (calculator.TuningCalculator.VleTuningVariable != TuningVariable.LiquidFractionComponent2 &&
+                            calculator.TuningCalculator.VleTuningVariable != TuningVariable.VapourFractionComponent2 ||
+                            !double.TryParse(columns[0], out weight) || !double.TryParse(columns[1], out temperature) ||
+                            !double.TryParse(columns[2], out pressure) || !double.TryParse(columns[3], out liquidComposition2) ||
+                            !double.TryParse(columns[4], out vapourComposition2) || !double.TryParse(columns[5], out overallComposition2))
+                            continue;
+
+                        // This branch is used only for component-2 tuning variables. If the tuning
+                        // variable is neither a component-1 nor a component-2 fraction, the
+                        // condition above skips every six-cell line.
+                        liquidComposition1 = (1.0d - liquidComposition2);
+                        vapourComposition1 = (1.0d - vapourComposition2);
+                        overallComposition1 = (1.0d - overallComposition2);
+                    }
+                }
+                //Expect both components' liquid, vapour and overall composition. No assumptions required
+                else if (columns.Length == 9)
+                {
+                    // Nine-cell rows must parse in full, in liquid, vapour, overall order with
+                    // component 1 before component 2. Rows of any other width are skipped.
+                    if (!double.TryParse(columns[0], out weight) || !double.TryParse(columns[1], out temperature) ||
+                        !double.TryParse(columns[2], out pressure) || !double.TryParse(columns[3], out liquidComposition1) ||
+                        !double.TryParse(columns[4], out liquidComposition2) || !double.TryParse(columns[5], out vapourComposition1) ||
+                        !double.TryParse(columns[6], out vapourComposition2) || !double.TryParse(columns[7], out overallComposition1) ||
+                        !double.TryParse(columns[8], out overallComposition2))
+                        continue;
+                }
+                else
+                    continue;
+
+                // Parsing uses the current culture. The header line that ToString writes fails to
+                // parse and is skipped, and so is any row with an empty cell.
+                Items.Add(new TuningData(weight, temperature, pressure, liquidComposition1, liquidComposition2, vapourComposition1, vapourComposition2, overallComposition1, overallComposition2));
+            }
+        }
+
+        /// <summary>
+        /// Generates a string containing the dataset populated within the table, for un-tidy
+        /// purposes. The string will be in exactly the same format as accepted by
+        /// PopulateFromString.
+        /// </summary>
+        /// <returns>The string version of the dataset</returns>
+        public override string ToString()
+        {
+            // Writes the header row and nine columns per non-empty row through
+            // Validation.FormatDouble.
+            return FormatDataset(true, value => Validation.FormatDouble(value, string.Empty));
+        }
+
+        /// <summary>
+        /// Saves the VLE dataset to a tab-delimited file using the existing nine-column format.
+        /// </summary>
+        /// <param name="fileName">The path of the file to write</param>
+        public void Save(string fileName) => SaveDataset(fileName, true);
+
+        /// <summary>
+        /// Loads a tab-delimited VLE dataset using the existing format. A blank or missing file yields
+        /// an empty, usable dataset.
+        /// </summary>
+        /// <param name="fileName">The path of the file to read</param>
+        public void Load(string fileName) => LoadDataset(fileName, true);
+
+        /// <summary>
+        /// Replaces the dataset with a tab-delimited VLE table, using saved units for a sparse import.
+        /// </summary>
+        /// <param name="tsv">The tab-delimited table</param>
+        public void ImportTsv(string tsv) => ImportDataset(tsv, true);
+    }
+}
