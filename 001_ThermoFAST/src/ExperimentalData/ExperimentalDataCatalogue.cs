@@ -115,7 +115,7 @@ namespace ThermoFAST.ExperimentalData
         {
             // The enum is checked before either source is queried, so an undefined ComponentMatch
             // fails in both modes.
-            if (query != null && !Enum.IsDefined(typeof(ComponentMatch), query.ComponentMatch))
+            if (query != null && !System.Enum.IsDefined(typeof(ComponentMatch), query.ComponentMatch))
                 throw new ArgumentOutOfRangeException(nameof(ComponentMatch));
             if (database != null)
                 return query == null ? Datasets : Array.AsReadOnly(database.FindIds(query).Select(Summary).ToArray());
@@ -132,7 +132,7 @@ namespace ThermoFAST.ExperimentalData
             // and a quantity matches if any range column has it.
             return Array.AsReadOnly(Datasets.Where(d =>
                 (!query.Type.HasValue || d.Type == query.Type.Value) &&
-                (components == null || (query.ComponentMatch == ComponentMatch.Exact
+                (components == null || (query.ComponentMatch == ComponentMatch.ExactSystem
                     ? components.SetEquals(d.Components)
                     : components.IsSubsetOf(d.Components))) &&
                 (query.ReferenceKey == null || d.Id.ReferenceKey == query.ReferenceKey ||

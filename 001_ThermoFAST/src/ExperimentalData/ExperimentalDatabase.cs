@@ -335,7 +335,7 @@ namespace ThermoFAST.ExperimentalData {
                     // Exact also requires the component count to equal the distinct term count;
                     // for terms Water and Ethanol, a dataset with exactly those two components
                     // passes and one with a third does not.
-                    if (query.ComponentMatch == ThermoFAST.Library.ComponentMatch.Exact) predicates.Add("(SELECT COUNT(*) FROM dataset_components dc WHERE dc.dataset_id=d.id)=" + bind(terms.Count));
+                    if (query.ComponentMatch == ComponentMatch.ExactSystem) predicates.Add("(SELECT COUNT(*) FROM dataset_components dc WHERE dc.dataset_id=d.id)=" + bind(terms.Count));
                 }
             }
             var sql = "SELECT d.id FROM datasets d JOIN processing_outcomes o ON o.id=d.id JOIN publications p ON p.id=d.publication_id";
