@@ -594,9 +594,9 @@ namespace ThermoFAST.WpfViews
 			if (controller.Messages.Count == 0) return;
 			Message.Message[] messages = controller.Messages.ToArray();
 			controller.Messages.Clear();
-			MessageBoxImage image = messages.Any(message => message.Type == MessageBoxImage.Stop)
+			MessageBoxImage image = messages.Any(message => message.Type == MessageType.Stop)
 				? MessageBoxImage.Error
-				: messages.Any(message => message.Type == MessageBoxImage.Warning)
+				: messages.Any(message => message.Type == MessageType.Warning)
 					? MessageBoxImage.Warning
 					: MessageBoxImage.Information;
 			MessageBox.Show(this, FormatCalculationMessages(messages), "ThermoFAST: Phase Envelope", MessageBoxButton.OK, image);
