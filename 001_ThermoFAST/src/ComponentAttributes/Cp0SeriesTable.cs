@@ -70,7 +70,7 @@ namespace ThermoFAST.ComponentAttributes
                 else
                 {
                     // Use the component's default coefficients:
-                    value[k] = component.FluidComponent.Cp0SeriesCoefficients;
+                    value[k] = component.FluidComponent.PolynomialHeatCapacityCoefficients;
                 }
             }
             // Create the rows of the table:

@@ -207,7 +207,7 @@ namespace ThermoFAST.WpfControls
         /// </summary>
         private static bool HasErrors(DependencyObject element)
         {
-            if (Validation.GetHasError(element))
+            if (System.Windows.Controls.Validation.GetHasError(element))
                 return true;
 
             for (int i = 0; i < VisualTreeHelper.GetChildrenCount(element); i++)
