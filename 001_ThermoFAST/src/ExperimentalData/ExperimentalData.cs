@@ -74,6 +74,15 @@ namespace ThermoFAST.ExperimentalData
         NmrChemicalShift,
         SpatialExtent,
         CrystalGrowthVelocity,
-        RelativeChange
+        RelativeChange,
+
+        /// <summary>
+        /// Other names the program uses for members above; each shares its member's number.
+        /// </summary>
+        SpeedOfSound = SoundSpeed, UnitCellVolume = CrystalUnitCellVolume, Expansivity = SolidExpansivity,
+        PhaseBoundary = PhaseEquilibrium, VaporPressure = PhaseEquilibrium, SpaceOccupancy = HydrateCageOccupancy,
+        MassSpecificPhaseTransitionEnthalpy = SpecificPhaseTransitionEnthalpy, TotalPhaseTransitionHeat = PhaseTransitionHeat,
+        VolumePerSolventMass = SolventMassNormalizedVolume, PhaseConversionYield = PhaseConversion,
+        WaterContentEnhancementFactor = WaterContentEnhancement
     }
 }

@@ -34,6 +34,16 @@ namespace ThermoFAST.ExperimentalData {
         /// </summary>
         readonly Dictionary<long, object> metadata = new Dictionary<long, object>();
 
+#if NET
+        /// <summary>
+        /// Outside Windows the same SQLite C API comes from the system library, so the Windows
+        /// library name is pointed at it before the first native call.
+        /// </summary>
+        static ExperimentalDatabase() {
+            if (OperatingSystem.IsLinux()) NativeLibrary.SetDllImportResolver(typeof(ExperimentalDatabase).Assembly, (name, assembly, path) => name == "winsqlite3.dll" ? NativeLibrary.Load("libsqlite3.so.0") : IntPtr.Zero);
+        }
+#endif
+
         /// <summary>
         /// A null stream means the embedded resource was not found, and the message names the
         /// prebuild step that produces it.
@@ -313,7 +323,9 @@ namespace ThermoFAST.ExperimentalData {
             if (query != null) {
                 // Splits the type's text into snake case, so LiquidDensity becomes liquid_density
                 // to match datasets.type.
-                if (query.Type != null) { var type = Regex.Replace(query.Type.ToString(), "([a-z0-9])([A-Z])", "$1_$2").ToLowerInvariant(); predicates.Add("d.type=" + bind(type)); }
+                // A member with another name of the same number may print as either name, so the
+                // stored name is the one the catalogue reads back as this type.
+                if (query.Type != null) { var type = System.Enum.GetNames(typeof(ExperimentalDatasetType)).Select(name => Regex.Replace(name, "([a-z0-9])([A-Z])", "$1_$2").ToLowerInvariant()).First(name => ExperimentalJson.IsDatasetType(name, query.Type.Value)); predicates.Add("d.type=" + bind(type)); }
                 // One placeholder is used twice, so a key matches either the outcome's reference
                 // key or the publication key.
                 if (query.ReferenceKey != null) { var reference = bind(query.ReferenceKey); predicates.Add("(o.reference_key=" + reference + " OR p.key=" + reference + ")"); }
