@@ -4,7 +4,15 @@ Reads the dataset documents (build/experimental/*.json) and the legacy tables
 (build/experimental/legacy_*.tsv) and writes one SQLite database, PRAGMA user_version 2, in the
 layout ExperimentalData/ExperimentalDatabase.cs reads: JSON metadata as node trees, one row per
 dataset, its columns, components and phases, and the values in observation_rows plus one
-observations_<type> table per dataset type. Values are stored in the units the documents give.
+observations_<type> table per dataset type. Values are stored in the units the documents give
+(K, MPa, kg/m3 for the comparisons with the model).
+
+A dataset document holds "reference_key", "publication" (key, citation, doi, url, ...) and "dataset":
+id, type (a snake-case dataset type such as phase_equilibrium or density), components (built-in
+names), phases ([{id, kind, crystal_form}]) or phase, boundary, data_status, notes, source (table,
+verification {status, values_origin}), columns ([{name, role, quantity, unit, ...}], one of them
+source_row; an uncertainty column has quantity "uncertainty" and names its "target") and data (one
+array of numbers per row, in column order). The legacy tables are tab-separated with a header line.
 
 Usage: python build/run_prebuild.py --nodocs [--output PATH]
 """
