@@ -520,7 +520,7 @@ internal sealed class ExperimentalModelComparison
                     // The flash is run at the upper bracket end for dew points and at the lower
                     // end for bubble points. A companion is read only when it yields two phases.
                     if (Wrapper.Flash(CalculationType.FlashPT.Id, dew ? upper : lower, temperature,
-                        ref phaseCount, model.Messages) && phaseCount == 2)
+                        out phaseCount, model.Messages) && phaseCount == 2)
                         for (int phase = 1; phase <= phaseCount; phase++)
                         {
                             // Phases not flagged as the coexisting kind (liquid for dew, vapour

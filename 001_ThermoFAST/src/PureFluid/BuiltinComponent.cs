@@ -1,0 +1,77 @@
+/*
+ * A pure component from the calculation DLL's own table. The list is read from the DLL once, on
+ * first use: names, formula, CAS number, synonyms and the hydrate-former flag from the table, and
+ * the constants through Component.SetAttributes, with each component loaded alone as the feed.
+ * Loading therefore replaces the DLL's feed and leaves it empty.
+ */
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using ThermoFAST.Dll;
+
+namespace ThermoFAST.PureFluid
+{
+    /// <summary>
+    /// A built-in component of the calculation DLL.
+    /// </summary>
+    public class BuiltinComponent : Component
+    {
+        private static readonly Lazy<IReadOnlyList<BuiltinComponent>> items =
+            new Lazy<IReadOnlyList<BuiltinComponent>>(Load);
+
+        /// <summary>
+        /// Every built-in component, in the order of the DLL's ids.
+        /// </summary>
+        public static IReadOnlyList<BuiltinComponent> Items => items.Value;
+
+        /// <summary>
+        /// The DLL's id of the component, which loads it into a feed.
+        /// </summary>
+        public int Id { get; }
+
+        private BuiltinComponent(int id, string name, bool isHydrateFormer)
+            : base(null, name, isHydrateFormer)
+        {
+            Id = id;
+        }
+
+        /// <summary>
+        /// The component of this name, or null.
+        /// </summary>
+        public static BuiltinComponent FromName(string name) =>
+            Items.FirstOrDefault(component => component.Name == name);
+
+        /// <summary>
+        /// The components whose name or one of whose synonyms is text, ignoring case; null if none.
+        /// </summary>
+        public static IReadOnlyList<BuiltinComponent> FromSynonym(string text)
+        {
+            var found = Items.Where(component => component.Synonyms.Prepend(component.Name)
+                .Any(synonym => string.Equals(synonym, text, StringComparison.OrdinalIgnoreCase))).ToList();
+            return found.Count == 0 ? null : found;
+        }
+
+        private static IReadOnlyList<BuiltinComponent> Load()
+        {
+            using var operation = DllOperation.Enter();
+            var messages = new Queue<Message.Message>();
+            var components = new List<BuiltinComponent>();
+            for (int id = 1; id <= Wrapper.GetBuiltinComponentCount(); id++)
+            {
+                var component = new BuiltinComponent(id, Wrapper.GetBuiltinComponentString(id, 1), Wrapper.GetBuiltinComponentFlag(id, 1))
+                {
+                    ChemicalFormula = Wrapper.GetBuiltinComponentString(id, 2),
+                    CasRegistryNumber = Wrapper.GetBuiltinComponentString(id, 3),
+                    Synonyms = Wrapper.GetBuiltinComponentString(id, 4).Split(new[] { '|' }, StringSplitOptions.RemoveEmptyEntries)
+                };
+                if (!Wrapper.ResetUserFeed(messages) ||
+                    !Wrapper.SetFeedBuiltinComponents(1, new[] { id }, new[] { false }, messages))
+                    throw new InvalidOperationException(messages.Dequeue().Body);
+                component.SetAttributes(1);
+                components.Add(component);
+            }
+            Wrapper.ResetUserFeed(messages);
+            return components;
+        }
+    }
+}
