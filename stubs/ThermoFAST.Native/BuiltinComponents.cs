@@ -6,8 +6,6 @@
  * (J/mol), and ideal-gas heat capacity Cp = a + bT + cT² + dT³ (J/(mol K)). NaN marks a value the
  * table does not hold. Ids are 1-based positions in the table.
  */
-using System;
-
 namespace ThermoFAST.Dll
 {
     /// <summary>

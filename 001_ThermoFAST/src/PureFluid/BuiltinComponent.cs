@@ -16,13 +16,22 @@ namespace ThermoFAST.PureFluid
     /// </summary>
     public class BuiltinComponent : Component
     {
-        private static readonly Lazy<IReadOnlyList<BuiltinComponent>> items =
-            new Lazy<IReadOnlyList<BuiltinComponent>>(Load);
+        private static volatile IReadOnlyList<BuiltinComponent> items;
 
         /// <summary>
-        /// Every built-in component, in the order of the DLL's ids.
+        /// Every built-in component, in the order of the DLL's ids. The DllOperation scope also
+        /// guards the first load, so two threads never load it twice.
         /// </summary>
-        public static IReadOnlyList<BuiltinComponent> Items => items.Value;
+        public static IReadOnlyList<BuiltinComponent> Items
+        {
+            get
+            {
+                if (items == null)
+                    using (DllOperation.Enter())
+                        items ??= Load();
+                return items;
+            }
+        }
 
         /// <summary>
         /// The DLL's id of the component, which loads it into a feed.
@@ -53,10 +62,10 @@ namespace ThermoFAST.PureFluid
 
         private static IReadOnlyList<BuiltinComponent> Load()
         {
-            using var operation = DllOperation.Enter();
             var messages = new Queue<Message.Message>();
             var components = new List<BuiltinComponent>();
-            for (int id = 1; id <= Wrapper.GetBuiltinComponentCount(); id++)
+            int count = Wrapper.GetBuiltinComponentCount();
+            for (int id = 1; id <= count; id++)
             {
                 var component = new BuiltinComponent(id, Wrapper.GetBuiltinComponentString(id, 1), Wrapper.GetBuiltinComponentFlag(id, 1))
                 {
