@@ -1,6 +1,5 @@
 Imports System.Math
 Imports ThermoFAST_Library_VB.CalculationData
-Imports ThermoFAST_Library_VB.PropertiesLibrary
 Imports ThermoFAST_Library_VB.EquilibriumCalculations
 Imports ThermoFAST_Library_VB.DewBubblePointCalculations
 

@@ -2,7 +2,6 @@ Partial Public Module SolidCalculations
 
 #Region "DSC Thermograms"
 
-#If Not NET6_0_OR_GREATER Then
     ''' <summary>
     ''' Brackets the transition between the temperature bounds xLower and xUpper by bisection. Each
     ''' probe temperature is turned into an overall composition and passed to the
@@ -760,7 +759,6 @@ Partial Public Module SolidCalculations
         Return xout
 
     End Function
-#End If
 
 #End Region
 

@@ -1,10 +1,8 @@
 Imports System.Math
 Imports ThermoFAST_Library_VB.CalculationData
 Imports ThermoFAST_Library_VB.EquilibriumCalculations
-Imports ThermoFAST_Library_VB.LiquidActivityCalculations
 Imports ThermoFAST_Library_VB.SolidCalculations
 Imports ThermoFAST_Library_VB.UtilityFunctions
-Imports Cvdp = ThermoFAST_Library_VB.CoolProp_VDPwrapper
 Partial Public Module SolidCalculations
 
 #Region "Thermodynamic Model Definitions"

@@ -104,7 +104,7 @@ Partial Public Module SolidCalculations
             ' Rows 2 to GetLength(0)-2 of the envelope hold the curve points, with the first curve
             ' in column block 0 and the second in block 1 (temperature in K, pressure in MPa), and
             ' the last row holds the index that CPindex is taken from.
-            Dim PhaseEnvelope_Dew(,,) As Double = PhaseEnvelope.g(params, z, "Point", False, True, T, 0.0, LocateFurthestPoint)
+            Dim PhaseEnvelope_Dew(,,) As Double = PhaseEnvelope.PhaseEnvelope(params, z, "Point", False, True, T, 0.0, LocateFurthestPoint)
             Dim PhaseEnvelope_Length As Integer = PhaseEnvelope_Dew.GetLength(0) - 3
             Dim CPindex As Integer = PhaseEnvelope_Dew(PhaseEnvelope_Dew.GetLength(0) - 1, 0, 0) - 1
             Dim Tx(PhaseEnvelope_Length) As Double, Px(PhaseEnvelope_Length) As Double

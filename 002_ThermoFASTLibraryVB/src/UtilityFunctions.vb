@@ -724,8 +724,8 @@ Public Module UtilityFunctions
                         ReDim Preserve OutputValues(OutputValues.Length - 2)
                         Counter -= 1
                     Else
-                        ' CDbl parses using the current culture and throws on non-numeric text.
-                        OutputValues(Counter) = CDbl(dataValue(ColNumber).Trim)
+                        ' Numbers are parsed culture-invariant ("." decimal point); non-numeric text throws.
+                        OutputValues(Counter) = Double.Parse(dataValue(ColNumber).Trim, Globalization.CultureInfo.InvariantCulture)
                     End If
                 Else
                     OutputStrings(Counter) = dataValue(ColNumber).Trim
@@ -758,7 +758,7 @@ Public Module UtilityFunctions
                 dataValue = LineData(II + StartRow).Split(ColSeparator)
                 ' A row with fewer fields fills only the cells it has, and the remaining cells
                 ' keep their default 0 or Nothing. In this branch a blank numeric cell reaches
-                ' CDbl directly, which throws.
+                ' the invariant-culture parse directly, which throws.
                 If NumColumns > dataValue.Length - 1 Then
                     ColumnCount = dataValue.Length - 1
                 Else
@@ -766,7 +766,7 @@ Public Module UtilityFunctions
                 End If
                 For I = 0 To ColumnCount
                     If NumericArray Then
-                        OutputValues2(II, I) = CDbl(dataValue(I + StartCol).Trim)
+                        OutputValues2(II, I) = Double.Parse(dataValue(I + StartCol).Trim, Globalization.CultureInfo.InvariantCulture)
                     Else
                         OutputStrings2(II, I) = dataValue(I + StartCol).Trim
                     End If
