@@ -1,0 +1,32 @@
+Imports ThermoFAST_Library_VB
+
+''' <summary>
+''' Example of the Visual Basic library's public API (UserAPI): a PT flash and the dew and bubble
+''' points of a methane/ethane/propane natural gas on the Peng-Robinson equation of state.
+''' </summary>
+Module Program
+
+    Sub Main()
+        Dim Components() As String = {"Methane", "Ethane", "Propane"}
+        Dim Amounts() As Double = {0.7, 0.2, 0.1}
+        Dim PengRobinson As Integer = EquationsOfState.EOSModelID.Cubic_PengRobinson
+
+        ' PT flash at 3 MPa and 220 K: rows 0 vapour and 1 liquid; slot 0 density (kmol/m³),
+        ' slot 1 phase amount, slots 2.. mole fractions.
+        Dim Flash(,,) As Double = UserAPI.PTFlash(Components, Amounts, 3.0, 220.0, PengRobinson, True)
+        Console.WriteLine("PT flash at 3 MPa, 220 K")
+        For Row As Integer = 0 To 1
+            Console.Write("  {0}: amount {1:F4}, density {2:F3} kmol/m3, x =", If(Row = 0, "vapour", "liquid"), Flash(0, Row, 1), Flash(0, Row, 0))
+            For i As Integer = 0 To Components.Length - 1
+                Console.Write(" {0:F4}", Flash(0, Row, 2 + i))
+            Next
+            Console.WriteLine()
+        Next
+
+        Console.WriteLine("Dew point temperature at 3 MPa:    {0:F2} K", UserAPI.DewPointT(Components, Amounts, 3.0, PengRobinson, True))
+        Console.WriteLine("Bubble point temperature at 3 MPa: {0:F2} K", UserAPI.BubblePointT(Components, Amounts, 3.0, PengRobinson, True))
+        Console.WriteLine("Dew point pressure at 220 K:       {0:F4} MPa", UserAPI.DewPointP(Components, Amounts, 220.0, PengRobinson, True) / 1000000.0)
+        Console.WriteLine("Bubble point pressure at 220 K:    {0:F4} MPa", UserAPI.BubblePointP(Components, Amounts, 220.0, PengRobinson, True) / 1000000.0)
+    End Sub
+
+End Module
