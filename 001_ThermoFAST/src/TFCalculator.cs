@@ -2,8 +2,8 @@
  * The program's controller: what the main window creates first and every window and library
  * class calls. It holds the user's data (component sets, mixture, models, units), the queue of
  * messages for the user and one calculator per feature. The class is split by area into partial
- * files named TFCalculator.<Area>.cs; each area sets itself up from the constructor through its
- * own Initialise method.
+ * files named TFCalculator.<Area>.cs; the user data, components and mixture set themselves up
+ * from the constructor through their Initialise methods, and each calculator is made on first use.
  */
 using System;
 using System.Collections.Generic;
@@ -49,7 +49,6 @@ namespace ThermoFAST
             InitialiseUserData();
             InitialiseComponents();
             InitialiseMixture();
-            InitialiseCalculators();
         }
 
         /// <summary>
@@ -65,7 +64,5 @@ namespace ThermoFAST
         partial void InitialiseComponents();
 
         partial void InitialiseMixture();
-
-        partial void InitialiseCalculators();
     }
 }

@@ -15,7 +15,7 @@ namespace ThermoFAST.Dll
     /// <summary>
     /// The program's calls into the calculation DLL.
     /// </summary>
-    public static class Wrapper
+    public static partial class Wrapper
     {
         /// <summary>
         /// Asks the DLL whether its licence is valid.
