@@ -183,7 +183,7 @@ public sealed class IdealHeatCapacityComponent
     {
         // Null settings and model numbers outside the enum are rejected.
         if (settings is null || settings.Model is not null
-            && !Enum.IsDefined(typeof(IdealHeatCapacityModel), settings.Model.Value))
+            && !System.Enum.IsDefined(typeof(IdealHeatCapacityModel), settings.Model.Value))
             return false;
 
         // Vectors must be finite, with at most seven polynomial coefficients, exactly 47 reference

@@ -678,11 +678,11 @@ namespace ThermoFAST.WpfViews
                 else if (tabIdealHeatCapacity.IsSelected)
                 {
                     // Reference terms go out as tab-separated lines under a header, skipping terms
-                    // whose type is None. The "R" format keeps doubles exact enough to read back
+                    // whose type is Unused. The "R" format keeps doubles exact enough to read back
                     // to the same value.
                     if (tabIdealCpParameters.SelectedIndex == 1 && selectedIdealCp != null)
                         Clipboard.SetText("Term\tType\tCoefficient\tExponent\n" + string.Join("\n", selectedIdealCp.ReferenceTerms
-                            .Where(t => t.Type != IdealReferenceTermType.None).Select(t => $"{t.Index}\t{t.Type}\t{t.Coefficient:R}\t{t.Exponent:R}")));
+                            .Where(t => t.Type != IdealReferenceTermType.Unused).Select(t => $"{t.Index}\t{t.Type}\t{t.Coefficient:R}\t{t.Exponent:R}")));
                     else if (tabIdealCpParameters.SelectedIndex == 2 && selectedIdealCp != null)
                         Clipboard.SetText("Parameter\tValue\n" + string.Join("\n", selectedIdealCp.GergParameters
                             .Select(t => $"{t.Parameter}\t{t.Value:R}")));
