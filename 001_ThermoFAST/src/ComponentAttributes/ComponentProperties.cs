@@ -193,4 +193,20 @@ namespace ThermoFAST.ComponentAttributes
 
         internal bool[] DefaultValues { get; set; } = new bool[0];
     }
+
+    /// <summary>
+    /// A row of the Cp0 series table: the coefficients of one polynomial degree, one per component.
+    /// </summary>
+    public class Cp0SeriesRow
+    {
+        public Cp0SeriesRow(int index, double[] values)
+        {
+            Index = index;
+            Values = values;
+        }
+
+        public int Index { get; }
+
+        public double[] Values { get; }
+    }
 }

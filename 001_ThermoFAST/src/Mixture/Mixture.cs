@@ -108,6 +108,9 @@ namespace ThermoFAST.Mixture
         public Dictionary<string, IdealHeatCapacityOverride> IdealHeatCapacityOverrides { get; } =
             new Dictionary<string, IdealHeatCapacityOverride>();
 
+        /// <summary>Whole polynomial coefficient arrays that replace a component's, by alias (Cp0 series table).</summary>
+        public Dictionary<string, Cp0SeriesOverride> Cp0SeriesOverrides { get; } = new Dictionary<string, Cp0SeriesOverride>();
+
         /// <summary>The number of components with an override of any kind.</summary>
         public int ComponentOverrideCount => ComponentPropertyOverrides.Keys.Concat(ComponentFlagOverrides.Keys)
             .Concat(IdealHeatCapacityOverrides.Keys).Distinct().Count();
@@ -265,11 +268,14 @@ namespace ThermoFAST.Mixture
                 Subroutine.tf_get_component_parameter_c(ref attribute, ref position, ref model, ref status);
                 component.ResolvedAttributes = new ResolvedAttributes(new Dictionary<int, int> { [5] = model },
                     new Dictionary<int, double[]> { [1] = polynomials[component.Index],
-                        [2] = Wrapper.GetComponentPropertyVector(2, 47, position), [3] = Wrapper.GetComponentPropertyVector(3, 17, position) });
+                        [2] = Given(Wrapper.GetComponentPropertyVector(2, 47, position)), [3] = Given(Wrapper.GetComponentPropertyVector(3, 17, position)) });
                 IdealHeatCapacityComponents.Add(new IdealHeatCapacityComponent(component,
                     IdealHeatCapacityOverrides.TryGetValue(component.Alias, out var previous) ? previous : null));
             }
         }
+
+        /// <summary>A vector the DLL holds no values for (NaN) reads as zeros: no terms, no constants.</summary>
+        private static double[] Given(double[] vector) => vector.Select(v => double.IsNaN(v) ? 0 : v).ToArray();
 
         private void Populate(ComponentPropertyTable table, (int Index, string Name, string Unit)[] rows)
         {

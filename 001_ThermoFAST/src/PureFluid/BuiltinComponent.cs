@@ -38,6 +38,10 @@ namespace ThermoFAST.PureFluid
         /// </summary>
         public int Id { get; }
 
+        public override bool IsWater => Name == "Water";
+
+        public override bool IsMixedSpinHydrogen => Name == "Hydrogen" || Name == "Equilibrium Hydrogen";
+
         private BuiltinComponent(int id, string name, bool isHydrateFormer)
             : base(null, name, isHydrateFormer)
         {
