@@ -1,0 +1,136 @@
+using System;
+using System.IO;
+using System.Linq;
+using ThermoFAST.Bip;
+using ThermoFAST.Message;
+using ThermoFAST.PureFluid;
+using Xunit;
+
+namespace ThermoFAST.Tests
+{
+    /// <summary>
+    /// Tests that read and write the user data folder, which is one per process.
+    /// </summary>
+    [CollectionDefinition("UserData", DisableParallelization = true)]
+    public class UserDataCollection
+    {
+    }
+
+    [Collection("UserData")]
+    public class ComponentSetTests : IDisposable
+    {
+        private readonly string directory = Path.Combine(Path.GetTempPath(), "ThermoFAST.Tests." + Guid.NewGuid().ToString("N"));
+
+        public ComponentSetTests()
+        {
+            TFCalculator.ConfigureUserDataDirectory(directory);
+        }
+
+        public void Dispose()
+        {
+            if (Directory.Exists(directory))
+                Directory.Delete(directory, true);
+        }
+
+        [Fact]
+        public void BuiltinSetIsSelectedAtStartAndListsTheBuiltinComponents()
+        {
+            var calculator = new TFCalculator(TFCalculator.HostApplication.Desktop);
+
+            var set = calculator.ComponentSets.FromName(Dll.ComponentSet.AllPureComponents.Name);
+            Assert.IsType<BuiltinComponentSet>(set);
+            Assert.Same(set, calculator.ComponentSet);
+            var methane = set.FromName("Methane");
+            Assert.Equal(190.564, methane.CriticalTemperature, 3);
+            Assert.Equal("All Pure Components", methane.ComponentSetName);
+            Assert.Contains(methane, calculator.AvailableComponents.Items);
+            Assert.Equal(set.Items.Count, calculator.AvailableComponents.Items.Count);
+            Assert.Null(calculator.ComponentSets.FromName("No Such Set"));
+
+            // A selected component leaves the available list when it is rebuilt.
+            calculator.SelectedComponents.Items.Add(methane);
+            calculator.RefreshAvailableComponents();
+            Assert.DoesNotContain(methane, calculator.AvailableComponents.Items);
+            Assert.Equal(1, calculator.SelectedComponents.DllComponentCount);
+        }
+
+        [Fact]
+        public void CustomSetIsSavedAndLoadedBackEqual()
+        {
+            var calculator = new TFCalculator(TFCalculator.HostApplication.Desktop);
+            var name = calculator.ComponentSets.GetUniqueName("User Component Set");
+            var set = new CustomComponentSet(calculator, name);
+            var oil = new CustomComponent(set, "Oil", 250, 700, 1.5, 0.8, 300, 1e-6, 40000, double.NaN, 0.01,
+                280, 5000, double.NaN, double.NaN, double.NaN, double.NaN, double.NaN, double.NaN,
+                new[] { 2.5, 0.1, 0, 0, 0, 0, 0 });
+            oil.SetOptionalProperty(9, 600);
+            oil.CasRegistryNumber = "0-00-0";
+            var wax = new CustomComponent(set, "Wax", 400, 800, 1.0, 1.1, 340, 1e-8, 60000, 10, 0.02,
+                double.NaN, double.NaN, double.NaN, double.NaN, double.NaN, double.NaN, double.NaN, double.NaN,
+                new[] { 2.5, 0, 0, 0, 0, 0, 0 });
+            set.Add(oil);
+            set.Add(wax);
+            set.CubicBipVle.Add(oil, wax, new BipCoefficients(0.05, 0, 0, 0));
+            set.CubicBipSfe.Add(oil, wax, new BipCoefficients(0.07, 0, 0, 0));
+            calculator.ComponentSets.Add(set);
+            set.Save(Path.Combine(TFCalculator.CustomComponentSetsDirectory, set.Name + ".json"));
+            Assert.Same(set, calculator.ComponentSets.FromName(name.ToUpperInvariant()));
+            Assert.Equal(name + " (2)", calculator.ComponentSets.GetUniqueName(name));
+
+            // A file that is no component set is left out with a message.
+            File.WriteAllText(Path.Combine(TFCalculator.CustomComponentSetsDirectory, "Broken.json"), "{ not json");
+            var reloaded = new TFCalculator(TFCalculator.HostApplication.Desktop);
+            reloaded.ComponentSets.LoadCustomComponentSets();
+            Assert.IsType<DataFileReadError>(Assert.Single(reloaded.Messages));
+            Assert.Null(reloaded.ComponentSets.FromName("Broken"));
+
+            var loaded = Assert.IsType<CustomComponentSet>(reloaded.ComponentSets.FromName(name));
+            Assert.Equal(new[] { "Oil", "Wax" }, loaded.Items.Select(item => item.Name));
+            foreach (var (original, copy) in set.Items.Zip(loaded.Items, (a, b) => (a, b)))
+            {
+                Assert.Equal(original.DllPropertyArray(), copy.DllPropertyArray());
+                Assert.Equal(original.PolynomialHeatCapacityCoefficients, copy.PolynomialHeatCapacityCoefficients);
+                Assert.Equal(CustomComponent.OptionalPropertyIndices.Select(original.GetOptionalProperty),
+                    CustomComponent.OptionalPropertyIndices.Select(copy.GetOptionalProperty));
+                Assert.Equal(original.CasRegistryNumber, copy.CasRegistryNumber);
+                Assert.Same(loaded, copy.ComponentSet);
+            }
+            var loadedOil = loaded.FromName("oil");
+            var loadedWax = loaded.FromName("Wax");
+            Assert.Equal(0.05, loaded.CubicBipVle.Get(loadedWax, loadedOil).K1);
+            Assert.Equal(0.07, loaded.CubicBipSfe.Get(loadedOil, loadedWax).K1);
+        }
+
+        [Fact]
+        public void PseudocomponentSetIsSavedAndReloaded()
+        {
+            var set = new PseudocomponentSet("Crude");
+            set.Add(new Pseudocomponent(set, "C7", PseudocomponentType.Normal, 0.6, 96, 0.72, 7, 540, 3.0, 0.33,
+                234, 370, double.NaN, double.NaN, double.NaN, double.NaN, SolidFormationType.Won.Name, 0.5, 0.2, 0.2, 0.1));
+            set.Add(new Pseudocomponent(set, "C20+", PseudocomponentType.FromName("solid"), 0.4, 300, 0.86, 21.3, 790, 1.3, 0.9,
+                230, 620, 310, 50000, double.NaN, 0.03, SolidFormationType.Won.Name, 0.6, 0.2, 0.1, 0.1));
+            set.Save(Path.Combine(TFCalculator.PseudocomponentSetsDirectory, set.Name + ".txt"));
+            File.WriteAllText(Path.Combine(TFCalculator.PseudocomponentSetsDirectory, "Broken.txt"), "header\nC8\tGaseous\n");
+
+            var calculator = new TFCalculator(TFCalculator.HostApplication.Desktop);
+            calculator.ComponentSets.LoadPseudocomponentSets();
+
+            Assert.IsType<DataFileReadError>(Assert.Single(calculator.Messages));
+            Assert.Null(calculator.ComponentSets.FromName("Broken"));
+            var loaded = Assert.IsType<PseudocomponentSet>(calculator.ComponentSets.FromName("Crude"));
+            var heavy = Assert.IsType<Pseudocomponent>(loaded.FromName("C20+"));
+            Assert.Same(PseudocomponentType.Solid, heavy.Type);
+            Assert.Equal((0.4, 300.0, 0.86, 21.3, 790.0, 310.0, 50000.0, 0.03, 0.6),
+                (heavy.MoleFraction, heavy.MolarMass, heavy.SpecificGravity, heavy.SingleCarbonNumber, heavy.CriticalTemperature,
+                 heavy.MeltingPoint, heavy.EnthalpyOfFusion, heavy.DeltaVOfFusion, heavy.ParaffinMoleFraction));
+            Assert.True(double.IsNaN(heavy.DeltaCpOfFusion));
+            Assert.Equal("Won (1986)", heavy.SolidFormationName);
+            Assert.Equal(new[] { "C7", "C20+" }, loaded.Items.Select(item => item.Name));
+
+            // Reloading after the file is deleted drops the set.
+            File.Delete(Path.Combine(TFCalculator.PseudocomponentSetsDirectory, "Crude.txt"));
+            calculator.ComponentSets.LoadPseudocomponentSets();
+            Assert.Null(calculator.ComponentSets.FromName("Crude"));
+        }
+    }
+}
