@@ -4,6 +4,7 @@
  */
 using System.ComponentModel;
 using ThermoFAST.PureFluid;
+using Component = ThermoFAST.PureFluid.Component;
 
 namespace ThermoFAST.WpfViews
 {
