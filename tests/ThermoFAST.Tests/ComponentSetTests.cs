@@ -105,8 +105,8 @@ namespace ThermoFAST.Tests
         public void PseudocomponentSetIsSavedAndReloaded()
         {
             var set = new PseudocomponentSet("Crude");
-            set.Add(new Pseudocomponent(set, "C7", PseudocomponentType.Normal, 0.6, 96, 0.72, 7, 540, 3.0, 0.33,
-                234, 370, double.NaN, double.NaN, double.NaN, double.NaN, SolidFormationType.Won.Name, 0.5, 0.2, 0.2, 0.1));
+            set.Add(new Pseudocomponent(set, "C7", PseudocomponentType.Normal, 0.6, 100.2, 0.688, 7, 540, 2.74, 0.35,
+                234, 371.6, double.NaN, double.NaN, double.NaN, double.NaN, SolidFormationType.Won.Name, 0.5, 0.2, 0.2, 0.1));
             set.Add(new Pseudocomponent(set, "C20+", PseudocomponentType.FromName("solid"), 0.4, 300, 0.86, 21.3, 790, 1.3, 0.9,
                 230, 620, 310, 50000, double.NaN, 0.03, SolidFormationType.Won.Name, 0.6, 0.2, 0.1, 0.1));
             set.Save(Path.Combine(TFCalculator.PseudocomponentSetsDirectory, set.Name + ".txt"));
@@ -126,6 +126,13 @@ namespace ThermoFAST.Tests
             Assert.True(double.IsNaN(heavy.DeltaCpOfFusion));
             Assert.Equal("Won (1986)", heavy.SolidFormationName);
             Assert.Equal(new[] { "C7", "C20+" }, loaded.Items.Select(item => item.Name));
+
+            // The engine's values: the feed fraction first, and an ideal-gas Cp near that of
+            // n-heptane (166 J/(mol K) at 298 K) for a fraction with n-heptane's constants.
+            var values = loaded.Items[0].DllPropertyArray(0.25);
+            Assert.Equal(21, values.Length);
+            Assert.Equal((0.25, 100.2, 0.688, 7.0), (values[0], values[1], values[2], values[3]));
+            Assert.InRange(values[17] + values[18] * 298.15 + values[19] * 298.15 * 298.15, 161, 171);
 
             // Reloading after the file is deleted drops the set.
             File.Delete(Path.Combine(TFCalculator.PseudocomponentSetsDirectory, "Crude.txt"));

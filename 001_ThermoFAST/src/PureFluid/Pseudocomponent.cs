@@ -75,6 +75,31 @@ namespace ThermoFAST.PureFluid
             NaphtheneMoleFraction = naphtheneMoleFraction;
             AromaticMoleFraction = aromaticMoleFraction;
         }
+
+        /// <summary>
+        /// The 21 values the engine takes for a pseudocomponent with feed fraction x: x, molar
+        /// mass, specific gravity, carbon number, Tc, Pc, ω, critical density, boiling and melting
+        /// points, Δh, Δcp and Δv of fusion, the P, I, N and A fractions, then the ideal-gas Cp
+        /// coefficients a, b, c, d (J/(mol K), T in K) of the Kesler-Lee (1976) correlation.
+        /// </summary>
+        public double[] DllPropertyArray(double x)
+        {
+            // Kesler-Lee gives Cp in Btu/(lb °F) as A0 + A1 T + A2 T² with T in °R, from the
+            // Watson characterisation factor Kw = Tb(°R)^(1/3) / SG.
+            double watson = Math.Pow(1.8 * BoilingPoint, 1.0 / 3.0) / SpecificGravity;
+            double correction = Math.Pow((12.8 - watson) * (10.0 - watson) / (10.0 * AcentricFactor), 2);
+            double a0 = -0.33886 + 0.02827 * watson - 0.26105 * correction + 0.59332 * AcentricFactor * correction;
+            double a1 = (-(0.9291 - 1.1543 * watson + 0.0368 * watson * watson) + correction * (4.56 - 9.48 * AcentricFactor)) * 1e-4;
+            double a2 = (-1.6658 + correction * (0.536 - 0.6828 * AcentricFactor)) * 1e-7;
+            double toMolar = 4.1868 * MolarMass;
+            return new[]
+            {
+                x, MolarMass, SpecificGravity, SingleCarbonNumber, CriticalTemperature, CriticalPressure,
+                AcentricFactor, CriticalDensity, BoilingPoint, MeltingPoint, EnthalpyOfFusion, DeltaCpOfFusion,
+                DeltaVOfFusion, ParaffinMoleFraction, IsoParaffinMoleFraction, NaphtheneMoleFraction,
+                AromaticMoleFraction, toMolar * a0, toMolar * a1 * 1.8, toMolar * a2 * 1.8 * 1.8, 0
+            };
+        }
     }
 
     /// <summary>
