@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using ThermoFAST.Bip;
@@ -99,6 +100,40 @@ namespace ThermoFAST.Tests
             var loadedWax = loaded.FromName("Wax");
             Assert.Equal(0.05, loaded.CubicBipVle.Get(loadedWax, loadedOil).K1);
             Assert.Equal(0.07, loaded.CubicBipSfe.Get(loadedOil, loadedWax).K1);
+        }
+
+        [Fact]
+        public void EditedCustomSetReplacesItsComponentsInTheSelectionAndSavedMixtures()
+        {
+            var calculator = new TFCalculator(TFCalculator.HostApplication.Desktop);
+            var set = new CustomComponentSet(calculator, "Case");
+            var a = new CustomComponent(set, "A", 100, 500, 3, 0.3, double.NaN, double.NaN, double.NaN, double.NaN, double.NaN,
+                double.NaN, double.NaN, double.NaN, double.NaN, double.NaN, double.NaN, double.NaN, double.NaN, new double[0]);
+            var b = new CustomComponent(set, "B", 200, 600, 2, 0.5, double.NaN, double.NaN, double.NaN, double.NaN, double.NaN,
+                double.NaN, double.NaN, double.NaN, double.NaN, double.NaN, double.NaN, double.NaN, double.NaN, new double[0]);
+            set.Add(a);
+            set.Add(b);
+            calculator.ComponentSets.Add(set);
+            calculator.ComponentSet = set;
+            calculator.SelectedComponents.Items.Add(a);
+            calculator.SelectedComponents.Items.Add(b);
+            Directory.CreateDirectory(TFCalculator.CustomFluidsDirectory);
+            var mixture = Path.Combine(TFCalculator.CustomFluidsDirectory, "Feed.json");
+            File.WriteAllText(mixture, "{\"components\":[{\"name\":\"A\",\"componentSet\":\"case\"},{\"name\":\"B\",\"componentSet\":\"Case\"},{\"name\":\"Water\",\"componentSet\":\"All Pure Components\"}]}");
+
+            // The window's save: A is renamed A2, B is removed, the set is renamed and rebuilt.
+            var changes = new CustomComponentSetChanges(set, "Case 2", new Dictionary<Component, string> { [a] = "A2", [b] = null });
+            calculator.ComponentSets.Rename(set, "Case 2");
+            set.Clear();
+            var a2 = new CustomComponent(set, "A2", 100, 500, 3, 0.3, double.NaN, double.NaN, double.NaN, double.NaN, double.NaN,
+                double.NaN, double.NaN, double.NaN, double.NaN, double.NaN, double.NaN, double.NaN, double.NaN, new double[0]);
+            set.Add(a2);
+            changes.Apply(calculator, new Dictionary<Component, Component> { [a] = a2, [b] = null });
+
+            Assert.Equal(new Component[] { a2 }, calculator.SelectedComponents.Items);
+            Assert.Empty(calculator.AvailableComponents.Items);
+            Assert.Same(set, calculator.ComponentSets.FromName("Case 2"));
+            Assert.Equal("{\"components\":[{\"name\":\"A2\",\"componentSet\":\"Case 2\"},{\"name\":\"Water\",\"componentSet\":\"All Pure Components\"}]}", File.ReadAllText(mixture));
         }
 
         [Fact]
