@@ -5,7 +5,7 @@
  * read from the DLL after the feed is loaded, so they show what the DLL computes with; edits in
  * them become overrides (UpdateComponentAttributeOverrides, CommitIdealHeatCapacityOverrides),
  * which the next feed writes into the DLL (SetDllOverrides). The DLL's feed holds built-in
- * components first, then the others in mixture order (DllIndex).
+ * components first, then pseudocomponents, then custom components, each in mixture order (DllIndex).
  *
  * Component property ids (the DLL's): 1-16 basic constants, 12-14 and 18-25 the classical solid
  * model (fusion, solid-solid transitions), 26-32 the Zhu hydrate model (26 for every former, then
@@ -15,7 +15,10 @@
 using System;
 using System.Collections.Generic;
 using System.Collections.ObjectModel;
+using System.Globalization;
+using System.IO;
 using System.Linq;
+using System.Text.Json;
 using ThermoFAST.Bip;
 using ThermoFAST.ComponentAttributes;
 using ThermoFAST.Dll;
@@ -174,7 +177,7 @@ namespace ThermoFAST.Mixture
         public void CompleteAdding()
         {
             int position = 1;
-            foreach (var component in Items.OrderBy(c => c.FluidComponent is BuiltinComponent ? 0 : 1))
+            foreach (var component in Items.OrderBy(c => c.FluidComponent is BuiltinComponent ? 0 : c.FluidComponent is Pseudocomponent ? 1 : 2))
             {
                 component.DllIndex = position;
                 position += component.FluidComponent.DllComponentCount;
@@ -229,6 +232,70 @@ namespace ThermoFAST.Mixture
         public void ToggleSolidFormation(bool canFormSolid)
         {
             foreach (var component in Items) component.CanFormSolid = canFormSolid;
+        }
+
+        /// <summary>The aliases of the components that may form a solid.</summary>
+        public string Solute => string.Join(", ", Items.Where(c => c.CanFormSolid).Select(c => c.Alias));
+
+        /// <summary>
+        /// The composition as tab-separated text: a header, then alias, component, amount,
+        /// component set and whether it may form a solid for each component.
+        /// </summary>
+        public override string ToString()
+            => string.Join("\n", new[] { "Alias\tComponent\tWeight\tComponent Set\tCan Form Solid" }.Concat(Items.Select(c =>
+                string.Join("\t", c.Alias, c.Name, c.Weight.ToString("R", CultureInfo.InvariantCulture), c.ComponentSet, c.CanFormSolid))));
+
+        /// <summary>
+        /// Replaces the components with those of text in the ToString form (the last two columns
+        /// may be left out: the built-in set, no solid). Components not found are left out with a
+        /// message.
+        /// </summary>
+        public void PopulateFromString(string text)
+        {
+            Items.Clear();
+            foreach (var line in text.Replace("\r", "").Split('\n').Skip(1).Where(l => l.Trim() != ""))
+            {
+                var cells = line.Split('\t').Select(cell => cell.Trim()).ToArray();
+                string setName = cells.Length > 3 && cells[3] != "" ? cells[3] : Dll.ComponentSet.AllPureComponents.Name;
+                var component = cells.Length > 2 ? calculator.ComponentSets.FromName(setName)?.FromName(cells[1]) : null;
+                if (component == null || !double.TryParse(cells[2], NumberStyles.Float, CultureInfo.InvariantCulture, out double weight))
+                {
+                    calculator.Messages.Enqueue(new Message.ComponentSetDoesNotContainComponent(setName, cells.Length > 1 ? cells[1] : cells[0]));
+                    continue;
+                }
+                AddComponent(new MixtureComponent(component, weight, cells.Length > 4 && bool.TryParse(cells[4], out bool solid) && solid) { Alias = cells[0] });
+            }
+            CompleteAdding();
+        }
+
+        /// <summary>
+        /// Writes the mixture as JSON: for each component its alias, name, component set, amount
+        /// and whether it may form a solid.
+        /// </summary>
+        public void Save(string fileName)
+        {
+            var components = Items.Select(c => new Dictionary<string, object>
+            {
+                ["alias"] = c.Alias, ["name"] = c.Name, ["componentSet"] = c.ComponentSet, ["weight"] = c.Weight, ["canFormSolid"] = c.CanFormSolid
+            });
+            File.WriteAllText(fileName, JsonSerializer.Serialize(new Dictionary<string, object> { ["components"] = components.ToList() }));
+        }
+
+        /// <summary>
+        /// Takes each component again from its (reloaded) component set, keeping alias, amount and
+        /// solid flag.
+        /// </summary>
+        public void RefreshComponentData()
+        {
+            for (int i = 0; i < Items.Count; i++)
+            {
+                var old = Items[i];
+                var component = calculator.ComponentSets.FromName(old.ComponentSet)?.FromName(old.Name);
+                if (component != null && component != old.FluidComponent)
+                    Items[i] = new MixtureComponent(component, old.Weight, old.CanFormSolid) { Alias = old.Alias, Owner = this };
+            }
+            FeedLoaded = false;
+            CompleteAdding();
         }
 
         /// <summary>Rebuilds every binary table from the DLL's values and the overrides.</summary>
