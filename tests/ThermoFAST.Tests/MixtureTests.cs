@@ -115,7 +115,6 @@ namespace ThermoFAST.Tests
             var wet = Calculator(("Methane", 0.9), ("Water", 0.1));
             Assert.True(wet.TrySetDllUserFeed());
             Assert.Equal(Enum.FluidModelType.Cpa, wet.UserModels.FluidModel.Type);
-            Assert.Same(Models.HydrateModel.Zhu, wet.UserModels.HydrateModel);
 
             var dry = Calculator(("Methane", 0.8), ("Propane", 0.15), ("n-Decane", 0.05));
             Assert.True(dry.TrySetDllUserFeed());

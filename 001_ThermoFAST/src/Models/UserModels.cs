@@ -3,9 +3,9 @@
  * and cubic BIP type, the automatic-selection switch and the "use legacy code" switch. With
  * automatic selection on, the models are chosen from the mixture's components each time they are
  * sent to the native DLL: an associating component (water, an alcohol or a glycol) takes CPA,
- * hydrogen the quantum-corrected cubic, anything else Peng-Robinson; water also brings the Zhu
- * hydrate model, whose cage parameters the component properties window edits. A manual choice the
- * DLL refuses falls back to automatic selection. Save writes the selection as JSON.
+ * hydrogen the quantum-corrected cubic, anything else Peng-Robinson; the hydrate model is Zhu's,
+ * whose cage parameters the component properties window edits. A manual choice the DLL refuses
+ * falls back to automatic selection. Save writes the selection as JSON, Load reads it back.
  */
 using System.Collections.Generic;
 using System.ComponentModel;
@@ -68,12 +68,11 @@ namespace ThermoFAST.Models
         public void SelectAutomatically(IEnumerable<Component> components)
         {
             var list = components.ToList();
-            bool water = list.Any(c => c.IsWater);
-            bool associating = water || list.Any(c => c.Name is "Methanol" or "Ethanol" or "Ethylene Glycol");
+            bool associating = list.Any(c => c.IsWater) || list.Any(c => c.Name is "Methanol" or "Ethanol" or "Ethylene Glycol");
             FluidModel = associating ? FluidModel.CpaPengRobinson
                 : list.Any(c => c.IsHydrogen) ? FluidModel.QuantumCorrectedPengRobinson : FluidModel.PengRobinson78;
             SolidModel = SolidModel.Classical;
-            HydrateModel = water ? HydrateModel.Zhu : HydrateModel.Items[0];
+            HydrateModel = HydrateModel.Zhu;
             HydrateType = HydrateType.Automatic;
             TransportModel = TransportModel.ExtendedCorrespondingStates;
             MixingRuleModel = MixingRuleModel.Standard;
