@@ -41,6 +41,19 @@ namespace ThermoFAST.Tests
         }
 
         [Fact]
+        public void CompositionCopiedAsTextPastesIntoAnotherMixture()
+        {
+            var source = Calculator(("Water", 0.1), ("Methane", 0.9));
+            source.UserMixture.Items[0].CanFormSolid = true;
+            var target = new TFCalculator(null, null);
+
+            target.UserMixture.PopulateFromString(source.UserMixture.ToString() + "\nHelium\tHelium\t0.5\tAll Pure Components\tFalse");
+            Assert.Equal(source.UserMixture.ToString(), target.UserMixture.ToString());
+            Assert.Equal("Water", target.UserMixture.Solute);
+            Assert.IsType<Message.ComponentSetDoesNotContainComponent>(Assert.Single(target.Messages));
+        }
+
+        [Fact]
         public void PropertyOverrideReachesTheDllAndClearingRestoresIt()
         {
             using var operation = DllOperation.Enter();

@@ -311,6 +311,7 @@ namespace ThermoFAST.Mixture
         /// </summary>
         public void PopulateComponentTables()
         {
+            using var operation = DllOperation.Enter();
             if (Count > 0 && !FeedLoaded && !calculator.TrySetDllUserFeed(false)) return;
             tableAliases = ComponentNames;
             Populate(BasicComponentProperties, basicRows);
