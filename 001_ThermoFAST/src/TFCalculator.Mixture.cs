@@ -116,8 +116,8 @@ namespace ThermoFAST
                     var values = ((Pseudocomponent)pseudo[j].FluidComponent).DllPropertyArray(pseudo[j].Weight / total);
                     for (int i = 0; i < 21; i++) properties[i, j] = values[i];
                 }
-                var names = Utility.AsciiStringArrayTo2DByteArray(pseudo.Select(c => c.Name.ToLower() + (c.CanFormSolid ? "#" : "")).ToArray(), 64, count);
-                var solidNames = Utility.AsciiStringArrayTo2DByteArray(pseudo.Select(c => ((Pseudocomponent)c.FluidComponent).SolidFormationName).ToArray(), 64, count);
+                var names = Dll.Utility.AsciiStringArrayTo2DByteArray(pseudo.Select(c => c.Name.ToLower() + (c.CanFormSolid ? "#" : "")).ToArray(), 64, count);
+                var solidNames = Dll.Utility.AsciiStringArrayTo2DByteArray(pseudo.Select(c => ((Pseudocomponent)c.FluidComponent).SolidFormationName).ToArray(), 64, count);
                 Subroutine.tf_set_feed_pseudo_comps_c(ref count, properties, names, solidNames, ref error);
                 if (error != 0) { Messages.Enqueue(new DllError(error)); return false; }
             }

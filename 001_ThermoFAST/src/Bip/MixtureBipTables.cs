@@ -296,7 +296,7 @@ namespace ThermoFAST.Bip
     /// </summary>
     public class BipTable : PairTable<BipRow>
     {
-        public BipTable(Mixture.Mixture mixture, Enum.BipType type) : base(mixture, Utility.GetPropertyVectorIndex(type)) { }
+        public BipTable(Mixture.Mixture mixture, Enum.BipType type) : base(mixture, Dll.Utility.GetPropertyVectorIndex(type)) { }
 
         protected override BipCoefficients Fallback => new BipCoefficients(0, 0, 0, 0);
     }
