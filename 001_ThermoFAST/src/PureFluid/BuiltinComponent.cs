@@ -38,8 +38,10 @@ namespace ThermoFAST.PureFluid
         /// </summary>
         public int Id { get; }
 
+        /// <summary>Water is the DLL's component "Water".</summary>
         public override bool IsWater => Name == "Water";
 
+        /// <summary>Normal and equilibrium hydrogen are ortho/para mixtures.</summary>
         public override bool IsMixedSpinHydrogen => Name == "Hydrogen" || Name == "Equilibrium Hydrogen";
 
         private BuiltinComponent(int id, string name, bool isHydrateFormer)
