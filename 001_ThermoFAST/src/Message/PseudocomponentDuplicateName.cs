@@ -1,5 +1,5 @@
 /*
- * Warns that a pseudocomponent set name is already used.
+ * Warns that a pseudocomponent name is already used.
  */
 namespace ThermoFAST.Message
 {
@@ -9,7 +9,7 @@ namespace ThermoFAST.Message
     public class PseudocomponentDuplicateName : Warning
     {
         public PseudocomponentDuplicateName()
-            : base("A pseudocomponent set of this name already exists. Choose another name.", "Duplicate Name")
+            : base("Another pseudocomponent has this name. Choose another name.", "Duplicate Name")
         {
         }
     }

@@ -1,5 +1,5 @@
 /*
- * Warns that a pseudocomponent set was saved without a name.
+ * Warns that a pseudocomponent was given no name.
  */
 namespace ThermoFAST.Message
 {
@@ -9,7 +9,7 @@ namespace ThermoFAST.Message
     public class PseudocomponentNameRequired : Warning
     {
         public PseudocomponentNameRequired()
-            : base("Enter a name for the pseudocomponent set.", "Name Required")
+            : base("Enter a name for the pseudocomponent.", "Name Required")
         {
         }
     }

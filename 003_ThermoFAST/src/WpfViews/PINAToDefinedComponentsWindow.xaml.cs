@@ -75,14 +75,13 @@ namespace ThermoFAST.WpfViews
         }
 
         /// <summary>
-        /// Appends one row per pseudocomponent without clearing existing rows, so calling it twice
-        /// lists each pseudocomponent twice.
+        /// Appends one row per pseudocomponent from index first on, without clearing existing rows.
         /// </summary>
-        public void PopulateBindableCollection()
+        public void PopulateBindableCollection(int first = 0)
         {
             CompositionViewModel viewModel = dataGridComposition.DataContext as CompositionViewModel;
 
-            for (int i = 0; i < controller.PseudocomponentsCalculator.NumberPseudocomponents; i++)
+            for (int i = first; i < controller.PseudocomponentsCalculator.NumberPseudocomponents; i++)
                 viewModel.CompositionRow.Add(new CompositionModel
                 {
                     ComponentName = controller.PseudocomponentsCalculator.ComponentNames[i],
@@ -105,7 +104,8 @@ namespace ThermoFAST.WpfViews
         /// </summary>
         public void PopulateFromString(string data)
         {
-            int counter = 0;
+            int first = controller.PseudocomponentsCalculator.NumberPseudocomponents;
+            int counter = first;
             foreach (var line in data.Split('\n'))
             {
                 if (string.IsNullOrEmpty(line)) continue;
@@ -114,8 +114,7 @@ namespace ThermoFAST.WpfViews
                 string name = splitStrings[0].ToLower();
                 if (name.StartsWith("name") || name.StartsWith("component")) continue;
 
-                // Writes start at index 0, while NumberPseudocomponents keeps increasing from its
-                // previous value.
+                // Rows are written after the pseudocomponents already held.
                 controller.PseudocomponentsCalculator.ComponentNames[counter] = name;
                 controller.PseudocomponentsCalculator.MoleFraction[counter] = splitStrings.Length > 1 && double.TryParse(splitStrings[1], out double mw) ? mw : 0;
                 controller.PseudocomponentsCalculator.CarbonNumber[counter] = splitStrings.Length > 2 && double.TryParse(splitStrings[2], out double carbon) ? carbon : 0;
@@ -127,8 +126,8 @@ namespace ThermoFAST.WpfViews
                 controller.PseudocomponentsCalculator.NumberPseudocomponents++;
                 counter++;
             }
-            // Appends the rows built from the arrays to the ones already in the grid.
-            PopulateBindableCollection();
+            // Appends the pasted rows to the ones already in the grid.
+            PopulateBindableCollection(first);
         }
 
         private void OnContextMenuOpened(object sender, RoutedEventArgs e)
