@@ -5,8 +5,9 @@
  * was given (molar mass and specific gravity, molar mass, or carbon number):
  * - a missing molar mass from the carbon number, M = 14 CN - 4, and a missing specific gravity
  *   from the molar mass by Soreide's (1989) correlation, SG = 0.2855 + 0.29 (M - 66)^0.13;
- * - boiling point, critical temperature, pressure and volume from M and SG by Riazi and Daubert
- *   (1987), theta = a M^b SG^c exp(d M + e SG + f M SG);
+ * - the boiling point from M and SG by Soreide (1989), the critical temperature and pressure
+ *   from Tb and SG by Kesler and Lee (1976), and the critical volume from M and SG by Riazi and
+ *   Daubert (1987);
  * - the acentric factor from Tb, Tc and Pc by Lee and Kesler (1975) below Tb/Tc = 0.8, by Kesler
  *   and Lee (1976) above;
  * - for a solid-forming pseudocomponent, the melting point, enthalpy and heat capacity of fusion
@@ -379,14 +380,13 @@ namespace ThermoFAST.Pseudocomponents
             if (!(CarbonNumber[i] > 0))
                 CarbonNumber[i] = (MolarMass[i] + 4) / 14;
 
+            // In field units: °R, psia, ft³/lb.
             double m = MolarMass[i], sg = SpecificGravity[i];
-            // Riazi-Daubert in field units: °R, psia, ft³/lb.
-            Func<double, double, double, double, double, double, double> riaziDaubert =
-                (a, b, c, d, e, f) => a * Math.Pow(m, b) * Math.Pow(sg, c) * Math.Exp(d * m + e * sg + f * m * sg);
-            double tb = riaziDaubert(6.77857, 0.401673, -1.58262, 3.77409e-3, 2.984036, -4.25288e-3);
-            double tc = riaziDaubert(544.4, 0.2998, 1.0555, -1.3478e-4, -0.61641, 0);
-            double pc = riaziDaubert(4.5203e4, -0.8063, 1.6015, -1.8078e-3, -0.3084, 0);
-            double vc = riaziDaubert(1.206e-2, 0.20378, -1.3036, -2.657e-3, 0.5287, 2.6012e-3);
+            double tb = 1928.3 - 1.695e5 * Math.Pow(m, -0.03522) * Math.Pow(sg, 3.266) * Math.Exp(-4.922e-3 * m - 4.7685 * sg + 3.462e-3 * m * sg);
+            double tc = 341.7 + 811 * sg + (0.4244 + 0.1174 * sg) * tb + (0.4669 - 3.2623 * sg) * 1e5 / tb;
+            double pc = Math.Exp(8.3634 - 0.0566 / sg - (0.24244 + 2.2898 / sg + 0.11857 / (sg * sg)) * 1e-3 * tb
+                + (1.4685 + 3.648 / sg + 0.47227 / (sg * sg)) * 1e-7 * tb * tb - (0.42019 + 1.6977 / (sg * sg)) * 1e-10 * tb * tb * tb);
+            double vc = 1.206e-2 * Math.Pow(m, 0.20378) * Math.Pow(sg, -1.3036) * Math.Exp(-2.657e-3 * m + 0.5287 * sg + 2.6012e-3 * m * sg);
             double tbr = tb / tc, watson = Math.Pow(tb, 1.0 / 3.0) / sg;
 
             BoilingPoint[i] = tb / 1.8;
