@@ -10,14 +10,14 @@ namespace ThermoFAST.IonTrio
     public enum PropertyId
     {
         IonicStrength = 0,
-        Molality1,
-        Molality2,
-        Molality3,
-        Siac1,
-        Siac2,
-        Siac3,
-        Gamma1,
-        Gamma2,
+        Ion1Molality,
+        Ion2Molality,
+        Ion3Molality,
+        Ion1ActivityCoefficient,
+        Ion2ActivityCoefficient,
+        Ion3ActivityCoefficient,
+        Electrolyte1MeanActivity,
+        Electrolyte2MeanActivity,
         OsmoticCoefficient,
         WaterActivity,
         ExcessGibbsEnergy

@@ -210,14 +210,14 @@ namespace ThermoFAST.WpfViews {
             // pass no unit.
             Unit molality = Unit.MolesPerKilogramWater;
             SetColumnHeader(columnIonicStrength, PropertyId.IonicStrength, molality);
-            SetColumnHeader(columnMolality1, PropertyId.Molality1, molality);
-            SetColumnHeader(columnMolality2, PropertyId.Molality2, molality);
-            SetColumnHeader(columnMolality3, PropertyId.Molality3, molality);
-            SetColumnHeader(columnSiac1, PropertyId.Siac1);
-            SetColumnHeader(columnSiac2, PropertyId.Siac2);
-            SetColumnHeader(columnSiac3, PropertyId.Siac3);
-            SetColumnHeader(columnGamma1, PropertyId.Gamma1);
-            SetColumnHeader(columnGamma2, PropertyId.Gamma2);
+            SetColumnHeader(columnMolality1, PropertyId.Ion1Molality, molality);
+            SetColumnHeader(columnMolality2, PropertyId.Ion2Molality, molality);
+            SetColumnHeader(columnMolality3, PropertyId.Ion3Molality, molality);
+            SetColumnHeader(columnSiac1, PropertyId.Ion1ActivityCoefficient);
+            SetColumnHeader(columnSiac2, PropertyId.Ion2ActivityCoefficient);
+            SetColumnHeader(columnSiac3, PropertyId.Ion3ActivityCoefficient);
+            SetColumnHeader(columnGamma1, PropertyId.Electrolyte1MeanActivity);
+            SetColumnHeader(columnGamma2, PropertyId.Electrolyte2MeanActivity);
             SetColumnHeader(columnOsmoticCoefficient, PropertyId.OsmoticCoefficient);
             SetColumnHeader(columnWaterActivity, PropertyId.WaterActivity);
             SetColumnHeader(columnExcessGibbsEnergy, PropertyId.ExcessGibbsEnergy,
