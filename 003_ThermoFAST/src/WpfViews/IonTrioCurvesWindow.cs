@@ -545,12 +545,12 @@ namespace ThermoFAST.WpfViews {
                     // work step, so the run uses the values that were just typed.
                     UpdateTextBoxBindingSources(this);
                 },
-                work: (worker, args) => {
-                    // Run executes in the work delegate, whose worker and args parameters go
-                    // unused; PlotIonTrioData, given as onComplete, reads the results afterwards.
+                calculate: (worker, args) => {
+                    // Run executes in the calculate delegate, whose worker and args parameters go
+                    // unused; PlotIonTrioData, given as publish, reads the results afterwards.
                     calculator.Run();
                 },
-                onComplete: PlotIonTrioData);
+                publish: PlotIonTrioData);
         }
 
         /// <summary>
@@ -608,8 +608,8 @@ namespace ThermoFAST.WpfViews {
         /// </summary>
         private void TextBoxIonicStrengthMin_TextChanged(object sender, TextChangedEventArgs e) {
             // Changing this range bound invalidates the results on show and returns to the options
-            // page.
-            HideOutputs();
+            // page; the text the binding sets while the window is built is not an edit.
+            if (IsLoaded) HideOutputs();
         }
 
         /// <summary>
@@ -617,7 +617,7 @@ namespace ThermoFAST.WpfViews {
         /// </summary>
         private void TextBoxIonicStrengthMax_TextChanged(object sender, TextChangedEventArgs e) {
             // Handled the same way as the minimum bound.
-            HideOutputs();
+            if (IsLoaded) HideOutputs();
         }
 
         /// <summary>
@@ -626,7 +626,7 @@ namespace ThermoFAST.WpfViews {
         private void TextBoxPoints_TextChanged(object sender, TextChangedEventArgs e) {
             // Any edit to the point count hides the results, which also switches back to the
             // options page through HideOutputs.
-            HideOutputs();
+            if (IsLoaded) HideOutputs();
         }
 
         /// <summary>

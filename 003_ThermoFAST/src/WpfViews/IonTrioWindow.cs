@@ -287,9 +287,9 @@ public partial class IonTrioWindow : Window
 
     private void ButtonCalculate_Click(object sender, RoutedEventArgs e)
     {
-        // prepare runs before work and throws to stop the run when the composition cannot be
+        // prepare runs before calculate and throws to stop the run when the composition cannot be
         // committed or is incomplete; flushing bindings there lets RunSingle see every typed
-        // value, and complete then shows the results.
+        // value, and publish then shows the results.
         ModalCalculation.Run(
             owner: this,
             title: "Electrolyte Calculation",
@@ -300,8 +300,8 @@ public partial class IonTrioWindow : Window
 
                 UpdateTextBoxBindingSources(this);
             },
-            work: (_, _) => calculator.RunSingle(),
-            complete: UpdateIonTrioData);
+            calculate: (_, _) => calculator.RunSingle(),
+            publish: UpdateIonTrioData);
     }
 
     private void ButtonCopy_Click(object sender, RoutedEventArgs e)
