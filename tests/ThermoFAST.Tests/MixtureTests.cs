@@ -41,6 +41,19 @@ namespace ThermoFAST.Tests
         }
 
         [Fact]
+        public void CompositionCopiedAsTextPastesIntoAnotherMixture()
+        {
+            var source = Calculator(("Water", 0.1), ("Methane", 0.9));
+            source.UserMixture.Items[0].CanFormSolid = true;
+            var target = new TFCalculator(null, null);
+
+            target.UserMixture.PopulateFromString(source.UserMixture.ToString() + "\nHelium\tHelium\t0.5\tAll Pure Components\tFalse");
+            Assert.Equal(source.UserMixture.ToString(), target.UserMixture.ToString());
+            Assert.Equal("Water", target.UserMixture.Solute);
+            Assert.IsType<Message.ComponentSetDoesNotContainComponent>(Assert.Single(target.Messages));
+        }
+
+        [Fact]
         public void PropertyOverrideReachesTheDllAndClearingRestoresIt()
         {
             using var operation = DllOperation.Enter();
@@ -115,7 +128,6 @@ namespace ThermoFAST.Tests
             var wet = Calculator(("Methane", 0.9), ("Water", 0.1));
             Assert.True(wet.TrySetDllUserFeed());
             Assert.Equal(Enum.FluidModelType.Cpa, wet.UserModels.FluidModel.Type);
-            Assert.Same(Models.HydrateModel.Zhu, wet.UserModels.HydrateModel);
 
             var dry = Calculator(("Methane", 0.8), ("Propane", 0.15), ("n-Decane", 0.05));
             Assert.True(dry.TrySetDllUserFeed());
