@@ -354,7 +354,7 @@ namespace ThermoFAST
         /// Opens the file for shared reading and disposes the reader once the rows have been
         /// parsed.
         /// </summary>
-        static PreparedStream PrepareStream(IComponentSet<Component> componentSet,
+        static PreparedStream PrepareStream(IComponentSet<PureFluid.Component> componentSet,
             string path, string mixtureName)
         {
             using (var reader = OpenSharedRead(path))
@@ -366,7 +366,7 @@ namespace ThermoFAST
         /// file and line, for an unknown component, for more than 50 DLL components, or for a
         /// stream with no positive fraction.
         /// </summary>
-        static PreparedStream PrepareStream(IComponentSet<Component> componentSet,
+        static PreparedStream PrepareStream(IComponentSet<PureFluid.Component> componentSet,
             string path, string mixtureName, TextReader reader)
         {
             var stream = new PreparedStream { Name = mixtureName };
@@ -792,8 +792,8 @@ namespace ThermoFAST
                 if (names.Length < 2)
                     continue;
 
-                Component c1 = componentSet.FromName(names[0]);
-                Component c2 = componentSet.FromName(names[1]);
+                PureFluid.Component c1 = componentSet.FromName(names[0]);
+                PureFluid.Component c2 = componentSet.FromName(names[1]);
                 if (c1 == null || c2 == null)
                     continue;
 

@@ -205,6 +205,74 @@ namespace ThermoFAST.Tests
         }
 
         [Fact]
+        public void UserDataAreDeleted()
+        {
+            var calculator = Start();
+            WriteCase(Path.Combine(directory, "Case"), symmetric: true);
+            Assert.True(COPUtilities.TryImportCase(calculator, Path.Combine(directory, "Case")));
+
+            calculator.DeleteUserComponentSets();
+            Assert.Empty(calculator.Messages);
+            Assert.Empty(Directory.GetFiles(TFCalculator.CustomComponentSetsDirectory));
+            Assert.Equal(new[] { Dll.ComponentSet.AllPureComponents.Name }, calculator.ComponentSets.Items.Select(set => set.Name));
+            Assert.Same(calculator.ComponentSets.Items[0], calculator.ComponentSet);
+            Assert.Equal(MixtureList.DefaultMixture, calculator.CustomMixture);
+            Assert.Empty(calculator.UserMixture.Items);
+
+            // Deleting all user data: the folders go, then the session is rebuilt from them.
+            Assert.Contains("Case", calculator.Mixtures.Items);
+            Directory.Delete(TFCalculator.CustomFluidsDirectory, true);
+            calculator.Reset();
+            calculator.ResetWarnings();
+            calculator.RefreshUserComponentSets();
+            calculator.RefreshMixtures();
+            Assert.Equal(new[] { MixtureList.DefaultMixture }, calculator.Mixtures.Items);
+
+            // With nothing left to delete, deleting again is harmless.
+            calculator.DeleteUserComponentSets();
+            Assert.Empty(calculator.Messages);
+        }
+
+        [Fact]
+        public void CustomCaseFolderIsImported()
+        {
+            var calculator = Start();
+            var folder = Path.Combine(directory, "Case");
+            WriteCase(folder, symmetric: true);
+
+            Assert.True(COPUtilities.TryImportCase(calculator, folder), string.Join("; ", calculator.Messages.Select(m => m.Body)));
+            Assert.Empty(calculator.Messages);
+            var set = Assert.IsType<CustomComponentSet>(calculator.ComponentSet);
+            Assert.Equal("Case", set.Name);
+            Assert.True(File.Exists(Path.Combine(TFCalculator.CustomComponentSetsDirectory, "Case.json")));
+            var methane = set.FromName("Methane");
+            var decane = set.FromName("Decane");
+            Assert.Equal(45.4 * 0.101325, methane.CriticalPressure, 6);
+            Assert.Equal(-29.7 + 273.15, decane.TriplePointTemperature, 6);
+            Assert.True(double.IsNaN(methane.TriplePointTemperature));
+            Assert.Equal(0.05, set.CubicBipVle.Get(methane, decane).K1);
+            Assert.Equal("Case", calculator.CustomMixture);
+            Assert.Equal(new[] { ("Methane", 0.8), ("Decane", 0.2) }, Composition(calculator));
+            Assert.Equal(new[] { methane, decane }, calculator.SelectedComponents.Items);
+
+            // Imported again with mass fractions shown, the case takes new names and its mole
+            // fractions become mass fractions.
+            calculator.UserUnits.CompositionUnit = Unit.KilogramsPerKilogram;
+            Assert.True(COPUtilities.TryImportCase(calculator, folder));
+            Assert.Equal("Case (2)", calculator.ComponentSet.Name);
+            Assert.Equal("Case (2)", calculator.CustomMixture);
+            double methaneMass = 0.8 * 16.043, decaneMass = 0.2 * 142.28;
+            Assert.Equal(methaneMass / (methaneMass + decaneMass), calculator.UserMixture.Items[0].Weight, 12);
+
+            // Unequal pairwise parameters are refused before the set is kept.
+            var asymmetric = Path.Combine(directory, "Asymmetric");
+            WriteCase(asymmetric, symmetric: false);
+            Assert.False(COPUtilities.TryImportCase(calculator, asymmetric));
+            Assert.IsType<CopAsymmetricBips>(Assert.Single(calculator.Messages));
+            Assert.Null(calculator.ComponentSets.FromName("Asymmetric"));
+        }
+
+        [Fact]
         public void UserFeedReachesTheDll()
         {
             var calculator = Start();
@@ -221,6 +289,27 @@ namespace ThermoFAST.Tests
             calculator.UserMixture.Items[1].Weight = -0.1;
             Assert.False(calculator.TrySetDllUserFeed());
             Assert.NotEmpty(calculator.Messages);
+        }
+
+        /// <summary>
+        /// Writes a case folder: component properties, the solid-phase table, the pairwise
+        /// parameters and one composition.
+        /// </summary>
+        private static void WriteCase(string folder, bool symmetric)
+        {
+            Directory.CreateDirectory(folder);
+            File.WriteAllText(Path.Combine(folder, "eosprop_in.txt"),
+                "2\n" +
+                "1 1 Methane\n190.56 45.4 0.011 16.043\n19.25 0.0523 1.197e-5 -1.132e-8\n\n" +
+                "2 2 Decane\n617.7 20.8 0.488 142.28\n-7.913 0.961 -5.288e-4 1.131e-7\n\n");
+            const string none = ",-32767,-32767,-32767,-32767,-32767";
+            File.WriteAllText(Path.Combine(folder, "FrostDB.csv"),
+                "Name,Tt,DHm,Pt,Dv,DCpm,Tt1,DHm1,Pt1,Dv1,DCpm1,Tt2,DHm2,Pt2,Dv2,DCpm2,Tt3,DHm3,Pt3,Dv3,DCpm3,Tt4,DHm4,Pt4,Dv4,DCpm4\n" +
+                "Decane,-29.7,28710,0.0014,-32767,-32767" + none + none + none + none + "\n");
+            File.WriteAllText(Path.Combine(folder, "eoskij_in.txt"),
+                "1 2 0.05 " + (symmetric ? "0.05" : "0.06") + " ! Methane Decane\n");
+            File.WriteAllText(Path.Combine(folder, "Frostin.txt"),
+                "2\n5.0\n300.0\n0\n0\n1 0.8 ! Methane\n2 0.2 ! Decane\n");
         }
     }
 }

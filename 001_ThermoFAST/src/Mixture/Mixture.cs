@@ -272,13 +272,28 @@ namespace ThermoFAST.Mixture
         /// Writes the mixture as JSON: for each component its alias, name, component set, amount
         /// and whether it may form a solid.
         /// </summary>
-        public void Save(string fileName)
+        public void Save(string fileName) => File.WriteAllText(fileName, ExportJson());
+
+        /// <summary>The mixture as the JSON Save writes.</summary>
+        public string ExportJson()
         {
             var components = Items.Select(c => new Dictionary<string, object>
             {
                 ["alias"] = c.Alias, ["name"] = c.Name, ["componentSet"] = c.ComponentSet, ["weight"] = c.Weight, ["canFormSolid"] = c.CanFormSolid
             });
-            File.WriteAllText(fileName, JsonSerializer.Serialize(new Dictionary<string, object> { ["components"] = components.ToList() }));
+            return JsonSerializer.Serialize(new Dictionary<string, object> { ["components"] = components.ToList() });
+        }
+
+        /// <summary>
+        /// Puts amounts read as mole fractions on the basis the user's composition unit shows:
+        /// for a mass unit each becomes x M / Σ x M; molar amounts stay.
+        /// </summary>
+        public void ConvertLoadedMolarWeightsToDisplayBasis()
+        {
+            if (calculator.UserUnits.CompositionUnit.Type != Physical.UnitType.MassComposition) return;
+            double total = Items.Sum(c => c.Weight * c.FluidComponent.MolarMass);
+            if (!(total > 0)) return;
+            foreach (var component in Items) component.Weight = component.Weight * component.FluidComponent.MolarMass / total;
         }
 
         /// <summary>
