@@ -132,23 +132,24 @@ namespace ThermoFAST
         /// </summary>
         public void DeleteUserComponentSets()
         {
-            foreach (var directory in new[] { CustomComponentSetsDirectory, PseudocomponentSetsDirectory })
+            string path = null;
+            try
             {
-                if (!Directory.Exists(directory))
-                    continue;
-                foreach (var file in Directory.GetFiles(directory))
+                foreach (var directory in new[] { CustomComponentSetsDirectory, PseudocomponentSetsDirectory })
                 {
-                    try
+                    path = directory;
+                    if (!Directory.Exists(directory))
+                        continue;
+                    foreach (var file in Directory.GetFiles(directory))
                     {
+                        path = file;
                         File.Delete(file);
                     }
-                    catch (Exception exception)
-                    {
-                        Messages.Enqueue(new UserDataDeletionError(file, exception));
-                        RefreshUserComponentSets();
-                        return;
-                    }
                 }
+            }
+            catch (Exception exception) when (exception is IOException || exception is UnauthorizedAccessException)
+            {
+                Messages.Enqueue(new UserDataDeletionError(path, exception));
             }
             RefreshUserComponentSets();
             LoadMixture(Mixture.MixtureList.DefaultMixture);
