@@ -22,6 +22,10 @@ namespace ThermoFAST.Tests
             Assert.InRange(cold.ParaFraction, 0.99, 1);
             Assert.InRange(room.ParaFraction, 0.24, 0.26);
             Assert.Equal(1, room.OrthoFraction + room.ParaFraction, 12);
+
+            // Temperatures read in the user's unit, also after it changes.
+            controller.UserUnits.TemperatureUnit = Physical.Unit.DegreesCelsius;
+            Assert.Equal(20 - 273.15, cold.Temperature, 9);
         }
 
         [Fact]

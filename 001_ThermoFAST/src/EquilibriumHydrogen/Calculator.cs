@@ -3,9 +3,11 @@
  * fractions of hydrogen at equilibrium at a number of temperatures spread evenly over a range. Run
  * works on the calling thread and fills the table the window's grid and graph read; a point count
  * out of range, or a failure of the DLL, leaves an error message and the output invalid.
+ * Temperatures are kept in kelvin and read and written in the user's temperature unit.
  */
 using System;
 using System.Linq;
+using ThermoFAST.Physical;
 
 namespace ThermoFAST.EquilibriumHydrogen
 {
@@ -15,17 +17,27 @@ namespace ThermoFAST.EquilibriumHydrogen
     public class Calculator
     {
         private readonly TFCalculator controller;
+        private double minTemperature = 10, maxTemperature = 300;
 
         public Calculator(TFCalculator controller)
         {
             this.controller = controller;
+            EquilibriumHydrogenDataTable = new EquilibriumHydrogenDataTable(controller.UserUnits);
         }
 
-        /// <summary>Lowest temperature, K.</summary>
-        public double MinTemperature { get; set; } = 10;
+        /// <summary>Lowest temperature, in the user's unit.</summary>
+        public double MinTemperature
+        {
+            get => Unit.Convert(minTemperature, Unit.Kelvin, controller.UserUnits.TemperatureUnit);
+            set => minTemperature = Unit.Convert(value, controller.UserUnits.TemperatureUnit, Unit.Kelvin);
+        }
 
-        /// <summary>Highest temperature, K.</summary>
-        public double MaxTemperature { get; set; } = 300;
+        /// <summary>Highest temperature, in the user's unit.</summary>
+        public double MaxTemperature
+        {
+            get => Unit.Convert(maxTemperature, Unit.Kelvin, controller.UserUnits.TemperatureUnit);
+            set => maxTemperature = Unit.Convert(value, controller.UserUnits.TemperatureUnit, Unit.Kelvin);
+        }
 
         /// <summary>Number of temperatures, 2 to 2000.</summary>
         public int Points { get; set; } = 50;
@@ -34,7 +46,7 @@ namespace ThermoFAST.EquilibriumHydrogen
         public bool OutputValid { get; set; }
 
         /// <summary>The fractions at each temperature.</summary>
-        public EquilibriumHydrogenDataTable EquilibriumHydrogenDataTable { get; } = new EquilibriumHydrogenDataTable();
+        public EquilibriumHydrogenDataTable EquilibriumHydrogenDataTable { get; }
 
         /// <summary>
         /// Fills the table with the fractions at Points temperatures from MinTemperature to
@@ -54,13 +66,13 @@ namespace ThermoFAST.EquilibriumHydrogen
             {
                 for (int point = 0; point < Points; point++)
                 {
-                    double temperature = MinTemperature + (MaxTemperature - MinTemperature) * point / (Points - 1);
+                    double temperature = minTemperature + (maxTemperature - minTemperature) * point / (Points - 1);
                     if (!Dll.Wrapper.EquilibriumHydrogenFractions(temperature, out double ortho, out double para, controller.Messages))
                     {
                         EquilibriumHydrogenDataTable.Clear();
                         return;
                     }
-                    EquilibriumHydrogenDataTable.Add(new EquilibriumHydrogenData(temperature, ortho, para));
+                    EquilibriumHydrogenDataTable.Add(new EquilibriumHydrogenData(controller.UserUnits, temperature, ortho, para));
                 }
             }
             OutputValid = true;
@@ -72,8 +84,15 @@ namespace ThermoFAST.EquilibriumHydrogen
     /// </summary>
     public class EquilibriumHydrogenDataTable : NativeObservableCollection<EquilibriumHydrogenData>
     {
+        private readonly UnitSet units;
+
+        internal EquilibriumHydrogenDataTable(UnitSet units)
+        {
+            this.units = units;
+        }
+
         public override string ToString() => string.Join(Environment.NewLine,
-            new[] { "T / K\tOrtho fraction\tPara fraction" }.Concat(this.Select(row =>
+            new[] { "T / " + units.TemperatureUnit.ShortName + "\tOrtho fraction\tPara fraction" }.Concat(this.Select(row =>
                 Validation.FormatDouble(row.Temperature) + "\t" + Validation.FormatDouble(row.OrthoFraction) + "\t" + Validation.FormatDouble(row.ParaFraction))));
     }
 
@@ -82,15 +101,19 @@ namespace ThermoFAST.EquilibriumHydrogen
     /// </summary>
     public class EquilibriumHydrogenData
     {
-        internal EquilibriumHydrogenData(double temperature, double orthoFraction, double paraFraction)
+        private readonly UnitSet units;
+        private readonly double temperature;
+
+        internal EquilibriumHydrogenData(UnitSet units, double temperature, double orthoFraction, double paraFraction)
         {
-            Temperature = temperature;
+            this.units = units;
+            this.temperature = temperature;
             OrthoFraction = orthoFraction;
             ParaFraction = paraFraction;
         }
 
-        /// <summary>Temperature, K.</summary>
-        public double Temperature { get; }
+        /// <summary>Temperature, in the user's unit.</summary>
+        public double Temperature => Unit.Convert(temperature, Unit.Kelvin, units.TemperatureUnit);
 
         public double OrthoFraction { get; }
 
