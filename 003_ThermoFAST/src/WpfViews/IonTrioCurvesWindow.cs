@@ -19,7 +19,6 @@ using OxyPlot;
 using OxyPlot.Axes;
 using OxyPlot.Series;
 using OxyPlot.Wpf;
-using ThermoFAST.FluidModel;
 using ThermoFAST.IonTrio;
 using ThermoFAST.Message;
 using ThermoFAST.Physical;
