@@ -19,6 +19,7 @@ namespace ThermoFAST.EquilibriumHydrogen
         private readonly TFCalculator controller;
         private double minTemperature = 10, maxTemperature = 300;
 
+        /// <summary>Builds the calculator of a controller, whose units and message queue it uses.</summary>
         public Calculator(TFCalculator controller)
         {
             this.controller = controller;
@@ -115,8 +116,10 @@ namespace ThermoFAST.EquilibriumHydrogen
         /// <summary>Temperature, in the user's unit.</summary>
         public double Temperature => Unit.Convert(temperature, Unit.Kelvin, units.TemperatureUnit);
 
+        /// <summary>Mole fraction of ortho-hydrogen.</summary>
         public double OrthoFraction { get; }
 
+        /// <summary>Mole fraction of para-hydrogen.</summary>
         public double ParaFraction { get; }
     }
 }

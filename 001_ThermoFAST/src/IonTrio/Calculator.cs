@@ -23,6 +23,7 @@ namespace ThermoFAST.IonTrio
         private List<IonTrioCurveData> curve = new List<IonTrioCurveData>();
         private bool valid;
 
+        /// <summary>Builds the calculator of a controller, whose message queue it reports to.</summary>
         public Calculator(TFCalculator controller)
         {
             this.controller = controller;
@@ -64,10 +65,19 @@ namespace ThermoFAST.IonTrio
         /// <summary>The properties along the curve, from Run.</summary>
         public IonTrioTable<IonTrioCurveData> IonTrioCurveDataTable { get; }
 
+        /// <summary>Symbol of the first ion in trio order (the first electrolyte's own ion), e.g. "Na+1".</summary>
         public string Ion1Symbol => IonSymbol(0);
+
+        /// <summary>Symbol of the second ion, the one the electrolytes share.</summary>
         public string Ion2Symbol => IonSymbol(1);
+
+        /// <summary>Symbol of the third ion (the second electrolyte's own ion), empty for two ions.</summary>
         public string Ion3Symbol => IonSymbol(2);
+
+        /// <summary>Formula of the first electrolyte, e.g. "NaCl".</summary>
         public string Electrolyte1Symbol => Composition.ElectrolyteSymbol(1);
+
+        /// <summary>Formula of the second electrolyte, empty for two ions.</summary>
         public string Electrolyte2Symbol => Composition.ElectrolyteSymbol(2);
 
         /// <summary>
@@ -184,10 +194,19 @@ namespace ThermoFAST.IonTrio
             Unit = unit;
         }
 
+        /// <summary>The property.</summary>
         public PropertyId PropertyId { get; }
+
+        /// <summary>Its name with the ion or electrolyte, e.g. "Molality of Na+1".</summary>
         public string Name { get; }
+
+        /// <summary>Its symbol, e.g. "m(Na+1)".</summary>
         public string Symbol { get; }
+
+        /// <summary>Its value, in Unit.</summary>
         public double Value { get; }
+
+        /// <summary>The unit's symbol, empty for a pure number.</summary>
         public string Unit { get; }
     }
 
@@ -204,6 +223,8 @@ namespace ThermoFAST.IonTrio
 
         /// <summary>The values in PropertyId order.</summary>
         internal double[] Values { get; }
+
+        // Ionic strength and molalities in mol/kg water, excess Gibbs energy in J/kg water.
 
         public double IonicStrength => Values[(int)PropertyId.IonicStrength];
         public double Molality1 => Values[(int)PropertyId.Ion1Molality];
