@@ -19,7 +19,6 @@ using OxyPlot;
 using OxyPlot.Axes;
 using OxyPlot.Series;
 using OxyPlot.Wpf;
-using ThermoFAST.FluidModel;
 using ThermoFAST.IonTrio;
 using ThermoFAST.Message;
 using ThermoFAST.Physical;
@@ -210,14 +209,14 @@ namespace ThermoFAST.WpfViews {
             // pass no unit.
             Unit molality = Unit.MolesPerKilogramWater;
             SetColumnHeader(columnIonicStrength, PropertyId.IonicStrength, molality);
-            SetColumnHeader(columnMolality1, PropertyId.Molality1, molality);
-            SetColumnHeader(columnMolality2, PropertyId.Molality2, molality);
-            SetColumnHeader(columnMolality3, PropertyId.Molality3, molality);
-            SetColumnHeader(columnSiac1, PropertyId.Siac1);
-            SetColumnHeader(columnSiac2, PropertyId.Siac2);
-            SetColumnHeader(columnSiac3, PropertyId.Siac3);
-            SetColumnHeader(columnGamma1, PropertyId.Gamma1);
-            SetColumnHeader(columnGamma2, PropertyId.Gamma2);
+            SetColumnHeader(columnMolality1, PropertyId.Ion1Molality, molality);
+            SetColumnHeader(columnMolality2, PropertyId.Ion2Molality, molality);
+            SetColumnHeader(columnMolality3, PropertyId.Ion3Molality, molality);
+            SetColumnHeader(columnSiac1, PropertyId.Ion1ActivityCoefficient);
+            SetColumnHeader(columnSiac2, PropertyId.Ion2ActivityCoefficient);
+            SetColumnHeader(columnSiac3, PropertyId.Ion3ActivityCoefficient);
+            SetColumnHeader(columnGamma1, PropertyId.Electrolyte1MeanActivity);
+            SetColumnHeader(columnGamma2, PropertyId.Electrolyte2MeanActivity);
             SetColumnHeader(columnOsmoticCoefficient, PropertyId.OsmoticCoefficient);
             SetColumnHeader(columnWaterActivity, PropertyId.WaterActivity);
             SetColumnHeader(columnExcessGibbsEnergy, PropertyId.ExcessGibbsEnergy,
@@ -545,12 +544,12 @@ namespace ThermoFAST.WpfViews {
                     // work step, so the run uses the values that were just typed.
                     UpdateTextBoxBindingSources(this);
                 },
-                work: (worker, args) => {
-                    // Run executes in the work delegate, whose worker and args parameters go
-                    // unused; PlotIonTrioData, given as onComplete, reads the results afterwards.
+                calculate: (worker, args) => {
+                    // Run executes in the calculate delegate, whose worker and args parameters go
+                    // unused; PlotIonTrioData, given as publish, reads the results afterwards.
                     calculator.Run();
                 },
-                onComplete: PlotIonTrioData);
+                publish: PlotIonTrioData);
         }
 
         /// <summary>
@@ -608,8 +607,8 @@ namespace ThermoFAST.WpfViews {
         /// </summary>
         private void TextBoxIonicStrengthMin_TextChanged(object sender, TextChangedEventArgs e) {
             // Changing this range bound invalidates the results on show and returns to the options
-            // page.
-            HideOutputs();
+            // page; the text the binding sets while the window is built is not an edit.
+            if (IsLoaded) HideOutputs();
         }
 
         /// <summary>
@@ -617,7 +616,7 @@ namespace ThermoFAST.WpfViews {
         /// </summary>
         private void TextBoxIonicStrengthMax_TextChanged(object sender, TextChangedEventArgs e) {
             // Handled the same way as the minimum bound.
-            HideOutputs();
+            if (IsLoaded) HideOutputs();
         }
 
         /// <summary>
@@ -626,7 +625,7 @@ namespace ThermoFAST.WpfViews {
         private void TextBoxPoints_TextChanged(object sender, TextChangedEventArgs e) {
             // Any edit to the point count hides the results, which also switches back to the
             // options page through HideOutputs.
-            HideOutputs();
+            if (IsLoaded) HideOutputs();
         }
 
         /// <summary>
