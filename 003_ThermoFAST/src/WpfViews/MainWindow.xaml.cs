@@ -2573,7 +2573,7 @@ namespace ThermoFAST.WpfViews
             string fileName = Path.Combine(TFCalculator.DocumentsDirectory, "ThermoFAST (2018-OBVOBEX).pdf");
             if (!File.Exists(fileName))
             {
-                var stream = new MemoryStream(ThermoFAST.Properties.Resources.ThermoFAST__2018_OBVOBEX_);
+                var stream = new MemoryStream(ThermoFAST.Properties.Resources.ThermoFAST__2018_GPA_);
                 FileStream f = new FileStream(fileName, FileMode.OpenOrCreate);
                 stream.WriteTo(f);
                 f.Close();
