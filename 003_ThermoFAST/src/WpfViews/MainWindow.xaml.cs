@@ -145,8 +145,10 @@ namespace ThermoFAST.WpfViews
                 MessageBox.Show("The ThermoFAST DLL licence has expired; please contact ThermoFAST developers to renew.",
                     "ThermoFAST DLL Invalid",
                     MessageBoxButton.OK, MessageBoxImage.Error);
-                // Close raises Window_Closing, which ends in Application.Current.Shutdown. The
-                // return stops the rest of the setup running on a closing window.
+                // Window_Closing is attached only by InitializeComponent, so it does not run here;
+                // as the application's main window, closing it ends the application
+                // (ShutdownMode.OnMainWindowClose). The return stops the rest of the setup running
+                // on a closing window.
                 Close();
                 return;
             }
@@ -2628,6 +2630,19 @@ namespace ThermoFAST.WpfViews
         private void MenuQuickStartVideo_Click(object sender, RoutedEventArgs e)
         {
             System.Diagnostics.Process.Start("https://www.youtube.com/watch?v=DTz7VbJVHCw&t=31s");
+        }
+
+        /// <summary>
+        /// Applies the unit set shown as the clicked item's header and checks only that item.
+        /// </summary>
+        private void MenuUnitsSet_Click(object sender, RoutedEventArgs e)
+        {
+            var item = (MenuItem)sender;
+            Calculator.UserUnits.SetUnits((UnitSet)item.Header);
+            foreach (var unitSetItem in new[] { menuUnitsSIField, menuUnitsSIAcademic, menuUnitsUSFieldMolar, menuUnitsUSFieldMass })
+            {
+                unitSetItem.IsChecked = unitSetItem == item;
+            }
         }
 
         /// <summary>
