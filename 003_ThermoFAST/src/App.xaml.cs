@@ -56,8 +56,9 @@ namespace ThermoFAST
             // startup is still deciding whether to go on.
             ShutdownMode = ShutdownMode.OnExplicitShutdown;
             // If either check fails, shutdown is requested, and both the display setup and
-            // base.OnStartup are skipped.
-            if (!WaitForPreviousInstance(e.Args) || !InitializeUserDataDirectory()) { Shutdown(); return; }
+            // base.OnStartup are skipped. WPF loads the StartupUri window after OnStartup returns
+            // whatever happened here, so StartupUri is cleared first.
+            if (!WaitForPreviousInstance(e.Args) || !InitializeUserDataDirectory()) { StartupUri = null; Shutdown(); return; }
             // WPF makes the first window created, here possibly the folder dialog, the MainWindow;
             // clearing it lets the StartupUri window take that role, so OnMainWindowClose tracks
             // the right window.
@@ -158,7 +159,7 @@ namespace ThermoFAST
             }
             catch (Exception ex) when (UserDataLocation.IsStorageError(ex))
             {
-                message = "ThermoFAST could not load its saved data folder. Restore access and select Use This Folder to retry, or choose " +
+                message = "ThermoFAST could not load its saved data folder. Restore access and select Use Folder to retry, or choose " +
                           "another folder. Selecting a missing folder creates it.\n\n" + ex.Message;
             }
             // When StartSession threw, no session is held yet, so a read-shared one is opened
