@@ -145,8 +145,10 @@ namespace ThermoFAST.WpfViews
                 MessageBox.Show("The ThermoFAST DLL licence has expired; please contact ThermoFAST developers to renew.",
                     "ThermoFAST DLL Invalid",
                     MessageBoxButton.OK, MessageBoxImage.Error);
-                // Close raises Window_Closing, which ends in Application.Current.Shutdown. The
-                // return stops the rest of the setup running on a closing window.
+                // Window_Closing is attached only by InitializeComponent, so it does not run here;
+                // as the application's main window, closing it ends the application
+                // (ShutdownMode.OnMainWindowClose). The return stops the rest of the setup running
+                // on a closing window.
                 Close();
                 return;
             }
@@ -2573,7 +2575,7 @@ namespace ThermoFAST.WpfViews
             string fileName = Path.Combine(TFCalculator.DocumentsDirectory, "ThermoFAST (2018-OBVOBEX).pdf");
             if (!File.Exists(fileName))
             {
-                var stream = new MemoryStream(ThermoFAST.Properties.Resources.ThermoFAST__2018_OBVOBEX_);
+                var stream = new MemoryStream(ThermoFAST.Properties.Resources.ThermoFAST__2018_GPA_);
                 FileStream f = new FileStream(fileName, FileMode.OpenOrCreate);
                 stream.WriteTo(f);
                 f.Close();
@@ -2628,6 +2630,19 @@ namespace ThermoFAST.WpfViews
         private void MenuQuickStartVideo_Click(object sender, RoutedEventArgs e)
         {
             System.Diagnostics.Process.Start("https://www.youtube.com/watch?v=DTz7VbJVHCw&t=31s");
+        }
+
+        /// <summary>
+        /// Applies the unit set shown as the clicked item's header and checks only that item.
+        /// </summary>
+        private void MenuUnitsSet_Click(object sender, RoutedEventArgs e)
+        {
+            var item = (MenuItem)sender;
+            Calculator.UserUnits.SetUnits((UnitSet)item.Header);
+            foreach (var unitSetItem in new[] { menuUnitsSIField, menuUnitsSIAcademic, menuUnitsUSFieldMolar, menuUnitsUSFieldMass })
+            {
+                unitSetItem.IsChecked = unitSetItem == item;
+            }
         }
 
         /// <summary>
