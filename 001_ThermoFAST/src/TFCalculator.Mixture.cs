@@ -126,7 +126,15 @@ namespace ThermoFAST
             if (mixture.TotalWeight > 0)
             {
                 var weights = new double[mixture.DllComponentCount];
-                foreach (var component in mixture.Items) weights[component.DllIndex - 1] = component.Weight;
+                var molarMasses = Enumerable.Repeat(1.0, mixture.DllComponentCount).ToArray();
+                foreach (var component in mixture.Items)
+                {
+                    weights[component.DllIndex - 1] = component.Weight;
+                    molarMasses[component.DllIndex - 1] = component.MolarMass;
+                }
+                // The amounts are held in the user's composition basis; the DLL takes mole fractions.
+                if (UserUnits.CompositionUnit.Type == Physical.UnitType.MassComposition)
+                    weights = Physical.Unit.ConvertComposition(weights, molarMasses, Physical.UnitType.MassComposition, Physical.UnitType.MolarComposition);
                 if (!Wrapper.SetFeedWeights(weights.Length, weights, Messages)) return false;
             }
             if (!UserModels.TrySetDllModels(warn)) return false;

@@ -285,6 +285,13 @@ namespace ThermoFAST.Tests
             Assert.Equal(1, phases);
             Assert.Equal(new[] { 0.9, 0.1 }, Dll.Wrapper.GetPhaseVector(1, 2, 1).Select(x => Math.Round(x, 12)));
 
+            // Amounts in mass fractions reach the DLL as mole fractions.
+            calculator.UserUnits.CompositionUnit = Physical.Unit.KilogramsPerKilogram;
+            double methane = 0.9 / calculator.UserMixture.Items[0].MolarMass, ethane = 0.1 / calculator.UserMixture.Items[1].MolarMass;
+            Assert.True(calculator.TrySetDllUserFeed());
+            Assert.True(Dll.Wrapper.Flash(1, 0.1, 400, out phases, calculator.Messages));
+            Assert.Equal(methane / (methane + ethane), Dll.Wrapper.GetPhaseVector(1, 2, 1)[0], 12);
+
             // A negative amount is refused by the DLL, with a message.
             calculator.UserMixture.Items[1].Weight = -0.1;
             Assert.False(calculator.TrySetDllUserFeed());
