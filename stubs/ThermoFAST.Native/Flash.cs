@@ -23,7 +23,7 @@ namespace ThermoFAST.Dll
         private const double ReferenceT = 298.15, ReferenceP = 0.101325;
 
         /// <summary>Scalar phase attributes (tf_get_phase_property_c) beside density 5.</summary>
-        internal const int EntropyAttribute = 9, EnthalpyAttribute = 10, InternalEnergyAttribute = 11;
+        internal const int EntropyAttribute = 9, EnthalpyAttribute = 10, InternalEnergyAttribute = 11, AmountAttribute = 12;
 
         /// <summary>Ranges searched for a temperature (K) and a pressure (MPa).</summary>
         private const double MinT = 20, MaxT = 2000, MinP = 1e-7, MaxP = 1e4;
@@ -114,6 +114,21 @@ namespace ThermoFAST.Dll
             int basis = 1, count = 0;
             tf_flash_spec_c(ref type, ref p, ref t, ref none, ref density, ref basis, ref count, ref ierr);
             lower = upper = ierr == 0 ? p : double.NaN;
+        }
+
+        /// <summary>
+        /// Scalar attribute 9 entropy, 10 enthalpy or 11 internal energy of a fluid phase (basis 1
+        /// J/mol or J/(mol K), 2 J/kg or J/(kg K)), or 12 the share of the feed in a phase (basis
+        /// 1 moles, 2 mass).
+        /// </summary>
+        private static double FlashPhaseProperty(int attribute, Phase phase, int basis, ref int code)
+        {
+            double MolarMass(Phase p) => p.Composition.Select((xi, i) => xi * State.Feed[i].MolarMass).Sum();
+            if (attribute == AmountAttribute)
+                return basis == 1 ? phase.Amount : phase.Amount * MolarMass(phase) / State.Phases.Sum(p => p.Amount * MolarMass(p));
+            double value = ThermalProperty(attribute, phase);
+            if (double.IsNaN(value)) code = UnknownAttribute;
+            return basis == 1 ? value : value * 1000 / MolarMass(phase);
         }
 
         /// <summary>

@@ -6,7 +6,7 @@
  * (1 liquid, 2 vapour, 3 solid); vectors by attribute (1 composition, 3 fugacity in MPa) on a
  * molar (1) or mass (2) basis; scalars by attribute (5 density: mol/dm³ molar, kg/m³ mass; vapour
  * from the ideal gas, liquid from the Rackett equation with Yamada–Gunn compressibility; the
- * thermal properties 9-11 are those of Flash.cs).
+ * thermal properties 9-11 and the amount 12 are those of Flash.cs).
  */
 using System;
 using System.Linq;
@@ -139,14 +139,14 @@ namespace ThermoFAST.Dll
         }
 
         /// <summary>
-        /// Reads scalar attribute of phase: 5 density (basis 1 mol/dm³, 2 kg/m³), 9 entropy,
-        /// 10 enthalpy, 11 internal energy (basis 1 J/mol or J/(mol K), 2 J/kg or J/(kg K)).
+        /// Reads scalar attribute of phase: 5 density (basis 1 mol/dm³, 2 kg/m³); 9 entropy,
+        /// 10 enthalpy, 11 internal energy and 12 amount as Flash.cs gives them.
         /// </summary>
         public static void tf_get_phase_property_c(ref int attribute, ref int phase, ref int basis, ref double value, ref int code)
         {
             value = double.NaN;
             code = phase < 1 || phase > State.Phases.Count || basis < 1 || basis > 2 ? InvalidArgument :
-                attribute != 5 && (attribute < EntropyAttribute || attribute > InternalEnergyAttribute) ? UnknownAttribute : 0;
+                attribute != 5 && (attribute < EntropyAttribute || attribute > AmountAttribute) ? UnknownAttribute : 0;
             if (code != 0) return;
             var selected = State.Phases[phase - 1];
             double[] x = selected.Composition;
@@ -154,9 +154,7 @@ namespace ThermoFAST.Dll
             double density;
             if (attribute != 5)
             {
-                density = ThermalProperty(attribute, selected);
-                if (double.IsNaN(density)) { code = UnknownAttribute; return; }
-                value = basis == 1 ? density : density * 1000 / x.Select((xi, i) => xi * State.Feed[i].MolarMass).Sum();
+                value = FlashPhaseProperty(attribute, selected, basis, ref code);
                 return;
             }
             if (selected.Name == "Vapour")

@@ -29,7 +29,8 @@ namespace ThermoFAST.Dll
 
         /// <summary>
         /// Scalar property of a phase of the last calculation: 5 density (basis 1 mol/dm³, 2
-        /// kg/m³), 9 entropy, 10 enthalpy, 11 internal energy (basis 1 per mole, 2 per kilogram).
+        /// kg/m³), 9 entropy, 10 enthalpy, 11 internal energy (basis 1 per mole, 2 per kilogram),
+        /// 12 the share of the feed in the phase (basis 1 moles, 2 mass).
         /// </summary>
         public static double GetPhaseProperty(int attribute, int phaseIndex, int basis)
         {
