@@ -62,13 +62,10 @@ namespace ThermoFAST.Dll
                     solved = Bisect(x => MixtureProperty(pressure, x, kind == 6 ? EnthalpyAttribute : EntropyAttribute) - spec, MinT, MaxT, out temperature);
                     break;
                 case 7:
-                    solved = Bisect(x => MixtureDensity(x, temperature) - rho, MinP, MaxP, out pressure);
+                    solved = Bisect(x => MixtureDensity(x, temperature) - spec, MinP, MaxP, out pressure);
                     break;
                 case 9:
-                    // The pressure that gives the density at each temperature; where none does,
-                    // the liquid is too light, so the temperature is too high.
-                    solved = Bisect(x => Bisect(y => MixtureDensity(y, x) - rho, MinP, MaxP, out double y0)
-                        ? MixtureProperty(y0, x, InternalEnergyAttribute) - spec : double.PositiveInfinity, MinT, MaxT, out temperature) &&
+                    solved = Bisect(x => InternalEnergyAtDensity(x, rho) - spec, MinT, MaxT, out temperature) &&
                         Bisect(x => MixtureDensity(x, temperature) - rho, MinP, MaxP, out pressure);
                     break;
                 case 10:
@@ -190,6 +187,18 @@ namespace ThermoFAST.Dll
         {
             FlashPT(p, t);
             return State.Phases.Sum(phase => phase.Amount * ThermalProperty(attribute, phase));
+        }
+
+        /// <summary>
+        /// The internal energy (J/mol) at t of the feed at density rho (mol/dm³); where no
+        /// pressure gives that density, −∞ when even the thinnest state is denser (t is too low)
+        /// and +∞ when even the densest is thinner (t is too high).
+        /// </summary>
+        private static double InternalEnergyAtDensity(double t, double rho)
+        {
+            if (MixtureDensity(MinP, t) > rho) return double.NegativeInfinity;
+            if (!Bisect(x => MixtureDensity(x, t) - rho, MinP, MaxP, out double p)) return double.PositiveInfinity;
+            return MixtureProperty(p, t, InternalEnergyAttribute);
         }
 
         /// <summary>Flashes at p and t and gives the molar density (mol/dm³) of the whole feed.</summary>

@@ -1,0 +1,174 @@
+using System;
+using System.IO;
+using System.Linq;
+using ThermoFAST.Flash;
+using ThermoFAST.Message;
+using ThermoFAST.Physical;
+using Xunit;
+
+namespace ThermoFAST.Tests
+{
+    /// <summary>
+    /// The FLASH tab's calculator as the main window drives it: the type and inputs set through
+    /// its properties in the user's units, then IsValid, Run and the output tables.
+    /// </summary>
+    [Collection("UserData")]
+    public class FlashTests : IDisposable
+    {
+        private readonly string directory = Path.Combine(Path.GetTempPath(), "ThermoFAST.Tests." + Guid.NewGuid().ToString("N"));
+        private readonly TFCalculator controller;
+        private readonly Calculator flash;
+
+        /// <summary>Methane and n-pentane, half and half, chosen as on the Fluid and Composition tabs.</summary>
+        public FlashTests()
+        {
+            TFCalculator.ConfigureUserDataDirectory(directory);
+            controller = new TFCalculator(TFCalculator.HostApplication.Desktop, null, null);
+            flash = controller.FlashCalculator;
+        }
+
+        public void Dispose()
+        {
+            if (Directory.Exists(directory))
+                Directory.Delete(directory, true);
+        }
+
+        private void Compose(params (string Name, double Weight)[] components)
+        {
+            foreach (var (name, _) in components)
+                controller.SelectedComponents.Items.Add(controller.ComponentSet.FromName(name));
+            controller.UpdateUserMixtureFromSelectedComponents();
+            foreach (var (name, weight) in components)
+                controller.UserMixture.Items.Single(c => c.Name == name).Weight = weight;
+        }
+
+        private void Run(CalculationType type, double p = double.NaN, double t = double.NaN)
+        {
+            flash.CalculationType = type;
+            if (!double.IsNaN(p)) flash.Pressure = p;
+            if (!double.IsNaN(t)) flash.Temperature = t;
+            Assert.True(flash.IsValid);
+            flash.Run();
+            Assert.True(flash.OutputValid, string.Join("; ", controller.Messages.Select(m => m.Body)));
+        }
+
+        /// <summary>A property of the whole feed from the per-phase table, weighted by mole or mass fraction.</summary>
+        private double Overall(string property, bool byMass, bool reciprocal = false)
+        {
+            var values = flash.PhasePropertiesOutput.Items.Single(row => row.NameWithUnit.StartsWith(property)).Values;
+            var amounts = flash.PhaseAmountsOutput.Items.Select(row => byMass ? row.MassFraction : row.MoleFraction).ToArray();
+            double sum = amounts.Select((a, k) => reciprocal ? a / values[k] : a * values[k]).Sum();
+            return reciprocal ? 1 / sum : sum;
+        }
+
+        [Fact]
+        public void PtFlash_SplitsTheFeedIntoPhasesThatBalanceIt()
+        {
+            Compose(("Methane", 0.5), ("n-Pentane", 0.5));
+            controller.UserUnits.PressureUnit = Unit.Bars;
+            controller.UserUnits.TemperatureUnit = Unit.DegreesCelsius;
+            Run(CalculationType.FlashPT, 20, 26.85);
+
+            var amounts = flash.PhaseAmountsOutput.Items.Select(row => row.MoleFraction).ToArray();
+            Assert.Equal(new[] { "Vapour", "Liquid" }, flash.PhaseAmountsOutput.Items.Select(row => row.Phase));
+            Assert.InRange(amounts[0], 0.05, 0.95);
+            Assert.Equal(1, amounts.Sum(), 9);
+            foreach (var row in flash.PhaseCompositionOutput.Items)
+                Assert.Equal(row.Fractions[0], amounts[0] * row.Fractions[1] + amounts[1] * row.Fractions[2], 9);
+            Assert.Equal(flash.FugacityOutput.Items[0].Fugacity, 20 * flash.PhaseCompositionOutput.Items[0].Fractions[1], 6);
+            Assert.False(flash.HaveHydratePhase);
+        }
+
+        [Fact]
+        public void BubbleAndDewPoints_BoundTheTwoPhaseRegion()
+        {
+            Compose(("Methane", 0.5), ("n-Pentane", 0.5));
+            Run(CalculationType.BubbleP, t: 300);
+            double bubbleP = flash.Pressure;
+            Run(CalculationType.DewP, t: 300);
+            Assert.InRange(flash.Pressure, 0.01, bubbleP);
+
+            Run(CalculationType.BubbleT, p: bubbleP);
+            Assert.Equal(300, flash.Temperature, 4);
+            double bubbleT = flash.Temperature;
+            Run(CalculationType.DewT, p: bubbleP);
+            Assert.True(flash.Temperature > bubbleT);
+            Assert.Equal(0, flash.PhaseAmountsOutput.Items.Single(row => row.Phase == "Liquid").MoleFraction);
+        }
+
+        [Fact]
+        public void VapourFractionFlashes_FindTheTemperatureOrPressureOfHalfVapour()
+        {
+            Compose(("Methane", 0.5), ("n-Pentane", 0.5));
+            flash.Quality = 0.5;
+            Run(CalculationType.FlashPQ, p: 2);
+            Assert.Equal(0.5, flash.PhaseAmountsOutput.Items[0].MoleFraction, 6);
+            double t = flash.Temperature;
+
+            Run(CalculationType.FlashTQ, t: t);
+            Assert.Equal(2, flash.Pressure, 5);
+            Assert.Equal(0.5, flash.PhaseAmountsOutput.Items[0].MoleFraction, 6);
+        }
+
+        [Fact]
+        public void EnthalpyAndEntropyFlashes_ReturnTheTemperatureOfAPtFlash()
+        {
+            Compose(("Methane", 0.5), ("n-Pentane", 0.5));
+            controller.UserUnits.EnthalpyUnit = Unit.KilojoulesPerKilogram;
+            Run(CalculationType.FlashPT, 2, 300);
+            flash.Enthalpy = Overall("Enthalpy", true);
+            flash.Entropy = Overall("Entropy", false);
+
+            Run(CalculationType.FlashPH, 2, 250);
+            Assert.Equal(300, flash.Temperature, 4);
+            Run(CalculationType.FlashPS, 2, 250);
+            Assert.Equal(300, flash.Temperature, 4);
+        }
+
+        [Fact]
+        public void DensityFlashes_ReturnThePressureAndTemperatureOfAPtFlash()
+        {
+            Compose(("Methane", 0.5), ("n-Pentane", 0.5));
+            controller.UserUnits.DensityUnit = Unit.KilogramsPerCubicMetre;
+            Run(CalculationType.FlashPT, 2, 300);
+            flash.Density = Overall("Density", true, true);
+            flash.InternalEnergy = Overall("Internal energy", false);
+
+            Run(CalculationType.FlashTD, 5, 300);
+            Assert.Equal(2, flash.Pressure, 4);
+            Run(CalculationType.FlashUD);
+            Assert.Equal(2, flash.Pressure, 4);
+            Assert.Equal(300, flash.Temperature, 3);
+        }
+
+        [Fact]
+        public void LegacyPtFlash_SplitsTheFeedThroughTheOriginalAlgorithms()
+        {
+            Compose(("Methane", 0.7), ("Ethane", 0.2), ("Propane", 0.1));
+            controller.UserModels.UseLegacyVB = true;
+            Run(CalculationType.FlashPT, 3, 220);
+
+            var amounts = flash.PhaseAmountsOutput.Items.Select(row => row.MoleFraction).ToArray();
+            Assert.Equal(2, amounts.Length);
+            Assert.Equal(1, amounts.Sum(), 9);
+            foreach (var row in flash.PhaseCompositionOutput.Items)
+                Assert.Equal(row.Fractions[0], amounts[0] * row.Fractions[1] + amounts[1] * row.Fractions[2], 6);
+            Assert.Empty(flash.FugacityOutput.Items);
+        }
+
+        [Fact]
+        public void InvalidInputs_AreRefusedWithAMessage()
+        {
+            flash.Pressure = 2;
+            flash.Temperature = 300;
+            Assert.False(flash.IsValid);
+            Assert.IsType<InvalidPhysicalQuantity>(Assert.Single(controller.Messages));
+
+            Compose(("Methane", 0.5), ("n-Pentane", 0.5));
+            controller.Messages.Clear();
+            flash.Pressure = -1;
+            Assert.False(flash.IsValid);
+            Assert.Contains("pressure", Assert.Single(controller.Messages).Body);
+        }
+    }
+}
