@@ -75,6 +75,16 @@ Public Module PhaseTransitions
             Return If(PathLookup.ContainsKey(_path), PathLookup(_path), Nothing)
         End Function
 
+        ''' <summary>
+        ''' Every pathway of the catalogue, in path-number order, as the module's BakerMayPathways
+        ''' array holds them; reading it runs the module's field initializers first.
+        ''' </summary>
+        Public Shared ReadOnly Property Items As IEnumerable(Of BakerMayPathway)
+            Get
+                Return BakerMayPathways
+            End Get
+        End Property
+
 
         ''' <summary>
         ''' Every construction both numbers and registers the new instance, so creating a pathway

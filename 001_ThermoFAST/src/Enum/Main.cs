@@ -288,7 +288,9 @@ namespace ThermoFAST.Enum
         Vapour,
         Solid,
         Hydrate,
-        SupercriticalFluid
+        SupercriticalFluid,
+        /// <summary>A hydrate or ice phase, the solid water phases a hydrate calculation reports.</summary>
+        HydrateAndIce
     }
 
     /// <summary>

@@ -8,7 +8,8 @@ namespace ThermoFAST.HydrateInhibitor
     /// </summary>
     public enum ConcentrationBasis
     {
-        Mass = 1,  // weight percent
-        Molar   // molar percent
+        Unknown,
+        WeightPercent,  // weight percent
+        MolFraction   // molar percent
     }
 }

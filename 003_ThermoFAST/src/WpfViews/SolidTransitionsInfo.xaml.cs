@@ -7,7 +7,7 @@
  */
 using System.ComponentModel;
 using System.Windows;
-using ThermoFAST.Solid;
+using static ThermoFAST_Library_VB.PhaseTransitions;
 using ThermoFAST.Utility;
 
 namespace ThermoFAST.WpfViews
