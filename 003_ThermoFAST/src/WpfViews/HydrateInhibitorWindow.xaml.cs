@@ -194,7 +194,7 @@ namespace ThermoFAST.WpfViews
             if (!string.IsNullOrEmpty(this.textboxFraction.Text))
             {
                 this.calculator.HydrateInhibitorCalculator.Inhibitor =
-                    (Component)BuiltinComponent.FromName(this.SelectedInhibitor);
+                    (PureFluid.Component)BuiltinComponent.FromName(this.SelectedInhibitor);
                 this.calculator.HydrateInhibitorCalculator.Basis = this.Basis;
                 this.calculator.HydrateInhibitorCalculator.Fraction = this.Fraction;
                 this.calculator.HydrateInhibitorCalculator.AddToUserMixture();
