@@ -77,9 +77,10 @@ namespace ThermoFAST.Tests
         }
 
         [Fact]
-        public void StrongerSodiumChlorideBrineHasLowerWaterActivity()
+        public void StrongerSodiumChlorideBrineHasLowerWaterActivityAndHydrateTemperature()
         {
-            var inhibitor = Calculator().HydrateInhibitorCalculator;
+            var calculator = Calculator(("Methane", 0.3, false), ("Water", 0.7, false));
+            var inhibitor = calculator.HydrateInhibitorCalculator;
             double Activity(double percent)
             {
                 inhibitor.ElectrolyteNames[0] = "Sodium Chloride";
@@ -93,6 +94,11 @@ namespace ThermoFAST.Tests
             double weak = Activity(5), strong = Activity(15);
             Assert.InRange(weak, 0.95, 0.99);
             Assert.True(strong < weak);
+
+            // As the window's OK button hands the activity on.
+            double pureWater = HydrateTemperature(calculator, 5);
+            calculator.HydrateCalculator.WaterActivity = strong;
+            Assert.True(HydrateTemperature(calculator, 5) < pureWater - 1);
         }
 
         [Fact]
