@@ -56,6 +56,8 @@ CREATE TABLE auxiliary_values (dataset_id INTEGER NOT NULL, row_ordinal INTEGER 
 CREATE TABLE legacy_references (key TEXT PRIMARY KEY, reference TEXT NOT NULL, kind TEXT NOT NULL);
 CREATE TABLE legacy_solubility (ordinal INTEGER PRIMARY KEY, comp1 TEXT NOT NULL, comp2 TEXT NOT NULL,
     bibliography_key TEXT, src TEXT, wt REAL, temperature_k REAL, pressure_mpa REAL, x1 REAL, x2 REAL);
+CREATE TABLE legacy_hydrate (ordinal INTEGER PRIMARY KEY, comp1 TEXT NOT NULL, comp2 TEXT, src TEXT,
+    temperature_k REAL, pressure_mpa REAL, x1 REAL, x2 REAL);
 """
 
 # Keys of a dataset document kept in their own tables rather than in its details node.
@@ -144,7 +146,8 @@ def add_dataset(db, document, source_file):
 
 
 def add_legacy(db):
-    """Copies the two legacy tables that the tuning calculator reads."""
+    """Copies the legacy tables: the references and solubilities the tuning calculator reads, and the
+    hydrate equilibria of the hydrate data catalogue (comp2, x1 and x2 empty for a simple hydrate)."""
     def rows(name):
         with open(os.path.join(DATA, name), newline="", encoding="utf-8") as f:
             return list(csv.DictReader(f, delimiter="\t"))
@@ -154,6 +157,11 @@ def add_legacy(db):
     for ordinal, r in enumerate(rows("legacy_solubility.tsv")):
         db.execute("INSERT INTO legacy_solubility VALUES (?, ?, ?, ?, ?, ?, ?, ?, ?, ?)",
                    (ordinal, r["comp1"], r["comp2"], r["bibliography_key"] or None, r["src"] or None) +
+                   tuple(float(r[n]) if r[n] else None for n in numbers))
+    numbers = ("temperature_k", "pressure_mpa", "x1", "x2")
+    for ordinal, r in enumerate(rows("legacy_hydrate.tsv")):
+        db.execute("INSERT INTO legacy_hydrate VALUES (?, ?, ?, ?, ?, ?, ?, ?)",
+                   (ordinal, r["comp1"], r["comp2"] or None, r["src"] or None) +
                    tuple(float(r[n]) if r[n] else None for n in numbers))
 
 

@@ -612,7 +612,7 @@ internal sealed class ExperimentalModelComparison
                 if (status != 0 || !Positive(temperature)) continue;
                 // The transition text is split on " to ", and the first word of each side is kept.
                 // For example, "Solid to Liquid" gives masks 4 and 1, whose union 5 matches SLE.
-                string transition = Utility.AsciiByteArrayToString(beforeBuffer);
+                string transition = Dll.Utility.AsciiByteArrayToString(beforeBuffer);
                 var labels = transition.Split(
                     [" to "], StringSplitOptions.None).Select(s => s.Split(' ')[0]).ToArray();
                 if (labels.Length != 2 || labels[0] == labels[1]) continue;

@@ -217,7 +217,7 @@ namespace ThermoFAST.WpfViews
                         var pressure = Unit.Convert(
                             hydrate.Pressure, pressureUnit, Unit.Megapascals);
                         predictions.Add(calculation.Hydrate(guestNames,
-                            hydrate.MoleFraction1, hydrate.MoleFraction2,
+                            hydrate.Composition1, hydrate.Composition2,
                             waterMoleFraction, pressure, hydrate.Temperature,
                             temperatureUnit));
                     }
@@ -272,6 +272,9 @@ namespace ThermoFAST.WpfViews
                             : "Model minus measured / " + temperatureUnit,
                         $"ModelCells[{i}].Residual");
                 }
+
+                // Each row's explanation of its predictions (the model used, or why none).
+                AddComparisonColumn("Model note", "ModelNote");
             });
         }
 
@@ -1375,7 +1378,7 @@ namespace ThermoFAST.WpfViews
         private void AddColumn(string header, string property, bool prediction = false)
         {
             var column = new DataGridTextColumn { Header = header };
-            column.Binding = new Binding(property) { Mode = BindingMode.OneWay, Converter = IsSfe ? new DoubleDisplayConverter() : (IValueConverter)new DoubleConverter() };
+            column.Binding = new Binding(property) { Mode = BindingMode.OneWay, Converter = IsSfe ? new DoubleDisplayConverter() : (IValueConverter)new Converters.DoubleConverter() };
             column.Visibility = prediction ? Visibility.Collapsed : Visibility.Visible;
             dataGridExperimentalData.Columns.Add(column);
             if (prediction) { predictionColumns.Add(column); }
