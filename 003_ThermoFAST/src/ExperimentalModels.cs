@@ -367,12 +367,12 @@ internal sealed class ExperimentalModelComparison
     }
 
     /// <summary>
-    /// Reads one molar-basis property of the given phase; a nonzero return code or a non-finite
-    /// value gives null.
+    /// Reads one molar-basis property of the given phase, density on the mass basis (kg/m³, as the
+    /// datasets give it); a nonzero return code or a non-finite value gives null.
     /// </summary>
     private static double? PhaseValue(int attribute, int phase = 1)
     {
-        int basis = UnitBasis.Molar.Id;
+        int basis = attribute == AttributeIds.Density ? UnitBasis.Mass.Id : UnitBasis.Molar.Id;
         int code = 0;
         double value = double.NaN;
         Subroutine.tf_get_phase_property_c(ref attribute, ref phase, ref basis, ref value, ref code);

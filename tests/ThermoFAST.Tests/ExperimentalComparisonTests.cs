@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Threading;
@@ -30,23 +31,32 @@ namespace ThermoFAST.Tests
                 Directory.Delete(directory, true);
         }
 
-        [Fact]
-        public void VapourPressureComparisonGivesModelValuesAndResiduals()
+        /// <summary>
+        /// Compares the rows of a catalogue type from one publication as the window's Add
+        /// Predicted Values does: one comparison object on the owner's calculator, one DLL scope,
+        /// then each row shown with the columns of every prediction.
+        /// </summary>
+        private static List<CatalogueTableRow> Compare(string typeTag, string referenceKey, out string[] modelNames)
         {
             var controller = new TFCalculator(TFCalculator.HostApplication.Desktop);
-            var type = (ExperimentalDatasetType)System.Enum.Parse(typeof(ExperimentalDatasetType), "VaporPressure");
-            var items = ExperimentalDataCatalogue.Default.Find(new DatasetQuery { Type = type, ReferenceKey = "IAPWS1997" })
+            var type = (ExperimentalDatasetType)System.Enum.Parse(typeof(ExperimentalDatasetType), typeTag);
+            var items = ExperimentalDataCatalogue.Default.Find(new DatasetQuery { Type = type, ReferenceKey = referenceKey })
                 .Select((summary, index) => new CatalogueDatasetItem(summary, index)).ToList();
             ExperimentalCatalogueView.BuildTable(items, out var rows);
-
-            // As the window's Add Predicted Values runs it: one comparison object, one DLL scope.
             var calculation = new ExperimentalModelComparison(controller);
             ModelComparison[] predictions;
             using (DllOperation.Enter(CancellationToken.None))
                 predictions = rows.Select(row => calculation.Catalogue(row.Item.Dataset, row.RawRow)).ToArray();
-            var modelNames = predictions.SelectMany(p => p.Cells.Keys).Distinct().ToArray();
+            modelNames = predictions.SelectMany(p => p.Cells.Keys).Distinct().ToArray();
             for (int i = 0; i < rows.Count; i++)
                 rows[i].Show(predictions[i], modelNames);
+            return rows;
+        }
+
+        [Fact]
+        public void VapourPressureComparisonGivesModelValuesAndResiduals()
+        {
+            var rows = Compare("VaporPressure", "IAPWS1997", out var modelNames);
 
             Assert.Equal(new[] { "pressure / MPa" }, modelNames);
             Assert.Equal(3, rows.Count);
@@ -60,6 +70,15 @@ namespace ThermoFAST.Tests
                 Assert.Equal(model - measured, row.ModelCells[0].Residual.Value, 12);
                 previous = model;
             }
+        }
+
+        [Fact]
+        public void DensityComparisonIsInTheDatasetsKilogramsPerCubicMetre()
+        {
+            var rows = Compare("Density", "Tanaka2001", out var modelNames);
+
+            Assert.Equal(new[] { "density / kg/m³" }, modelNames);
+            Assert.All(rows, row => Assert.InRange(row.ModelCells[0].Value.Value / row.RawRow["density"].Value, 0.8, 1.2));
         }
 
         [Fact]
@@ -80,6 +99,28 @@ namespace ThermoFAST.Tests
             Assert.Equal("Details", row.SourceLabel);
             Assert.Contains("Clathrate Hydrates of Natural Gases", HydrateDataCatalogue.DataSourceReference(row.DataSource));
             Assert.Null(HydrateDataCatalogue.DataSourceReference("unknown"));
+        }
+
+        [Fact]
+        public void HydrateComparisonGivesTheModelFormationTemperatureInTheDisplayUnit()
+        {
+            var controller = new TFCalculator(TFCalculator.HostApplication.Desktop);
+            var viewer = new TFCalculator(null, null);
+            viewer.UserUnits.TemperatureUnit = Unit.DegreesCelsius;
+            viewer.UserUnits.PressureUnit = Unit.Bars;
+            var row = new HydrateTableRow(HydrateDataCatalogue.GetSimple(BuiltinComponent.FromName("Methane"), viewer.UserUnits).Single());
+
+            // As the window does for a hydrate row: the pressure in MPa, water mole fraction 0.9.
+            var calculation = new ExperimentalModelComparison(controller);
+            ModelComparison prediction;
+            using (DllOperation.Enter(CancellationToken.None))
+                prediction = calculation.Hydrate(new[] { "Methane" }, row.Measurement.Composition1, row.Measurement.Composition2, 0.9,
+                    Unit.Convert(row.Pressure, viewer.UserUnits.PressureUnit, Unit.Megapascals), row.Temperature, viewer.UserUnits.TemperatureUnit);
+            row.Show(prediction, prediction.Cells.Keys.ToArray());
+
+            Assert.Equal("Hydrate formation at the measured pressure.", row.ModelNote);
+            Assert.InRange(row.ModelCells[0].Value.Value, -2.0, 2.0);
+            Assert.Equal(row.ModelCells[0].Value.Value - (272.9 - 273.15), row.ModelCells[0].Residual.Value, 9);
         }
     }
 }
