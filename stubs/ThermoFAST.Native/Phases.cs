@@ -1,6 +1,7 @@
 /*
  * Stand-in for the native calculation DLL: phase calculations on the current feed and their
- * results. The PT flash takes Wilson K-values, Kᵢ = (Pcᵢ/p) exp(5.373 (1 + ωᵢ)(1 − Tcᵢ/T)), and
+ * results. The PT flash takes Wilson K-values, Kᵢ = (Pcᵢ/p) exp(5.373 (1 + ωᵢ)(1 − Tcᵢ/T)), times
+ * γᵢ from the cubic kᵢⱼ (Tuning.cs), and
  * solves the Rachford–Rice equation for the vapour fraction. A single fluid phase or the pure
  * solids may also be set directly. Results: phase names ("Vapour", "Liquid", "Solid") and flags
  * (1 liquid, 2 vapour, 3 solid); vectors by attribute (1 composition, 3 fugacity in MPa) on a
@@ -167,8 +168,11 @@ namespace ThermoFAST.Dll
             return p > 0 && t > 0 && !double.IsInfinity(p) && !double.IsInfinity(t) ? 0 : InvalidArgument;
         }
 
-        private static double[] WilsonK(double p, double t) =>
-            State.Feed.Select(c => c.Pc / p * Math.Exp(5.373 * (1 + c.Acentric) * (1 - c.Tc / t))).ToArray();
+        private static double[] WilsonK(double p, double t)
+        {
+            var correction = CubicBipCorrection(t);
+            return State.Feed.Select((c, i) => c.Pc / p * Math.Exp(5.373 * (1 + c.Acentric) * (1 - c.Tc / t) + correction[i])).ToArray();
+        }
 
         /// <summary>
         /// Solves Rachford–Rice, Σ zᵢ(Kᵢ − 1)/(1 + β(Kᵢ − 1)) = 0, by bisection; 0 below the

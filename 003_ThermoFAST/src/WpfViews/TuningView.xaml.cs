@@ -837,14 +837,14 @@ namespace ThermoFAST.WpfViews
     }
 
     /// <summary>
-    /// Shared runner for all tuning calculations: the commit step prepares inputs, calculate does
-    /// the work, completed finalises and calls publish, and reportMessages moves queued messages
+    /// Shared runner for all tuning calculations: the prepare step commits inputs, calculate does
+    /// the work, the publish step finalises and calls publish, and reportMessages moves queued messages
     /// into the progress display.
     /// </summary>
     private void RunTuningCalculation(string title, System.ComponentModel.DoWorkEventHandler calculate, Action publish, bool gridSearch = false)
     {
       // Invoke the calculation method.
-      ModalCalculation.Run(Window.GetWindow(this), title, commit: () =>
+      ModalCalculation.Run(Window.GetWindow(this), title, prepare: () =>
       {
         // Commit any data-table cells or rows the user was still editing; otherwise
         // the calculation would run on stale data. Abort if the table has invalid
@@ -885,9 +885,9 @@ namespace ThermoFAST.WpfViews
         }
 
         // BeforeAsync is called only after every input has been committed; AfterAsync in the
-        // completed callback closes the pair before publish reads the results.
+        // publish callback closes the pair before publish reads the results.
         Calculator.TuningCalculator.BeforeAsync();
-      }, calculate, completed: () =>
+      }, calculate, publish: () =>
       {
         Calculator.TuningCalculator.AfterAsync();
         publish();
@@ -1122,26 +1122,13 @@ namespace ThermoFAST.WpfViews
       }
     }
 
+    /// <summary>
+    /// Fills each row's liquid and vapour fractions from a flash at its pressure, temperature and
+    /// overall composition; the grid shows the rows the run updated.
+    /// </summary>
     private void ButtonTuningVleCalculateComposition_Click(object sender, RoutedEventArgs e)
     {
-      var dataset = comboBoxTuningVleDataset.SelectedItem as string;
-      if (dataset.Equals(unsavedTuningDataset))
-      {
-        if (tuningVleDataset.Equals(dataset))
-        {
-          // Nothing to update
-          return;
-        }
-
-        Calculator.TuningCalculator.VleDataTable.Clear();
-      }
-      else
-      {
-        string path = Path.Combine(Calculator.TuningVleDatasetSubdirectory, dataset + ".txt");
-        Calculator.TuningCalculator.VleDataTable.Load(path);
-        Misc.ProcessMessages(Calculator.Messages);
-      }
-      RefreshTuningVleDatasets();
+      RunTuningCalculation("Tuning Phase Compositions", Calculator.TuningCalculator.VleDataTable.CalculateCompositions, () => { });
     }
 
     /// <summary>

@@ -1,0 +1,36 @@
+/*
+ * Stand-in for the native calculation DLL: what the cubic binary interaction parameters do to the
+ * phase calculations. The stand-in has no equation of state, so kᵢⱼ enters the K-values through a
+ * regular-solution correction drawn from the van der Waals cross term aᵢⱼ = √(aᵢaⱼ)(1 − kᵢⱼ):
+ * ln γᵢ = Σⱼ Aᵢⱼ zⱼ², Aᵢⱼ = 6.75 kᵢⱼ √(Tcᵢ Tcⱼ)/T, with kᵢⱼ = C0 + C1 T from the cubic vector the
+ * cubic BIP type model selects (2, the SFE vector; otherwise 1, the VLE vector).
+ */
+using System;
+
+namespace ThermoFAST.Dll
+{
+    public static partial class Subroutine
+    {
+        /// <summary>
+        /// ln γᵢ of each feed component at t (K) over the feed composition, from the cubic kᵢⱼ set
+        /// for the feed; zero where no vector is set.
+        /// </summary>
+        private static double[] CubicBipCorrection(double t)
+        {
+            int n = State.Feed.Count;
+            var correction = new double[n];
+            if (State.Weights == null || !State.BinaryVectors.TryGetValue(Models[6] == 2 ? 2 : 1, out var vector)) return correction;
+            for (int i = 0; i < n; i++)
+                for (int j = i + 1; j < n; j++)
+                {
+                    int pair = i * n - i * (i + 1) / 2 + j - i - 1;
+                    if (4 * pair + 1 >= vector.Length) continue;
+                    double kij = vector[4 * pair] + vector[4 * pair + 1] * t;
+                    double a = 6.75 * kij * Math.Sqrt(State.Feed[i].Tc * State.Feed[j].Tc) / t;
+                    correction[i] += a * State.Weights[j] * State.Weights[j];
+                    correction[j] += a * State.Weights[i] * State.Weights[i];
+                }
+            return correction;
+        }
+    }
+}
