@@ -3,7 +3,8 @@
  * phase calculations. The stand-in has no equation of state, so kᵢⱼ enters the K-values through a
  * regular-solution correction drawn from the van der Waals cross term aᵢⱼ = √(aᵢaⱼ)(1 − kᵢⱼ):
  * ln γᵢ = Σⱼ Aᵢⱼ zⱼ², Aᵢⱼ = 6.75 kᵢⱼ √(Tcᵢ Tcⱼ)/T, with kᵢⱼ = C0 + C1 T from the cubic vector the
- * cubic BIP type model selects (2, the SFE vector; otherwise 1, the VLE vector).
+ * cubic BIP type model selects: 1 the VLE vector, 2 the SFE vector, automatic the SFE vector when
+ * the feed allows solids and the VLE vector otherwise.
  */
 using System;
 
@@ -19,7 +20,8 @@ namespace ThermoFAST.Dll
         {
             int n = State.Feed.Count;
             var correction = new double[n];
-            if (State.Weights == null || !State.BinaryVectors.TryGetValue(Models[6] == 2 ? 2 : 1, out var vector)) return correction;
+            bool sfe = Models[6] == 2 || (Models[6] == 0 && State.Feed.Exists(c => c.SolidsAllowed));
+            if (State.Weights == null || !State.BinaryVectors.TryGetValue(sfe ? 2 : 1, out var vector)) return correction;
             for (int i = 0; i < n; i++)
                 for (int j = i + 1; j < n; j++)
                 {
