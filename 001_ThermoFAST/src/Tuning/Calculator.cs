@@ -20,12 +20,10 @@ using ThermoFAST.Enum;
 using ThermoFAST.ExperimentalData;
 using ThermoFAST.Message;
 using ThermoFAST.Mixture;
-using ThermoFAST.Model;
 using ThermoFAST.ModelSources;
 using ThermoFAST.Physical;
 using ThermoFAST.PureFluid;
-using ThermoFAST.SolubilityParameter;
-using ThermoFAST.Units;
+using Component = ThermoFAST.PureFluid.Component;
 
 namespace ThermoFAST.Tuning
 {
@@ -778,8 +776,8 @@ namespace ThermoFAST.Tuning
                     solidFormationNames[position] = pseudocomponent2.SolidFormationName;
                 }
 
-                var accountCharacters = Utility.AsciiStringArrayTo2DByteArray(names, 64, pseudocomponentCount);
-                var solidCharacters = Utility.AsciiStringArrayTo2DByteArray(solidFormationNames, 64, pseudocomponentCount);
+                var accountCharacters = ThermoFAST.Dll.Utility.AsciiStringArrayTo2DByteArray(names, 64, pseudocomponentCount);
+                var solidCharacters = ThermoFAST.Dll.Utility.AsciiStringArrayTo2DByteArray(solidFormationNames, 64, pseudocomponentCount);
                 Subroutine.tf_set_feed_pseudo_comps_c(
                     ref pseudocomponentCount,
                     propertyArray,
@@ -964,8 +962,10 @@ namespace ThermoFAST.Tuning
                     ref transitionIndex, ref tTransition, x, y, labelCharacters, referencesCharacters, ref error);
                 if (error != 0) return double.NaN;
                 // The label is read as "<old> to <new>", and only the first word of each side is
-                // compared. Transitions whose first words match are skipped.
+                // compared. Transitions whose first words match, or whose label has no " to ", are
+                // skipped.
                 var phases = ThermoFAST.Dll.Utility.AsciiByteArrayToString(labelCharacters).Split(new[] { " to " }, StringSplitOptions.None);
+                if (phases.Length != 2) continue;
                 string oldPhase = phases[0].Split()[0], newPhase = phases[1].Split()[0];
                 if (oldPhase == newPhase) continue;
                 double transitionTemperature = Unit.Convert(tTransition, Unit.Kelvin, calculator.UserUnits.TemperatureUnit);
@@ -1034,7 +1034,10 @@ namespace ThermoFAST.Tuning
             if (!TrySetDllUserFeed(kij, z1, z2, false))
                 return (double.NaN, double.NaN, double.NaN, double.NaN);
             
-            if (!ThermoFAST.Dll.Wrapper.Flash(1, p, T, out int numberOfRootsFound, calculator.Messages))
+            // The library takes MPa and kelvin, as on the SFE paths.
+            double pressure = Unit.Convert(p, calculator.UserUnits.PressureUnit, Unit.Megapascals);
+            double temperature = Unit.Convert(T, calculator.UserUnits.TemperatureUnit, Unit.Kelvin);
+            if (!ThermoFAST.Dll.Wrapper.Flash(1, pressure, temperature, out int numberOfRootsFound, calculator.Messages))
                 return (double.NaN, double.NaN, double.NaN, double.NaN);
 
             double x1 = double.NaN;
@@ -1087,7 +1090,7 @@ namespace ThermoFAST.Tuning
             // Each row's error is weighted. Rows lacking prediction inputs, or with a non-positive
             // weight, enter neither weight total.
             double sum = 0, weightsUsed = 0, weightsTotal = 0;
-            var items = async ? SfeDataTable.ItemsAsync : SfeDataTable.Items;
+            IList<TuningData> items = async ? SfeDataTable.ItemsAsync : SfeDataTable.Items;
             foreach (var row in items)
             {
                 CheckGridCancellation();
@@ -1158,7 +1161,7 @@ namespace ThermoFAST.Tuning
             double sum = 0, weightsUsed = 0, weightsTotal = 0;
             // Filtering and weighting match the SFE version, except that rows flagged IsEmpty are
             // skipped.
-            var items = async ? VleDataTable.ItemsAsync : VleDataTable.Items;
+            IList<TuningData> items = async ? VleDataTable.ItemsAsync : VleDataTable.Items;
             foreach (var row in items)
             {
                 CheckGridCancellation();

@@ -85,3 +85,64 @@ namespace ThermoFAST.Tuning
         };
     }
 }
+
+namespace ThermoFAST.Tuning
+{
+    /// <summary>
+    /// Closed set of the kinds of measurement data a parameter is tuned to, with the same
+    /// private-constructor pattern; the acronym names the equation images.
+    /// </summary>
+    public class DataType
+    {
+        public string Name { get; }
+        public string Acronym { get; }
+        public string Description { get; }
+
+        private DataType(string name, string acronym, string description) { Name = name; Acronym = acronym; Description = description; }
+
+        public override string ToString() => Name;
+
+        public static readonly DataType SolidFluidEquilibrium = new DataType("Solid-Fluid Equilibrium", "SFE",
+            "Measurements of solid formation: the temperature at which component 2 starts to freeze out of a fluid of given pressure and composition, or the solubility of solid component 2 in component 1 at given pressure and temperature. Tunes the cubic BIP used for solid-fluid equilibrium.");
+        public static readonly DataType VapourLiquidEquilibrium = new DataType("Vapour-Liquid Equilibrium", "VLE",
+            "Measurements of coexisting vapour and liquid: the phase compositions at given pressure, temperature and overall composition. Tunes the cubic BIP used for vapour-liquid equilibrium.");
+
+        public static System.Collections.Generic.List<DataType> Items { get; } = new System.Collections.Generic.List<DataType>()
+        {
+            SolidFluidEquilibrium,
+            VapourLiquidEquilibrium
+        };
+    }
+
+    /// <summary>
+    /// Closed set of objective functions the grid search minimises, with the same
+    /// private-constructor pattern; the acronym labels results and names the equation images.
+    /// </summary>
+    public class ObjectiveFunctionType
+    {
+        public string Name { get; }
+        public string Acronym { get; }
+        public string Description { get; }
+
+        private ObjectiveFunctionType(string name, string acronym, string description) { Name = name; Acronym = acronym; Description = description; }
+
+        public override string ToString() => Name;
+
+        public static readonly ObjectiveFunctionType SumOfSquaredDeviations = new ObjectiveFunctionType("Sum of Squared Deviations", "SSD",
+            "Weighted sum of the squared differences between calculated and measured values.");
+        public static readonly ObjectiveFunctionType SumOfFractionalSquaredDeviations = new ObjectiveFunctionType("Sum of Fractional Squared Deviations", "SFSD",
+            "Weighted sum of the squared differences between calculated and measured values, relative to the measured values.");
+        public static readonly ObjectiveFunctionType SumOfAbsoluteDeviations = new ObjectiveFunctionType("Sum of Absolute Deviations", "SAD",
+            "Weighted sum of the absolute differences between calculated and measured values.");
+        public static readonly ObjectiveFunctionType SumOfFractionalAbsoluteDeviations = new ObjectiveFunctionType("Sum of Fractional Absolute Deviations", "SFAD",
+            "Weighted sum of the absolute differences between calculated and measured values, relative to the measured values.");
+
+        public static System.Collections.Generic.List<ObjectiveFunctionType> Items { get; } = new System.Collections.Generic.List<ObjectiveFunctionType>()
+        {
+            SumOfSquaredDeviations,
+            SumOfFractionalSquaredDeviations,
+            SumOfAbsoluteDeviations,
+            SumOfFractionalAbsoluteDeviations
+        };
+    }
+}

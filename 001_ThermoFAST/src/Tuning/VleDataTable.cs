@@ -3,8 +3,11 @@
  * temperature, pressure and liquid, vapour and overall fraction pairs. PopulateFromString reads
  * free-form tab-separated text and, for six-column rows, derives the other component from the
  * tuning variable. ToString, Save, Load and ImportTsv use the base table's nine-column layout.
+ * CalculateCompositions fills the liquid and vapour fractions from a flash of each row.
  */
 using System;
+using System.Collections.Generic;
+using System.ComponentModel;
 using System.Linq;
 using ThermoFAST.Physical;
 
@@ -112,6 +115,38 @@ namespace ThermoFAST.Tuning
             // Writes the header row and nine columns per non-empty row through
             // Validation.FormatDouble.
             return FormatDataset(true, value => Validation.FormatDouble(value, string.Empty));
+        }
+
+        /// <summary>
+        /// Calculates the liquid and vapour compositions of each row by a flash at its pressure,
+        /// temperature and overall composition with the current VLE BIP; a phase the flash does not
+        /// find gets NaN, and rows lacking an input are left as they are. Called from a worker
+        /// (sender) it works on ItemsAsync, reporting progress and stopping when cancelled.
+        /// </summary>
+        /// <param name="sender">The worker requesting the calculation, or null if direct</param>
+        /// <param name="e">Event args from the worker, or null if direct</param>
+        public void CalculateCompositions(object sender = null, DoWorkEventArgs e = null)
+        {
+            IList<TuningData> items = sender != null ? ItemsAsync : Items;
+            double calculatedBip = calculator.TuningCalculator.CurrentVleBip;
+            var worker = sender as BackgroundWorker;
+
+            for (int i = 0; i < items.Count; i++)
+            {
+                worker?.ReportProgress(100 * i / items.Count, new CalculationProgress($"Phase compositions: calculating point {i + 1} of {items.Count}", i, items.Count));
+                if (Calculator.CheckCancellation(worker, e)) return;
+                TuningData row = items[i];
+                if (new[] { row.Temperature, row.Pressure, row.OverallComposition1, row.OverallComposition2 }.Any(double.IsNaN))
+                    continue;
+                var (x1, x2, y1, y2) = calculator.TuningCalculator.VleCalculatedCompositions(calculatedBip, row.Pressure, row.Temperature, row.OverallComposition1, row.OverallComposition2);
+                // Each pair comes from the flash whole, so neither fraction is completed from the other.
+                TuningData.UnitsUpdating = true;
+                row.LiquidComposition1 = x1;
+                row.LiquidComposition2 = x2;
+                row.VapourComposition1 = y1;
+                row.VapourComposition2 = y2;
+                TuningData.UnitsUpdating = false;
+            }
         }
 
         /// <summary>
