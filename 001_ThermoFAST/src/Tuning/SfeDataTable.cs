@@ -29,8 +29,9 @@ namespace ThermoFAST.Tuning
         /// <summary>
         /// Populates the data set from a string supplied from either the terminal or the graphical
         /// user interface. The string should contain 5 values in tab-separated format, with each row
-        /// on a new line: (0) weight, (1) temperature, (2) pressure, (3) solute mole/mass fraction,
-        /// (4) unused, (5) calculated temperature, (6) calculated solubility. All values must be
+        /// on a new line: (0) weight, (1) temperature, (2) pressure, (3) component 1 mole/mass
+        /// fraction, (4) component 2 (solute) mole/mass fraction, (5) calculated temperature, (6)
+        /// calculated solubility. All values must be
         /// numbers in dot decimal format, with no thousands delimiters.
         /// </summary>
         /// <param name="data">The data to populate the internal dataset from</param>
