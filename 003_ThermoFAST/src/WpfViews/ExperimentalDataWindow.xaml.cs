@@ -328,7 +328,7 @@ namespace ThermoFAST.WpfViews
         {
             var tag = item?.Tag as string;
             return tag == null ? (ExperimentalDatasetType?)null
-                : (ExperimentalDatasetType)Enum.Parse(typeof(ExperimentalDatasetType), tag);
+                : (ExperimentalDatasetType)System.Enum.Parse(typeof(ExperimentalDatasetType), tag);
         }
 
         /// <summary>
