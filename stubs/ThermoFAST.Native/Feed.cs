@@ -67,10 +67,14 @@ namespace ThermoFAST.Dll
 
     public static partial class Subroutine
     {
-        /// <summary>Empties the user feed and every result that depends on it.</summary>
+        /// <summary>
+        /// Empties the user feed and every result that depends on it; the water activity of hydrate
+        /// calculations returns to that of pure water.
+        /// </summary>
         public static void tf_reset_user_feed_c(ref int error)
         {
             State.Reset();
+            hydrateWaterActivity = 1;
             error = 0;
         }
 
