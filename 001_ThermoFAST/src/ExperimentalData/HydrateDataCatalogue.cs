@@ -18,13 +18,16 @@ namespace ThermoFAST.ExperimentalData
     {
         /// <summary>Key of the source, whose reference text DataSourceReference gives.</summary>
         public string DataSource { get; }
+        /// <summary>Equilibrium temperature, in the unit set's temperature unit.</summary>
         public double Temperature { get; }
+        /// <summary>Equilibrium pressure, in the unit set's pressure unit.</summary>
         public double Pressure { get; }
         /// <summary>Fraction of the first guest in the guests (NaN for a simple hydrate).</summary>
         public double Composition1 { get; }
         /// <summary>Fraction of the second guest in the guests (NaN for a simple hydrate).</summary>
         public double Composition2 { get; }
 
+        /// <summary>A measurement from a source, already in the units it is shown in.</summary>
         public HydrateData(string dataSource, double temperature, double pressure, double composition1, double composition2)
         {
             DataSource = dataSource;
