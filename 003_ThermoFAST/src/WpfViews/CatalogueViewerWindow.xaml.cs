@@ -4,7 +4,6 @@
  */
 using OxyPlot;
 using System.Windows;
-using ThermoFAST.Catalogues;
 using ThermoFAST.Message;
 using ThermoFAST.PureFluid;
 using ThermoFAST.WpfControls;

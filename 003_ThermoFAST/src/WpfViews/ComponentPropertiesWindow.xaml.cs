@@ -8,7 +8,6 @@
  * changes and term resizes, decides on close whether calculator outputs are invalidated, and the
  * window refuses to close while pending grid edits or ideal-gas overrides fail to commit.
  */
-using ThermoFAST.Calculator;
 using ThermoFAST.ComponentAttributes;
 using ThermoFAST.Converters;
 using ThermoFAST.Mixture;
@@ -29,7 +28,7 @@ namespace ThermoFAST.WpfViews
     // Within this file, we configure how the DataGrids are displayed in ComponentPropertiesWindow
     public partial class ComponentPropertiesWindow : Window, INotifyPropertyChanged
     {
-        private readonly Calculator.TFCalculator calculator;
+        private readonly TFCalculator calculator;
         /// <summary>
         /// Set by any cell edit, paste, model change or term resize; Window_Closed reads it to
         /// decide whether calculator outputs must be invalidated, and clearing overrides resets it

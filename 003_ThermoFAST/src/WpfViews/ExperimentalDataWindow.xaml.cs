@@ -31,7 +31,6 @@ using ThermoFAST.PureFluid;
 using ThermoFAST.Message;
 using ThermoFAST.Converters;
 using ThermoFAST.Tuning;
-using ThermoFAST.DevelopmentInterface;
 using ThermoFAST.ModelSources;
 using ThermoFAST.ExperimentalData;
 using ThermoFAST.Bip;

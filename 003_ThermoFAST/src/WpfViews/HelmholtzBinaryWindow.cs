@@ -12,11 +12,9 @@ using System;
 using System.ComponentModel;
 using System.Windows;
 using System.Windows.Controls;
-using ThermoFAST.Helmholtz;
 using ThermoFAST.Message;
 using ThermoFAST.Utility;
 using ThermoFAST.WpfControls;
-using ThermoFAST.WpfViews.ViewModel;
 
 namespace ThermoFAST.WpfViews {
     /// <summary>

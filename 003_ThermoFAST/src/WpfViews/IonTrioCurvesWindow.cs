@@ -24,7 +24,6 @@ using ThermoFAST.Message;
 using ThermoFAST.Physical;
 using ThermoFAST.Utility;
 using ThermoFAST.WpfControls;
-using ThermoFAST.WpfViews.ViewModel;
 using Axis = OxyPlot.Axes.Axis;
 using LinearAxis = OxyPlot.Axes.LinearAxis;
 using LineSeries = OxyPlot.Series.LineSeries;
