@@ -78,14 +78,17 @@ namespace ThermoFAST.WpfViews
                                               2000);
 
             // Set the default units to those been selected
-            calculator.MinPressure = Quantity.AtmosphericPressure.ConvertTo(controller.UserUnits.PressureUnit);
+            if (double.IsNaN(calculator.MinPressure))
+                calculator.MinPressure = Quantity.AtmosphericPressure.ConvertTo(controller.UserUnits.PressureUnit);
             // The default range runs from atmospheric pressure to 20 MPa, both converted to the
-            // user's pressure unit; with bar selected, the maximum becomes 200. These defaults
-            // overwrite any earlier inputs each time the window opens.
-            calculator.MaxPressure = Unit.Convert(20,
-                                                  Unit.Megapascals,
-                                                  controller.UserUnits.PressureUnit);
-            calculator.MinPoints = 40;
+            // user's pressure unit; with bar selected, the maximum becomes 200. The defaults fill
+            // only inputs still unset, so earlier inputs are kept when the window reopens.
+            if (double.IsNaN(calculator.MaxPressure))
+                calculator.MaxPressure = Unit.Convert(20,
+                                                      Unit.Megapascals,
+                                                      controller.UserUnits.PressureUnit);
+            if (calculator.MinPoints == 0)
+                calculator.MinPoints = 40;
 
             // The anonymous object exposes the calculator to the text box bindings, so edits write
             // straight into `MinPressure`, `MaxPressure` and `MinPoints`.
