@@ -10,10 +10,5 @@ namespace ThermoFAST
 
         /// <summary>The calculator of the FLASH tab.</summary>
         public Flash.Calculator FlashCalculator => flashCalculator ??= new Flash.Calculator(this);
-
-        partial void InvalidateOutputs()
-        {
-            flashCalculator?.Invalidate();
-        }
     }
 }
