@@ -11,6 +11,8 @@ namespace ThermoFAST
             flashCalculator?.Invalidate();
             if (solidCalculator != null) solidCalculator.OutputValid = false;
             if (hydrateCalculator != null) hydrateCalculator.OutputValid = false;
+            phaseEnvelopeCalculator?.Invalidate();
+            if (hydrateEquilibriumCurveCalculator != null) hydrateEquilibriumCurveCalculator.OutputValid = false;
         }
     }
 }
