@@ -23,6 +23,7 @@ using ThermoFAST.Message;
 using ThermoFAST.Physical;
 using ThermoFAST.Utility;
 using ThermoFAST.WpfControls;
+using UIElement = System.Windows.UIElement;
 
 namespace ThermoFAST.WpfViews
 {

@@ -21,7 +21,8 @@ using System.Windows.Controls;
 using System.Windows.Data;
 using System.Windows.Input;
 using System.Windows.Media;
-using ThermoFAST.Enum;
+using FluidModelType = ThermoFAST.Enum.FluidModelType;
+using PhaseType = ThermoFAST.Enum.PhaseType;
 using ThermoFAST.Flash;
 using ThermoFAST.Hydrate;
 using ThermoFAST.Message;
@@ -3565,17 +3566,17 @@ namespace ThermoFAST.WpfViews
                 var dialog = new CubicBipWindow(Calculator);
                 dialog.ShowDialog();
             }
-            else if (modelType == FluidModelType.CPA)
+            else if (modelType == FluidModelType.Cpa)
             {
                 var dialog = new CpaBipWindow(Calculator);
                 dialog.ShowDialog();
             }
-            else if (modelType == FluidModelType.SimpleQuantumCorrection)
+            else if (modelType == FluidModelType.Qcc)
             {
                 var dialog = new QccBipWindow(Calculator);
                 dialog.ShowDialog();
             }
-            else if (modelType == FluidModelType.Helmholtz)
+            else if (modelType == FluidModelType.Hlm)
             {
                 var dialog = new HelmholtzBinaryWindow(Calculator);
                 dialog.ShowDialog();

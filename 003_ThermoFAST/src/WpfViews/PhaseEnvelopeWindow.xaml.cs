@@ -26,6 +26,8 @@ using ThermoFAST.Message;
 using ThermoFAST.PhaseEnvelope;
 using ThermoFAST.Utility;
 using ThermoFAST.WpfControls;
+using FontWeights = System.Windows.FontWeights;
+using VerticalAlignment = System.Windows.VerticalAlignment;
 
 namespace ThermoFAST.WpfViews
 {

@@ -29,6 +29,7 @@ using ThermoFAST.Mixture;
 using OxyPlot;
 using OxyPlot.Axes;
 using OxyPlot.Series;
+using UIElement = System.Windows.UIElement;
 
 namespace ThermoFAST.WpfViews
 {
