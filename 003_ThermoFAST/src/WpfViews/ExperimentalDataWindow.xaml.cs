@@ -324,7 +324,7 @@ namespace ThermoFAST.WpfViews
         {
             var tag = item?.Tag as string;
             return tag == null ? (ExperimentalDatasetType?)null
-                : (ExperimentalDatasetType)Enum.Parse(typeof(ExperimentalDatasetType), tag);
+                : (ExperimentalDatasetType)System.Enum.Parse(typeof(ExperimentalDatasetType), tag);
         }
 
         /// <summary>
@@ -1374,7 +1374,7 @@ namespace ThermoFAST.WpfViews
         private void AddColumn(string header, string property, bool prediction = false)
         {
             var column = new DataGridTextColumn { Header = header };
-            column.Binding = new Binding(property) { Mode = BindingMode.OneWay, Converter = IsSfe ? new DoubleDisplayConverter() : (IValueConverter)new DoubleConverter() };
+            column.Binding = new Binding(property) { Mode = BindingMode.OneWay, Converter = IsSfe ? new DoubleDisplayConverter() : (IValueConverter)new Converters.DoubleConverter() };
             column.Visibility = prediction ? Visibility.Collapsed : Visibility.Visible;
             dataGridExperimentalData.Columns.Add(column);
             if (prediction) { predictionColumns.Add(column); }

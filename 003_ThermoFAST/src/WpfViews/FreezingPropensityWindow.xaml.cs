@@ -26,6 +26,7 @@ using ThermoFAST.Physical;
 using ThermoFAST.Solid;
 using ThermoFAST.WpfControls;
 using ThermoFAST.Utility;
+using UIElement = System.Windows.UIElement;
 
 namespace ThermoFAST.WpfViews
 {
@@ -92,7 +93,7 @@ namespace ThermoFAST.WpfViews
                 units = controller.UserUnits,
                 pressureUnits = Unit.CustomPressureUnits,
                 temperatureUnits = Unit.CustomTemperatureUnits,
-                solidFormationPlotVariables = Enum.GetValues(typeof(SolidFormationPlotVariableType)),
+                solidFormationPlotVariables = System.Enum.GetValues(typeof(SolidFormationPlotVariableType)),
                 solidCalculator = controller.SolidCalculator
             };
             // Must follow InitializeComponent because it uses named elements; HideOutputs keeps

@@ -29,6 +29,7 @@ using ThermoFAST.Utility;
 using ThermoFAST.WpfControls;
 using Misc = ThermoFAST.Utility.Misc;
 using Calculator = ThermoFAST.PhaseProperties.Calculator;
+using UIElement = System.Windows.UIElement;
 
 namespace ThermoFAST.WpfViews
 {
@@ -79,7 +80,7 @@ namespace ThermoFAST.WpfViews
                 units = controller.UserUnits,
                 pressureUnits = Unit.CustomPressureUnits,
                 temperatureUnits = Unit.CustomTemperatureUnits,
-                solidFormationPlotVariables = Enum.GetValues(typeof(SolidFormationPlotVariableType)),
+                solidFormationPlotVariables = System.Enum.GetValues(typeof(SolidFormationPlotVariableType)),
                 solidCalculator = controller.SolidCalculator
             };
             InitializeControls();

@@ -24,6 +24,7 @@ using ThermoFAST.Message;
 using ThermoFAST.Utility;
 using ThermoFAST.WpfControls;
 using ThermoFAST.Solid;
+using UIElement = System.Windows.UIElement;
 
 namespace ThermoFAST.WpfViews
 {
@@ -77,7 +78,7 @@ namespace ThermoFAST.WpfViews
                 pressureUnits = Unit.CustomPressureUnits,
                 temperatureUnits = Unit.CustomTemperatureUnits,
                 percentCompositionUnits = Unit.CustomPercentCompositionUnits,
-                solidFormationPlotVariables = Enum.GetValues(typeof(SolidFormationPlotVariableType)),
+                solidFormationPlotVariables = System.Enum.GetValues(typeof(SolidFormationPlotVariableType)),
                 solidCalculator = controller.SolidCalculator
             };
             // Runs after DataContext is set, so a redraw from earlier output already has bound

@@ -21,6 +21,7 @@ using ThermoFAST.Physical;
 using ThermoFAST.Solid;
 using ThermoFAST.Utility;
 using ThermoFAST.WpfControls;
+using UIElement = System.Windows.UIElement;
 
 namespace ThermoFAST.WpfViews
 {
@@ -79,7 +80,7 @@ namespace ThermoFAST.WpfViews
                 pressureUnits = Unit.CustomPressureUnits,
                 temperatureUnits = Unit.CustomTemperatureUnits,
                 compositionUnits = Unit.CustomCompositionUnits,
-                solidFormationPlotVariables = Enum.GetValues(typeof(SolidFormationPlotVariableType)),
+                solidFormationPlotVariables = System.Enum.GetValues(typeof(SolidFormationPlotVariableType)),
                 solidCalculator = controller.SolidCalculator
             };
 
