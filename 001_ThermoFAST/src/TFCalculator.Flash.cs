@@ -1,6 +1,6 @@
 /*
  * The controller's flash side: the FLASH tab's calculator, made on first use, whose output
- * stops being valid when the mixture changes.
+ * stops being valid when the mixture changes, as does that of every other calculator already made.
  */
 namespace ThermoFAST
 {
@@ -14,6 +14,8 @@ namespace ThermoFAST
         partial void InvalidateOutputs()
         {
             flashCalculator?.Invalidate();
+            if (solidCalculator != null) solidCalculator.OutputValid = false;
+            if (hydrateCalculator != null) hydrateCalculator.OutputValid = false;
         }
     }
 }
