@@ -16,6 +16,10 @@ namespace ThermoFAST
             flashCalculator?.Invalidate();
             if (solidCalculator != null) solidCalculator.OutputValid = false;
             if (hydrateCalculator != null) hydrateCalculator.OutputValid = false;
+            precipitationCurveCalculator?.ClearOutputs();
+            solubilityCurveCalculator?.ClearOutputs();
+            freezingPropensityCalculator?.ClearOutputs();
+            phasePropertiesCalculator?.ClearOutputs();
         }
     }
 }

@@ -10,7 +10,7 @@
  * sᵢ = ∫cpᵢ/T dT − R ln(yᵢ p/p₀); the liquid is an ideal solution below it by the vaporisation
  * enthalpy ΔHᵢ = 5.373 (1 + ωᵢ) R Tcᵢ that the Wilson vapour pressure implies, with
  * sᵢ = ∫cpᵢ/T dT − R ln(xᵢ psatᵢ/p₀) − ΔHᵢ/T, so that the two agree at equilibrium. The internal
- * energy is h − pv.
+ * energy is h − pv. A pure solid lies below its liquid by ΔHfus in enthalpy and ΔHfus/Tm in entropy.
  */
 using System;
 using System.Linq;
@@ -130,22 +130,24 @@ namespace ThermoFAST.Dll
 
         /// <summary>
         /// Enthalpy, entropy or internal energy (by attribute) of a phase of the last calculation,
-        /// per mole; NaN for a solid.
+        /// per mole; a pure solid lies below its liquid by the enthalpy of fusion (and its entropy
+        /// by ΔHfus/Tm).
         /// </summary>
         internal static double ThermalProperty(int attribute, Phase phase)
         {
             double p = State.Pressure, t = State.Temperature, gas = R * 1000;
             double[] x = phase.Composition, k = WilsonK(p, t);
-            bool vapour = phase.Name == "Vapour";
-            if (!vapour && phase.Name != "Liquid") return double.NaN;
+            bool vapour = phase.Name == "Vapour", solid = phase.Name == "Solid";
+            if (!vapour && !solid && phase.Name != "Liquid") return double.NaN;
             double h = 0, s = 0;
             for (int i = 0; i < x.Length; i++)
             {
                 if (x[i] <= 0) continue;
                 var c = State.Feed[i];
-                double vaporisation = vapour ? 0 : 5.373 * (1 + c.Acentric) * gas * c.Tc;
-                h += x[i] * (IdealIntegral(c, t, false) - vaporisation);
-                s += x[i] * (IdealIntegral(c, t, true) - gas * Math.Log(x[i] * p * (vapour ? 1 : k[i]) / ReferenceP) - vaporisation / t);
+                double vaporisation = vapour ? 0 : 5.373 * (1 + c.Acentric) * gas * c.Tc, fusion = solid ? c.Properties[12] : 0;
+                h += x[i] * (IdealIntegral(c, t, false) - vaporisation - fusion);
+                s += x[i] * (IdealIntegral(c, t, true) - gas * Math.Log(x[i] * p * (vapour ? 1 : k[i]) / ReferenceP) - vaporisation / t
+                    - (solid ? fusion / c.Properties[10] : 0));
             }
             double pv = vapour ? gas * t : 1000 * p * x.Select((xi, i) => xi * RackettVolume(State.Feed[i], t)).Sum();
             return attribute == EnthalpyAttribute ? h : attribute == EntropyAttribute ? s : h - pv;

@@ -5,8 +5,8 @@
  * solids may also be set directly. Results: phase names ("Vapour", "Liquid", "Solid") and flags
  * (1 liquid, 2 vapour, 3 solid); vectors by attribute (1 composition, 3 fugacity in MPa) on a
  * molar (1) or mass (2) basis; scalars by attribute (5 density: mol/dm³ molar, kg/m³ mass; vapour
- * from the ideal gas, liquid from the Rackett equation with Yamada–Gunn compressibility; the
- * thermal properties 9-11 and the amount 12 are those of Flash.cs).
+ * from the ideal gas, liquid (and a pure solid, as its liquid) from the Rackett equation with
+ * Yamada–Gunn compressibility; the thermal properties 9-11 and the amount 12 are those of Flash.cs).
  */
 using System;
 using System.Linq;
@@ -159,7 +159,7 @@ namespace ThermoFAST.Dll
             }
             if (selected.Name == "Vapour")
                 density = State.Pressure / (R * t);
-            else if (selected.Name == "Liquid")
+            else if (selected.Name == "Liquid" || selected.Name == "Solid")
                 density = 1 / x.Select((xi, i) => xi * RackettVolume(State.Feed[i], t)).Sum();
             else { code = UnknownAttribute; return; }
             double molarMass = x.Select((xi, i) => xi * State.Feed[i].MolarMass).Sum();

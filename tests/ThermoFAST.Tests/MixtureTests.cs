@@ -49,7 +49,6 @@ namespace ThermoFAST.Tests
 
             target.UserMixture.PopulateFromString(source.UserMixture.ToString() + "\nHelium\tHelium\t0.5\tAll Pure Components\tFalse");
             Assert.Equal(source.UserMixture.ToString(), target.UserMixture.ToString());
-            Assert.Equal("Water", target.UserMixture.Solute);
             Assert.IsType<Message.ComponentSetDoesNotContainComponent>(Assert.Single(target.Messages));
         }
 

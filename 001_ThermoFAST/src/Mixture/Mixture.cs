@@ -234,8 +234,8 @@ namespace ThermoFAST.Mixture
             foreach (var component in Items) component.CanFormSolid = canFormSolid;
         }
 
-        /// <summary>The aliases of the components that may form a solid.</summary>
-        public string Solute => string.Join(", ", Items.Where(c => c.CanFormSolid).Select(c => c.Alias));
+        /// <summary>The component whose solubility the solubility curve gives.</summary>
+        public MixtureComponent Solute { get; set; }
 
         /// <summary>
         /// The composition as tab-separated text: a header, then alias, component, amount,
