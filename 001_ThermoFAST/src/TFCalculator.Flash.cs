@@ -1,6 +1,6 @@
 /*
  * The controller's flash side: the FLASH tab's calculator, made on first use, whose output
- * stops being valid when the mixture changes, as does that of every other calculator already made.
+ * stops being valid when the mixture changes.
  */
 namespace ThermoFAST
 {
@@ -10,16 +10,5 @@ namespace ThermoFAST
 
         /// <summary>The calculator of the FLASH tab.</summary>
         public Flash.Calculator FlashCalculator => flashCalculator ??= new Flash.Calculator(this);
-
-        partial void InvalidateOutputs()
-        {
-            flashCalculator?.Invalidate();
-            if (solidCalculator != null) solidCalculator.OutputValid = false;
-            if (hydrateCalculator != null) hydrateCalculator.OutputValid = false;
-            precipitationCurveCalculator?.ClearOutputs();
-            solubilityCurveCalculator?.ClearOutputs();
-            freezingPropensityCalculator?.ClearOutputs();
-            phasePropertiesCalculator?.ClearOutputs();
-        }
     }
 }
