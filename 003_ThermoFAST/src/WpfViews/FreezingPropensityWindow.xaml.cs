@@ -92,7 +92,7 @@ namespace ThermoFAST.WpfViews
                 units = controller.UserUnits,
                 pressureUnits = Unit.CustomPressureUnits,
                 temperatureUnits = Unit.CustomTemperatureUnits,
-                solidFormationPlotVariables = Enum.GetValues(typeof(SolidFormationPlotVariableType)),
+                solidFormationPlotVariables = System.Enum.GetValues(typeof(SolidFormationPlotVariableType)),
                 solidCalculator = controller.SolidCalculator
             };
             // Must follow InitializeComponent because it uses named elements; HideOutputs keeps
@@ -489,8 +489,8 @@ namespace ThermoFAST.WpfViews
                 AxislineColor = OxyColors.Gray,
                 AxislineStyle = LineStyle.Solid,
                 AxislineThickness = 1,
-                MajorGridlineStyle = LineStyle.Hidden,
-                MinorGridlineStyle = LineStyle.Hidden,
+                MajorGridlineStyle = LineStyle.None,
+                MinorGridlineStyle = LineStyle.None,
                 StartPosition = 0,
                 EndPosition = 1,
             };

@@ -79,7 +79,7 @@ namespace ThermoFAST.WpfViews
                 units = controller.UserUnits,
                 pressureUnits = Unit.CustomPressureUnits,
                 temperatureUnits = Unit.CustomTemperatureUnits,
-                solidFormationPlotVariables = Enum.GetValues(typeof(SolidFormationPlotVariableType)),
+                solidFormationPlotVariables = System.Enum.GetValues(typeof(SolidFormationPlotVariableType)),
                 solidCalculator = controller.SolidCalculator
             };
             InitializeControls();

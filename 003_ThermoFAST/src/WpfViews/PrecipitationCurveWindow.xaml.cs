@@ -77,7 +77,7 @@ namespace ThermoFAST.WpfViews
                 pressureUnits = Unit.CustomPressureUnits,
                 temperatureUnits = Unit.CustomTemperatureUnits,
                 percentCompositionUnits = Unit.CustomPercentCompositionUnits,
-                solidFormationPlotVariables = Enum.GetValues(typeof(SolidFormationPlotVariableType)),
+                solidFormationPlotVariables = System.Enum.GetValues(typeof(SolidFormationPlotVariableType)),
                 solidCalculator = controller.SolidCalculator
             };
             // Runs after DataContext is set, so a redraw from earlier output already has bound
@@ -139,9 +139,9 @@ namespace ThermoFAST.WpfViews
             OxyColor.FromArgb(255, 247, 129, 191),
             OxyColor.FromArgb(255, 153, 153, 153) };
 
-            // When the selected plot variable is Temperature the x axis carries pressure, and in
-            // the other case temperature; the rest of Populate branches on this flag.
-            bool plotVsPressure = controller.SolidCalculator.SolidFormationPlotVariable == SolidFormationPlotVariableType.Temperature;
+            // When the selected plot variable is Pressure the x axis carries pressure, and in the
+            // other case temperature; the rest of Populate branches on this flag.
+            bool plotVsPressure = controller.SolidCalculator.SolidFormationPlotVariable == SolidFormationPlotVariableType.Pressure;
 
             LinearAxis xAxis = new LinearAxis();
             xAxis.Position = AxisPosition.Bottom;
@@ -318,11 +318,11 @@ namespace ThermoFAST.WpfViews
 
         private bool SelectedPlotRangeIsValid()
         {
-            bool plotVsPressure = controller.SolidCalculator.SolidFormationPlotVariable == SolidFormationPlotVariableType.Temperature;
+            bool plotVsPressure = controller.SolidCalculator.SolidFormationPlotVariable == SolidFormationPlotVariableType.Pressure;
             bool sameTemperature = controller.SolidCalculator.SolidFormationMinTemperature == controller.SolidCalculator.SolidFormationMaxTemperature;
             bool samePressure = controller.SolidCalculator.SolidFormationMinPressure == controller.SolidCalculator.SolidFormationMaxPressure;
             // Only the x-axis variable must span a range. For example, with plot variable
-            // Temperature, pressures of 100 to 100 fail and the message asks for a different
+            // Pressure, pressures of 100 to 100 fail and the message asks for a different
             // minimum and maximum pressure.
             bool invalidPlot = plotVsPressure ? samePressure : sameTemperature;
             if (!invalidPlot) { return true; }

@@ -79,7 +79,7 @@ namespace ThermoFAST.WpfViews
                 pressureUnits = Unit.CustomPressureUnits,
                 temperatureUnits = Unit.CustomTemperatureUnits,
                 compositionUnits = Unit.CustomCompositionUnits,
-                solidFormationPlotVariables = Enum.GetValues(typeof(SolidFormationPlotVariableType)),
+                solidFormationPlotVariables = System.Enum.GetValues(typeof(SolidFormationPlotVariableType)),
                 solidCalculator = controller.SolidCalculator
             };
 
