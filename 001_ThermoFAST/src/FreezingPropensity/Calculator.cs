@@ -20,6 +20,7 @@ namespace ThermoFAST.FreezingPropensity
     {
         private Mixture.MixtureComponent[] components = new Mixture.MixtureComponent[0];
 
+        /// <summary>Makes the calculator of a controller, whose mixture, units, messages and path it uses.</summary>
         public Calculator(TFCalculator controller) : base(controller, 1, true)
         {
         }

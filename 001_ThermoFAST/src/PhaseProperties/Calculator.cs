@@ -24,6 +24,7 @@ namespace ThermoFAST.PhaseProperties
         private readonly OutputTable<DataRow> table = new OutputTable<DataRow>();
         private PhaseProperty selectedProperty;
 
+        /// <summary>Makes the calculator of a controller, whose mixture, units, messages and path it uses.</summary>
         public Calculator(TFCalculator controller) : base(controller, 2, false)
         {
         }

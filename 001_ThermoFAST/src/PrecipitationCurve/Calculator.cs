@@ -22,6 +22,7 @@ namespace ThermoFAST.PrecipitationCurve
         private const int AmountId = 12, SolidFlag = 3;
         private int[] solidFormers;
 
+        /// <summary>Makes the calculator of a controller, whose mixture, units, messages and path it uses.</summary>
         public Calculator(TFCalculator controller) : base(controller, 1, true)
         {
         }

@@ -30,6 +30,10 @@ namespace ThermoFAST.Solid
 
         public event PropertyChangedEventHandler PropertyChanged;
 
+        /// <summary>
+        /// Makes the calculator of a controller; a run needs a path of at least minimumPoints
+        /// points and, where needsSolidFormer, a component that can freeze.
+        /// </summary>
         protected PathCalculator(TFCalculator controller, int minimumPoints, bool needsSolidFormer)
         {
             this.controller = controller;

@@ -18,6 +18,7 @@ namespace ThermoFAST.SolubilityCurve
     {
         private int solute;
 
+        /// <summary>Makes the calculator of a controller, whose mixture, units, messages and path it uses.</summary>
         public Calculator(TFCalculator controller) : base(controller, 1, true)
         {
         }
