@@ -18,25 +18,23 @@ using ThermoFAST.Physical;
 namespace ThermoFAST.Solid
 {
     /// <summary>
-    /// One solid transition: its pathway (a link whose text is the pathway name), its temperature
-    /// in the user's unit and the component whose solid appears; each property is a grid column.
+    /// One solid transition: the component whose solid appears, its pathway (a link whose text is
+    /// the pathway name) and its temperature in the user's unit; each property is a grid column.
     /// </summary>
     public class SolidTransitionRow
     {
+        public string Solid { get; }
+
         public Uri Transition { get; }
 
         public double Temperature { get; }
 
-        public string Solid { get; }
-
-        public SolidTransitionRow(string pathway, double temperature, string solid)
+        public SolidTransitionRow(string solid, string pathway, double temperature)
         {
+            Solid = solid;
             Transition = new Uri(pathway, UriKind.Relative);
             Temperature = temperature;
-            Solid = solid;
         }
-
-        public override string ToString() => Transition.OriginalString + "\t" + Validation.FormatDouble(Temperature) + "\t" + Solid;
     }
 
     /// <summary>
@@ -78,7 +76,8 @@ namespace ThermoFAST.Solid
         public bool OutputValid { get => outputValid; internal set => Set(ref outputValid, value); }
 
         /// <summary>The transitions found by the last TGivenP run.</summary>
-        public OutputTable<SolidTransitionRow> TransitionOutput { get; } = new OutputTable<SolidTransitionRow>();
+        public Flash.OutputTable<SolidTransitionRow> TransitionOutput { get; } =
+            new Flash.OutputTable<SolidTransitionRow>(row => row.Solid + "\t" + row.Transition.OriginalString, row => new[] { row.Temperature });
 
         /// <summary>
         /// Whether the inputs allow a run; queues a message for each fault found.
@@ -127,9 +126,9 @@ namespace ThermoFAST.Solid
                 {
                     string pathway = Wrapper.GetSolidTransitionInfo(i, out double t);
                     var solid = calculator.UserMixture.Items.FirstOrDefault(c => c.DllIndex == solids[i - 1]);
-                    return new SolidTransitionRow(pathway, Unit.Convert(t, Unit.Kelvin, units.TemperatureUnit), solid?.Alias);
+                    return new SolidTransitionRow(solid?.Alias, pathway, Unit.Convert(t, Unit.Kelvin, units.TemperatureUnit));
                 }).ToList();
-                TransitionOutput.Fill(new[] { "Transition", units.TemperatureHeader, "Solid" }, rows);
+                TransitionOutput.Fill(new[] { "Solid", "Transition", units.TemperatureHeader }, rows);
             }
             else
             {
