@@ -15,6 +15,8 @@ namespace ThermoFAST
             solubilityCurveCalculator?.ClearOutputs();
             freezingPropensityCalculator?.ClearOutputs();
             phasePropertiesCalculator?.ClearOutputs();
+            phaseEnvelopeCalculator?.Invalidate();
+            if (hydrateEquilibriumCurveCalculator != null) hydrateEquilibriumCurveCalculator.OutputValid = false;
         }
     }
 }

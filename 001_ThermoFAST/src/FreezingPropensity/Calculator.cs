@@ -54,8 +54,13 @@ namespace ThermoFAST.FreezingPropensity
     /// The propensities along the path: temperature and pressure, then one column per
     /// solid-forming component.
     /// </summary>
-    public class FreezingPropensityDataTable : OutputTable<FreezingPropensityRow>
+    public class FreezingPropensityDataTable : Flash.OutputTable<FreezingPropensityRow>
     {
+        /// <summary>Makes the empty table.</summary>
+        public FreezingPropensityDataTable() : base(row => Validation.FormatDouble(row.Temperature), row => new[] { row.Pressure }.Concat(row.Propensities))
+        {
+        }
+
         /// <summary>The solid-forming components, in column order.</summary>
         public IList<string> ComponentNames { get; internal set; } = new List<string>();
 
@@ -81,7 +86,5 @@ namespace ThermoFAST.FreezingPropensity
             Pressure = pressure;
             Propensities = propensities;
         }
-
-        public override string ToString() => string.Join("\t", new[] { Temperature, Pressure }.Concat(Propensities).Select(v => Validation.FormatDouble(v)));
     }
 }

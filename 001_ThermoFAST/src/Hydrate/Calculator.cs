@@ -18,6 +18,34 @@ using ThermoFAST.Physical;
 namespace ThermoFAST.Hydrate
 {
     /// <summary>
+    /// A table of phase properties whose value columns each belong to a phase of a known type.
+    /// </summary>
+    public class PhasePropertiesTable : Flash.OutputTable<Flash.PhasePropertyRow>
+    {
+        public PhasePropertiesTable() : base(row => row.NameWithUnit, row => row.Values)
+        {
+        }
+
+        /// <summary>
+        /// The Enum.PhaseType value of the phase of each column, indexed like ColumnNames (0 for
+        /// the name column).
+        /// </summary>
+        public int[] ColumnPhaseTypeIds { get; set; } = new int[0];
+    }
+
+    /// <summary>
+    /// The properties of one hydrate phase; each property is a column of the grid.
+    /// </summary>
+    public class HydratePropertiesRow
+    {
+        public string Phase { get; set; }
+        public string Structure { get; set; }
+        public double SmallCageOccupancy { get; set; }
+        public double LargeCageOccupancy { get; set; }
+        public double HydrationNumber { get; set; }
+    }
+
+    /// <summary>
     /// Hydrate melting point of the user mixture and its phases there.
     /// </summary>
     public class Calculator : INotifyPropertyChanged
@@ -52,10 +80,12 @@ namespace ThermoFAST.Hydrate
         public bool HaveHydrates => HydratePropertiesOutput.Items.Count > 0;
 
         /// <summary>Fractions of each component: in the feed, then in each phase.</summary>
-        public OutputTable<PhaseCompositionRow> PhaseCompositionOutput { get; } = new OutputTable<PhaseCompositionRow>();
+        public Flash.OutputTable<Flash.CompositionRow> PhaseCompositionOutput { get; } =
+            new Flash.OutputTable<Flash.CompositionRow>(row => row.ComponentName, row => row.Fractions);
 
         /// <summary>Structure, cage occupancies and hydration number of each hydrate phase.</summary>
-        public OutputTable<HydratePropertiesRow> HydratePropertiesOutput { get; } = new OutputTable<HydratePropertiesRow>();
+        public Flash.OutputTable<HydratePropertiesRow> HydratePropertiesOutput { get; } = new Flash.OutputTable<HydratePropertiesRow>(
+            row => row.Phase + "\t" + row.Structure, row => new[] { row.SmallCageOccupancy, row.LargeCageOccupancy, row.HydrationNumber });
 
         /// <summary>Density and molar mass of each phase.</summary>
         public PhasePropertiesTable PhasePropertiesOutput { get; } = new PhasePropertiesTable();
@@ -137,18 +167,27 @@ namespace ThermoFAST.Hydrate
             var feed = items.Select(c => c.Weight / calculator.UserMixture.TotalWeight).ToArray();
             var standard = mass ? Unit.KilogramsPerKilogram : Unit.MolesPerMole;
             PhaseCompositionOutput.Fill(new[] { "Component", "Total" }.Concat(names).ToArray(), items.Select((c, i) =>
-                new PhaseCompositionRow(c.Alias, new[] { feed[i] }.Concat(fractions.Select(x => x[c.DllIndex - 1]))
-                    .Select(x => Unit.Convert(x, standard, unit)).ToArray())));
+                new Flash.CompositionRow
+                {
+                    ComponentName = c.Alias,
+                    Fractions = new[] { feed[i] }.Concat(fractions.Select(x => x[c.DllIndex - 1])).Select(x => Unit.Convert(x, standard, unit)).ToArray()
+                }));
 
             var hydrates = Enumerable.Range(1, phases).Where(k => names[k - 1] == "Hydrate").ToList();
             HydratePropertiesOutput.Fill(new[] { "Phase", "Structure", "Small Cage Occupancy", "Large Cage Occupancy", "Hydration Number" },
-                hydrates.Select(k => new HydratePropertiesRow(names[k - 1], Wrapper.GetHydrateProperty(1, k) == 1 ? "sI" : "sII",
-                    Wrapper.GetHydrateProperty(2, k), Wrapper.GetHydrateProperty(3, k), Wrapper.GetHydrateProperty(4, k))));
+                hydrates.Select(k => new HydratePropertiesRow
+                {
+                    Phase = names[k - 1],
+                    Structure = Wrapper.GetHydrateProperty(1, k) == 1 ? "sI" : "sII",
+                    SmallCageOccupancy = Wrapper.GetHydrateProperty(2, k),
+                    LargeCageOccupancy = Wrapper.GetHydrateProperty(3, k),
+                    HydrationNumber = Wrapper.GetHydrateProperty(4, k)
+                }));
 
             PhasePropertiesOutput.Fill(new[] { "Property" }.Concat(names).ToArray(), new[]
             {
-                new PhasePropertyRow("Density / kg m⁻³", Enumerable.Range(1, phases).Select(k => Wrapper.GetHydrateProperty(5, k)).ToArray()),
-                new PhasePropertyRow("Molar Mass / g mol⁻¹", molar.Select(x => items.Sum(c => x[c.DllIndex - 1] * c.MolarMass)).ToArray())
+                new Flash.PhasePropertyRow { NameWithUnit = "Density / kg m⁻³", Values = Enumerable.Range(1, phases).Select(k => Wrapper.GetHydrateProperty(5, k)).ToArray() },
+                new Flash.PhasePropertyRow { NameWithUnit = "Molar Mass / g mol⁻¹", Values = molar.Select(x => items.Sum(c => x[c.DllIndex - 1] * c.MolarMass)).ToArray() }
             });
             PhasePropertiesOutput.ColumnPhaseTypeIds = new[] { 0 }.Concat(names.Select(name => (int)(name == "Vapour" ? PhaseType.Vapour
                 : name == "Liquid" ? PhaseType.Liquid : PhaseType.HydrateAndIce))).ToArray();

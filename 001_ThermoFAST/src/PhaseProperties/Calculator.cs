@@ -21,7 +21,8 @@ namespace ThermoFAST.PhaseProperties
     public class Calculator : PathCalculator<List<(string Phase, double MolarMass, double[] Values)>>
     {
         private const int DensityId = 5, CompositionId = 1, SolidFlag = 3;
-        private readonly OutputTable<DataRow> table = new OutputTable<DataRow>();
+        private readonly Flash.OutputTable<DataRow> table =
+            new Flash.OutputTable<DataRow>(row => Validation.FormatDouble(row.Temperature), row => new[] { row.Pressure }.Concat(row.Values));
         private PhaseProperty selectedProperty;
 
         /// <summary>Makes the calculator of a controller, whose mixture, units, messages and path it uses.</summary>
@@ -162,7 +163,5 @@ namespace ThermoFAST.PhaseProperties
             Pressure = pressure;
             Values = values;
         }
-
-        public override string ToString() => string.Join("\t", new[] { Temperature, Pressure }.Concat(Values).Select(v => Validation.FormatDouble(v)));
     }
 }

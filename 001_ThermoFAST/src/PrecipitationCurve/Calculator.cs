@@ -31,7 +31,8 @@ namespace ThermoFAST.PrecipitationCurve
         public bool WaxOnly { get; set; }
 
         /// <summary>The amount precipitated at each point of the path.</summary>
-        public OutputTable<PrecipitationCurveData> PrecipitationCurveDataTable { get; } = new OutputTable<PrecipitationCurveData>();
+        public Flash.OutputTable<PrecipitationCurveData> PrecipitationCurveDataTable { get; } =
+            new Flash.OutputTable<PrecipitationCurveData>(row => Validation.FormatDouble(row.Pressure), row => new[] { row.Temperature, row.SolidPercentComposition });
 
         protected override bool Prepare()
         {
@@ -83,7 +84,5 @@ namespace ThermoFAST.PrecipitationCurve
             Temperature = temperature;
             SolidPercentComposition = solidPercentComposition;
         }
-
-        public override string ToString() => string.Join("\t", new[] { Pressure, Temperature, SolidPercentComposition }.Select(v => Validation.FormatDouble(v)));
     }
 }

@@ -24,7 +24,8 @@ namespace ThermoFAST.SolubilityCurve
         }
 
         /// <summary>The solubility at each point of the path.</summary>
-        public OutputTable<SolubilityCurveData> SolubilityCurveDataTable { get; } = new OutputTable<SolubilityCurveData>();
+        public Flash.OutputTable<SolubilityCurveData> SolubilityCurveDataTable { get; } =
+            new Flash.OutputTable<SolubilityCurveData>(row => Validation.FormatDouble(row.Pressure), row => new[] { row.Temperature, row.Solubility });
 
         protected override bool Prepare()
         {
@@ -70,7 +71,5 @@ namespace ThermoFAST.SolubilityCurve
             Temperature = temperature;
             Solubility = solubility;
         }
-
-        public override string ToString() => string.Join("\t", new[] { Pressure, Temperature, Solubility }.Select(v => Validation.FormatDouble(v)));
     }
 }
