@@ -30,6 +30,7 @@ namespace ThermoFAST.Diffusion
         /// <summary>The number of columns.</summary>
         public int ColumnCount => ColumnNames.Length;
 
+        /// <summary>Makes an empty table with its headers; cells gives a row's text, names then values.</summary>
         protected DiffusionTable(string[] columnNames, Func<TRow, IEnumerable<string>> cells)
         {
             ColumnNames = columnNames;
@@ -49,6 +50,7 @@ namespace ThermoFAST.Diffusion
         public override string ToString() =>
             string.Join("\t", ColumnNames) + string.Concat(Items.Select(row => "\n" + string.Join("\t", cells(row))));
 
+        /// <summary>Values as the tables show them.</summary>
         protected static IEnumerable<string> Format(IEnumerable<double> values) => values.Select(value => Validation.FormatDouble(value));
     }
 
