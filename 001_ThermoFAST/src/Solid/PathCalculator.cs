@@ -63,12 +63,12 @@ namespace ThermoFAST.Solid
             WasCancelled = false;
             results = null;
             var path = controller.SolidCalculator;
-            if (!path.IsSolidFormationPathValid(minimumPoints, needsSolidFormer) || !Prepare()) return;
+            if (!path.IsSolidFormationPathValid(minimumPoints, needsSolidFormer)) return;
             var points = path.SolidFormationPath();
             var done = new List<(double, double, TResult)>();
             using (DllOperation.Enter())
             {
-                if (!controller.TrySetDllUserFeed()) return;
+                if (!controller.TrySetDllUserFeed() || !Prepare()) return;
                 foreach (var (p, t) in points)
                 {
                     if (token.IsCancellationRequested) { WasCancelled = true; break; }
@@ -102,7 +102,7 @@ namespace ThermoFAST.Solid
             OutputValid = false;
         }
 
-        /// <summary>Checks and takes the calculator's own inputs before a run; false stops it.</summary>
+        /// <summary>Checks and takes the calculator's own inputs, with the feed loaded; false stops the run.</summary>
         protected virtual bool Prepare() => true;
 
         /// <summary>The result at p (MPa) and t (K), with the feed loaded; null when the DLL fails.</summary>
