@@ -4,19 +4,20 @@ Imports ThermoFAST_Library_VB.EquationsOfState
 Imports ThermoFAST_Library_VB.SaturationCalculations
 
 ''' <summary>
-''' Phase envelopes of a feed on the selected cubic equation of state, traced point by point with
-''' SaturationPoint. Pressures in the returned tables are in MPa, temperatures in K.
+''' Phase envelopes of a feed on the selected cubic equation of state: the whole saturation line
+''' traced by continuation, or points about a given T or P from SaturationPoint. Pressures in the returned tables are in MPa, temperatures in K.
 ''' </summary>
 Public Module PhaseEnvelope
 
     ''' <summary>
     ''' The dew (block 0) and bubble (block 1) curves of a mixture.
-    ''' "NORMAL": both curves traced in pressure steps of 10 % from 0.1 MPa until they fail or meet;
-    ''' row 0 holds the critical point (k = 0 p, 1 T, 2 v, 4 compressibility factor), taken where the
-    ''' curves meet, and rows 2 onward the curve points: block 0 holds p, T, v, v(liquid), Z,
-    ''' Z(liquid), block 1 holds p, T, v(liquid), v, Z(liquid), Z (v in m³/mol); p = 0 marks no point.
+    ''' "NORMAL": the saturation line traced from the dew point at 0.1 MPa through the critical point
+    ''' down to the bubble point at 0.1 MPa; row 0 holds the critical point (k = 0 p, 1 T, 2 v, 4
+    ''' compressibility factor), and rows 2 onward the curve points: block 0 holds p, T, v, v(liquid), Z,
+    ''' Z(liquid), block 1 holds p, T, v(liquid), v, Z(liquid), Z (v in m³/mol), each curve from low
+    ''' pressure up to the critical point; p = 0 marks no point.
     ''' "Point": the curves about the given T (or, with T = 0, the given P): rows 2 to 4 hold three
-    ''' points, (row, block, 0) = T and (row, block, 1) = p, and the last row holds at (·, 0, 0) the
+    ''' points, (row, block, 0) = p and (row, block, 1) = T, and the last row holds at (·, 0, 0) the
     ''' index that DewPointPressure_FULL reads (4).
     ''' </summary>
     ''' <param name="Mode">"NORMAL" or "Point"</param>
@@ -24,7 +25,7 @@ Public Module PhaseEnvelope
     ''' <param name="Dew">Point mode: trace the dew curve</param>
     ''' <param name="T">Point mode: the temperature (K), or 0</param>
     ''' <param name="P">Point mode: the pressure (MPa) when T = 0</param>
-    ''' <param name="LocateFurthestPoint">Not used: the curves are traced on their normal (non-retrograde) side</param>
+    ''' <param name="LocateFurthestPoint">Not used</param>
     Public Function PhaseEnvelope(ByRef params As CalculationParameters, ByVal z() As Double, ByVal Mode As String, ByVal Bubble As Boolean, ByVal Dew As Boolean,
                                   ByVal T As Double, ByVal P As Double, ByVal LocateFurthestPoint As Boolean) As Double(,,)
         If Mode = "Point" Then
@@ -42,42 +43,149 @@ Public Module PhaseEnvelope
                         Point = SaturationPoint(params, z, If(Block = 0, "Dew", "Bubble"), 0.0, P * 1000000.0 * (0.98 + 0.02 * i), Guess)
                         Guess = Point(0)
                     End If
-                    Envelope(2 + i, Block, 0) = Point(0)
-                    Envelope(2 + i, Block, 1) = Point(1) / 1000000.0
+                    Envelope(2 + i, Block, 0) = Point(1) / 1000000.0
+                    Envelope(2 + i, Block, 1) = Point(0)
                 Next
             Next
             Envelope(5, 0, 0) = 4
             Return Envelope
         End If
 
-        ' NORMAL: trace both curves upward in pressure
-        Const MaxRows As Integer = 150
-        Dim Curves(MaxRows + 1, 1, 5) As Double
-        Dim Guess0 As Double = 0, Guess1 As Double = 0
-        Dim Pressure As Double = 100000.0
-        Dim Row As Integer = 2
-        Dim Critical() As Double = Nothing, Met As Boolean = False
-        Do While Row <= MaxRows + 1
-            Dim DewPoint() As Double = SaturationPoint(params, z, "Dew", 0.0, Pressure, Guess0)
-            Dim BubblePoint() As Double = SaturationPoint(params, z, "Bubble", 0.0, Pressure, Guess1)
-            If DewPoint(0) = 0 Or BubblePoint(0) = 0 Or BubblePoint(0) > DewPoint(0) Then Exit Do
-            Guess0 = DewPoint(0) : Guess1 = BubblePoint(0)
-            EnvelopeRow(params, Curves, Row, 0, DewPoint, z)
-            EnvelopeRow(params, Curves, Row, 1, BubblePoint, z)
-            Critical = {Pressure, (DewPoint(0) + BubblePoint(0)) / 2}
-            If DewPoint(0) - BubblePoint(0) < 0.5 Then Met = True : Exit Do
-            Row += 1
-            Pressure *= 1.1
-        Loop
-        ' The critical point is taken where the two curves meet; a trace that ends before they meet
-        ' leaves it at zero, which the caller reports as a failed envelope.
-        If Met Then
+        ' NORMAL: continuation along the saturation line of the feed from its dew point at 0.1 MPa,
+        ' through the critical point and down the bubble curve to 0.1 MPa. Unknowns X = ln K (K =
+        ' incipient / feed fraction), ln T, ln P; one of them is specified at each point, the one
+        ' that changes fastest along the line.
+        Dim N As Integer = params.NComps, M As Integer = N + 2
+        Dim Start() As Double = SaturationPoint(params, z, "Dew", 0.0, 100000.0)
+        If Start(0) = 0 Then Return New Double(2, 1, 5) {}
+        Dim X(M) As Double
+        For i As Integer = 0 To N : X(i) = Log(Start(2 + i) / z(i)) : Next
+        X(N + 1) = Log(Start(0)) : X(N + 2) = Log(Start(1))
+        ' The component whose ln K is largest changes sign where the line passes the critical point.
+        Dim Reference As Integer = 0
+        For i As Integer = 0 To N
+            If Abs(X(i)) > Abs(X(Reference)) Then Reference = i
+        Next
+        Dim Sign0 As Double = Sign(X(Reference))
+        Dim DewPoints As New List(Of Double()), BubblePoints As New List(Of Double())
+        Dim Critical() As Double = Nothing
+        Dim Spec As Integer = N + 2, Stp As Double = 0.05
+        Dim Xprev() As Double = Nothing, Tangent(M) As Double
+        Tangent(Spec) = 1
+        For Count As Integer = 1 To 600
+            Dim J(,) As Double = Nothing
+            If Not EnvelopeNewton(params, z, X, Spec, Sign0, Reference, J) Then
+                If Xprev Is Nothing Or Stp < 0.0001 Then Exit For
+                Stp /= 2
+                For i As Integer = 0 To M : X(i) = Xprev(i) + Tangent(i) * Stp : Next
+                Continue For
+            End If
+            T = Exp(X(N + 1)) : P = Exp(X(N + 2))
+            Dim Point(N + 2) As Double
+            Point(0) = T : Point(1) = P
+            Dim Sum As Double = 0
+            For i As Integer = 0 To N : Point(2 + i) = z(i) * Exp(X(i)) : Sum += Point(2 + i) : Next
+            For i As Integer = 0 To N : Point(2 + i) /= Sum : Next
+            If Xprev IsNot Nothing AndAlso Sign(X(Reference)) <> Sign(Xprev(Reference)) And Critical Is Nothing Then
+                ' The critical point lies where ln K of the reference component is zero.
+                Dim f As Double = Xprev(Reference) / (Xprev(Reference) - X(Reference))
+                Critical = {Exp(Xprev(N + 2) + f * (X(N + 2) - Xprev(N + 2))), Exp(Xprev(N + 1) + f * (X(N + 1) - Xprev(N + 1)))}
+            End If
+            If Critical Is Nothing Then DewPoints.Add(Point) Else BubblePoints.Add(Point)
+            If P < 100000.0 And Critical IsNot Nothing Or P > 100000000.0 Or T < 20 Then Exit For
+
+            ' Tangent dX/dS at this point from J·t = e(M), scaled to the new specified variable;
+            ' the step keeps T within 1.5 K and ln P, ln K within 0.1 of the point.
+            Dim Inv(,) As Double = Inverse(params, J)
+            If Inv Is Nothing Then Exit For
+            Dim dXdS(M) As Double, Dot As Double = 0
+            For i As Integer = 0 To M : dXdS(i) = Inv(i, M) : Next
+            Dim NewSpec As Integer = 0
+            For i As Integer = 0 To M
+                If Abs(dXdS(i)) > Abs(dXdS(NewSpec)) Then NewSpec = i
+            Next
+            For i As Integer = 0 To M : dXdS(i) /= dXdS(NewSpec) : Dot += dXdS(i) * Tangent(i) : Next
+            If Dot < 0 Then
+                For i As Integer = 0 To M : dXdS(i) = -dXdS(i) : Next
+            End If
+            Spec = NewSpec : Tangent = dXdS
+            Stp = Min(Stp * 1.5, 0.1)
+            Dim Largest As Double = 0
+            For i As Integer = 0 To M : Largest = Max(Largest, Abs(dXdS(i)) * If(i = N + 1, T / 1.5, 10)) : Next
+            Stp = Min(Stp, 1 / Largest)
+            Xprev = X.Clone()
+            For i As Integer = 0 To M : X(i) += dXdS(i) * Stp : Next
+        Next
+
+        ' Rows from 2: the dew curve in block 0 and the bubble curve in block 1, both from low
+        ' pressure up to the critical point.
+        BubblePoints.Reverse()
+        Dim Curves(1 + Max(Max(DewPoints.Count, BubblePoints.Count), 1), 1, 5) As Double
+        For Row As Integer = 0 To DewPoints.Count - 1 : EnvelopeRow(params, Curves, Row + 2, 0, DewPoints(Row), z) : Next
+        For Row As Integer = 0 To BubblePoints.Count - 1 : EnvelopeRow(params, Curves, Row + 2, 1, BubblePoints(Row), z) : Next
+        ' A trace that never passes the critical point leaves row 0 at zero, which the caller
+        ' reports as a failed envelope.
+        If Critical IsNot Nothing Then
             Dim Copy() As Double = z.Clone()
             Dim v As Double = CubicEOS(params, EOSFlashType.PT, Critical(1), Critical(0), Copy, EOSPhaseType.Vapour, EOSCalculationType.Density, params.BIP_Calculations)
             Curves(0, 0, 0) = Critical(0) / 1000000.0 : Curves(0, 0, 1) = Critical(1)
             Curves(0, 0, 2) = v : Curves(0, 0, 4) = Critical(0) * v / (PhysicalUnits.GasConstant.Value * Critical(1))
         End If
         Return Curves
+    End Function
+
+    ''' <summary>
+    ''' Newton iterations on the saturation-line equations ln Ki + ln φi(incipient) − ln φi(feed) = 0,
+    ''' Σ zi·Ki = 1 and X(Spec) fixed, with a forward-difference Jacobian. The feed is the vapour
+    ''' while ln K of the reference component keeps its starting sign (the dew side), the liquid
+    ''' past it.
+    ''' </summary>
+    ''' <returns>True when converged; J holds the Jacobian at the solution</returns>
+    Private Function EnvelopeNewton(ByRef params As CalculationParameters, ByVal z() As Double, ByRef X() As Double, ByVal Spec As Integer,
+                                    ByVal Sign0 As Double, ByVal Reference As Integer, ByRef J(,) As Double) As Boolean
+        Dim M As Integer = X.Length - 1
+        Dim S As Double = X(Spec)
+        For Iteration As Integer = 1 To 25
+            Dim F() As Double = EnvelopeResiduals(params, z, X, Spec, S, Sign0, Reference)
+            ReDim J(M, M)
+            For k As Integer = 0 To M
+                Dim Xh() As Double = X.Clone()
+                Xh(k) += 0.000001
+                Dim Fh() As Double = EnvelopeResiduals(params, z, Xh, Spec, S, Sign0, Reference)
+                For i As Integer = 0 To M : J(i, k) = (Fh(i) - F(i)) / 0.000001 : Next
+            Next
+            Dim Norm As Double = 0
+            For i As Integer = 0 To M : Norm = Max(Norm, Abs(F(i))) : Next
+            If Double.IsNaN(Norm) Then Return False
+            If Norm < 0.000000001 Then Return True
+            Dim Inv(,) As Double = Inverse(params, J)
+            If Inv Is Nothing Then Return False
+            Dim dX() As Double = MatrixMultiplication_NxN_Nx1_Fixed(Inv, F)
+            Dim Largest As Double = 0
+            For i As Integer = 0 To M : Largest = Max(Largest, Abs(dX(i))) : Next
+            Dim Damping As Double = If(Largest > 0.5, 0.5 / Largest, 1)
+            For i As Integer = 0 To M : X(i) -= Damping * dX(i) : Next
+        Next
+        Return False
+    End Function
+
+    ''' <summary>The residuals of the saturation-line equations at X (see EnvelopeNewton).</summary>
+    Private Function EnvelopeResiduals(ByRef params As CalculationParameters, ByVal z() As Double, ByVal X() As Double, ByVal Spec As Integer, ByVal S As Double,
+                                       ByVal Sign0 As Double, ByVal Reference As Integer) As Double()
+        Dim N As Integer = params.NComps
+        Dim T As Double = Exp(X(N + 1)), P As Double = Exp(X(N + 2))
+        Dim w(N) As Double, Sum As Double = 0
+        For i As Integer = 0 To N : w(i) = z(i) * Exp(X(i)) : Sum += w(i) : Next
+        Dim Incipient() As Double = w.Clone()
+        For i As Integer = 0 To N : Incipient(i) /= Sum : Next
+        Dim DewSide As Boolean = Sign(X(Reference)) = Sign0
+        Dim PhiW() As Double = FugacityCoefficients(params, T, P, Incipient, If(DewSide, EOSPhaseType.Liquid, EOSPhaseType.Vapour), params.BIP_Calculations)
+        Dim PhiZ() As Double = FugacityCoefficients(params, T, P, z, If(DewSide, EOSPhaseType.Vapour, EOSPhaseType.Liquid), params.BIP_Calculations)
+        Dim F(N + 2) As Double
+        For i As Integer = 0 To N : F(i) = X(i) + Log(PhiW(i)) - Log(PhiZ(i)) : Next
+        F(N + 1) = Sum - 1
+        F(N + 2) = X(Spec) - S
+        Return F
     End Function
 
     ''' <summary>

@@ -191,8 +191,8 @@ Public Module SaturationCalculations
                 Dim Row As Integer = CPindex - 1 + i
                 If Envelope(Row, Block, 0) = 0 Then Found = False
                 ' x is the given variable, y the unknown (T in K, p in Pa)
-                Points(0, i) = If(FindT, Envelope(Row, Block, 1) * 1000000.0, Envelope(Row, Block, 0))
-                Points(1, i) = If(FindT, Envelope(Row, Block, 0), Envelope(Row, Block, 1) * 1000000.0)
+                Points(0, i) = If(FindT, Envelope(Row, Block, 0) * 1000000.0, Envelope(Row, Block, 1))
+                Points(1, i) = If(FindT, Envelope(Row, Block, 1), Envelope(Row, Block, 0) * 1000000.0)
             Next
             If Found Then Value = LagrangePolynomial(Points, If(FindT, P, T))
         End If

@@ -102,7 +102,7 @@ Partial Public Module SolidCalculations
         If Psat_Est_Found = False And params.NComps <> 0 Then
             DewPressure = P_DewPresSol
             ' Rows 2 to GetLength(0)-2 of the envelope hold the curve points, with the first curve
-            ' in column block 0 and the second in block 1 (temperature in K, pressure in MPa), and
+            ' in column block 0 and the second in block 1 (pressure in MPa, temperature in K), and
             ' the last row holds the index that CPindex is taken from.
             Dim PhaseEnvelope_Dew(,,) As Double = PhaseEnvelope.PhaseEnvelope(params, z, "Point", False, True, T, 0.0, LocateFurthestPoint)
             Dim PhaseEnvelope_Length As Integer = PhaseEnvelope_Dew.GetLength(0) - 3
@@ -110,7 +110,7 @@ Partial Public Module SolidCalculations
             Dim Tx(PhaseEnvelope_Length) As Double, Px(PhaseEnvelope_Length) As Double
             Dim Ty(PhaseEnvelope_Length) As Double, Py(PhaseEnvelope_Length) As Double
 
-            ' A zero temperature marks a missing point, which copies the previous point forward;
+            ' A zero pressure marks a missing point, which copies the previous point forward;
             ' for i = 1 that copies the untouched zero in element 0.
             For i = 1 To PhaseEnvelope_Length
                 'Extract bubble curve
@@ -118,16 +118,16 @@ Partial Public Module SolidCalculations
                     Tx(i) = Tx(i - 1)
                     Px(i) = Px(i - 1)
                 Else
-                    Tx(i) = PhaseEnvelope_Dew(i + 1, 0, 0)  '[K]
-                    Px(i) = PhaseEnvelope_Dew(i + 1, 0, 1) * 1000000 '[Pa]
+                    Tx(i) = PhaseEnvelope_Dew(i + 1, 0, 1)  '[K]
+                    Px(i) = PhaseEnvelope_Dew(i + 1, 0, 0) * 1000000 '[Pa]
                 End If
                 'Extract dew curve
                 If PhaseEnvelope_Dew(i + 1, 1, 0) = 0.0 Then
                     Ty(i) = Ty(i - 1)
                     Py(i) = Py(i - 1)
                 Else
-                    Ty(i) = PhaseEnvelope_Dew(i + 1, 1, 0) '[K]
-                    Py(i) = PhaseEnvelope_Dew(i + 1, 1, 1) * 1000000 '[Pa]
+                    Ty(i) = PhaseEnvelope_Dew(i + 1, 1, 1) '[K]
+                    Py(i) = PhaseEnvelope_Dew(i + 1, 1, 0) * 1000000 '[Pa]
                 End If
             Next
 

@@ -83,7 +83,8 @@ Public Module UserAPI
                 End If
             Next
             ' Comps is replaced by the array RemoveZeroEmpty_Double returns, and that array is
-            ' what both envelope routines receive.
+            ' what both envelope routines receive, with the active components set to match it.
+            params.PopulateActiveComponentArrays_SpecificComposition(Comps)
             Comps = UtilityFunctions.RemoveZeroEmpty_Double(Comps)
 
             ' If the EOS is a cubic, we generate the phase envelope directly from the initial values at the starting point.
