@@ -60,10 +60,10 @@ Public Module CalculationData
     Public CompositionDependentMixingRules As Boolean = True
     Public LocateMeltingTemperatureOnly_MCMixtures As Boolean = False
     ''' <summary>
-    ''' This flag has no initialiser, and module code cannot run before the module constructor. So
-    ''' it is still False while FillGlobalFormArrays runs from that constructor.
+    ''' The hydrate tables are read by FillGlobalFormArrays in the module constructor, so the
+    ''' flag is set by its initialiser, which runs first.
     ''' </summary>
-    Public Hydrates_Available As Boolean
+    Public Hydrates_Available As Boolean = True
     Public TREND_UseCustomPath As Boolean = False
     Public TREND_CustomPath As String = ""
     ''' <summary>
@@ -382,8 +382,6 @@ Public Module CalculationData
     Sub New()
         CheckDLLs()
         DimensionaliseFormArrays()
-        ' Because Hydrates_Available still holds False at this point, the hydrate tables are not
-        ' read during construction.
         FillGlobalFormArrays()
         PhaseTransitions.InitializePhaseTransitions()
     End Sub

@@ -1428,7 +1428,7 @@ Public Module HydrateWaterCalculations
         ' Per-component saturation pressures in Pa at T (in K). Water uses the same Antoine form
         ' as EstimateSaturationPressureWater, and Methanol, Ethanol and Ethylene Glycol are left
         ' at 0. Every other component uses Pc·exp(A + ω·B), where A and B depend on Tc/T, ln(T/Tc)
-        ' and (T/Tc)⁶, and the product is treated as bar.
+        ' and (T/Tc)⁶, with Pc taken in bar like the water value.
         Dim PsSaturationPressure(params.NComps) As Double
         ' Ni makes the corresponding-states constants load only once per call.
         Dim Ni As Boolean = False
@@ -1470,7 +1470,7 @@ Public Module HydrateWaterCalculations
                 Aq(1) = Ap(1) + Ap(2) * params.Tc(i) / T + Ap(3) * Math.Log(T / params.Tc(i)) + Ap(4) * ((T ^ 6) / (params.Tc(i) ^ 6))
                 Aq(2) = bq(1) + bq(2) * params.Tc(i) / T + bq(3) * Math.Log(T / params.Tc(i)) + bq(4) * ((T ^ 6) / (params.Tc(i) ^ 6))
 
-                PsSaturationPressure(i) = params.Pc(i) * Math.Exp(Aq(1) + params.w(i) * Aq(2))
+                PsSaturationPressure(i) = ConvertPhysicalUnit(params.Pc(i), Pascals, Bars) * Math.Exp(Aq(1) + params.w(i) * Aq(2))
             End If
             'Set into Pa
             PsSaturationPressure(i) = ConvertPhysicalUnit(PsSaturationPressure(i), Bars, Pascals)
@@ -1779,7 +1779,7 @@ Public Module HydrateWaterCalculations
             Dim NoHydrateResult(5, params.Listed_NComps + 2) As Double
             NoHydrateResult(0, 0) = -2
             Result = NoHydrateResult
-        ElseIf CDbl(PhaseNames(0)) = -3 Then
+        ElseIf PhaseNames(0) = "-3" Then
             Dim ErrorResult(5, params.Listed_NComps + 2) As Double
             ErrorResult(0, 0) = -3
             Result = ErrorResult

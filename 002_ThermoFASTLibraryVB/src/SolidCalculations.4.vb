@@ -376,8 +376,8 @@ Partial Public Module SolidCalculations
                 ' Every row j of the point gets the same solid id from table column 1.
                 Results_SolidSVE_ID(j, step0) = LocateEutecticPoint_table(i, 1)
 
-                Results_SolidPres(j, step0) = CDbl(Results(j, 3) = LocateEutecticPoint_table(i, 4 + (j * NcomponentCorrection)))
-                Results_SolidTemp(j, step0) = CDbl(Results(j, 4) = LocateEutecticPoint_table(i, 5 + (j * NcomponentCorrection)))
+                Results_SolidPres(j, step0) = CDbl(LocateEutecticPoint_table(i, 4 + (j * NcomponentCorrection)))
+                Results_SolidTemp(j, step0) = CDbl(LocateEutecticPoint_table(i, 5 + (j * NcomponentCorrection)))
             Next
 
             For j = 0 To params.NComps
@@ -572,8 +572,8 @@ Partial Public Module SolidCalculations
                     Results_SolidSVE(j, step0) = LocateEutecticPoint_table(i, 3 + (j * NcomponentCorrection))
                     Results_SolidSVE_ID(j, step0) = CStr(Results(j, 2) = LocateEutecticPoint_table(i, 1))
 
-                    Results_SolidPres(j, step0) = CDbl(Results(j, 3) = LocateEutecticPoint_table(i, 4 + (j * NcomponentCorrection)))
-                    Results_SolidTemp(j, step0) = CDbl(Results(j, 4) = LocateEutecticPoint_table(i, 5 + (j * NcomponentCorrection)))
+                    Results_SolidPres(j, step0) = CDbl(LocateEutecticPoint_table(i, 4 + (j * NcomponentCorrection)))
+                    Results_SolidTemp(j, step0) = CDbl(LocateEutecticPoint_table(i, 5 + (j * NcomponentCorrection)))
 
                 Next
 

@@ -23,6 +23,7 @@ Public Module UserCalculations
         ' The last dimension is sized from params.NComps on entry and gives two leading slots plus
         ' one slot per component.
         Dim VLX(params.NFlash, 4, params.NComps + 1 + 1) As Double
+        ReDim params.SolidsinMixtureNumber(params.NFlash)
         Dim T, P As Double
         Dim TotalMoles As Double
         Dim count As Integer
