@@ -54,7 +54,7 @@ Partial Public Module SolidCalculations
         ' each holds the boundary temperature reported by the finder, not the probe temperature.
         Dim TGuess(3) As Double 'Upper Limit Temperature
         Dim TGuessName(3) As String
-        Dim MF(3)
+        Dim MF(3) As Double
         ' Probe temperatures in the same slot order as TGuess: 0 lower, 1 upper, 2 midpoint.
         Dim TemperatureBounds(3) As Double
         Dim BoundaryNamesGuess(3) As String
@@ -433,7 +433,7 @@ Partial Public Module SolidCalculations
         Dim Methods As Integer
         Dim TGuess(3) As Double 'Upper Limit Temperature
         Dim TGuessName(3) As String
-        Dim MF(3)
+        Dim MF(3) As Double
         Dim TemperatureBounds(3) As Double
         Dim BoundaryNamesGuess(3) As String
         Dim DerminingCriterion(3) As Boolean
