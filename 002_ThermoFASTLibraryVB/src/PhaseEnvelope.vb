@@ -118,7 +118,13 @@ Public Module PhaseEnvelope
         Next
 
         ' Rows from 2: the dew curve in block 0 and the bubble curve in block 1, both from low
-        ' pressure up to the critical point.
+        ' pressure up to the critical point, where both end.
+        If Critical IsNot Nothing Then
+            Dim CriticalRow(N + 2) As Double
+            CriticalRow(0) = Critical(1) : CriticalRow(1) = Critical(0)
+            For i As Integer = 0 To N : CriticalRow(2 + i) = z(i) : Next
+            DewPoints.Add(CriticalRow) : BubblePoints.Insert(0, CriticalRow)
+        End If
         BubblePoints.Reverse()
         Dim Curves(1 + Max(Max(DewPoints.Count, BubblePoints.Count), 1), 1, 5) As Double
         For Row As Integer = 0 To DewPoints.Count - 1 : EnvelopeRow(params, Curves, Row + 2, 0, DewPoints(Row), z) : Next

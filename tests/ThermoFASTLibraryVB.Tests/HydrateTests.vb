@@ -1,0 +1,42 @@
+Imports ThermoFAST_Library_VB
+Imports Xunit
+
+''' <summary>
+''' The hydrate job of the Visual Basic library (UserCalculations.MultipleHydrateFormationConditions)
+''' on methane and water with the default non-ideal hydrate model and Peng-Robinson.
+''' </summary>
+Public Class HydrateTests
+
+    ''' <summary>The hydrate outputs of one point of methane with 10 % water at the given pressure (MPa).</summary>
+    Private Function Hydrate(Pressure As Double, Optional WaterPresent As Boolean = True) As CalculationData.CalculationParameters
+        Dim params As New CalculationData.CalculationParameters
+        params.SelectedModel_EOS = EquationsOfState.EquationOfStateModel.FromID(EquationsOfState.EOSModelID.Cubic_PengRobinson)
+        params.SetMixtureComposition({"Methane", "Water"}, {0.9, 0.1})
+        params.Pressure(0) = Pressure
+        params.HydrateConditionExists(0) = True
+        params.WaterPresentFluid(0) = WaterPresent
+        UserCalculations.MultipleHydrateFormationConditions(params)
+        Return params
+    End Function
+
+    <Fact>
+    Public Sub MultipleHydrateFormationConditions_MethaneHydrateFormsWarmerAtHigherPressure()
+        Dim Low = Hydrate(3.0), High = Hydrate(10.0)
+
+        Assert.Equal("Finished", Low.Calculation)
+        Assert.Equal("Structure I", Low.HydrateOutputs(0, 3))
+        Assert.InRange(CDbl(Low.HydrateOutputs(0, 5)), 273.0, 290.0)
+        Assert.True(CDbl(High.HydrateOutputs(0, 5)) > CDbl(Low.HydrateOutputs(0, 5)) + 5)
+        ' sI filled with methane: 8 guests to 46 waters at most.
+        Assert.InRange(CDbl(Low.HydrateOutputs(0, 12)), 0.12, 8 / 54)
+    End Sub
+
+    <Fact>
+    Public Sub MultipleHydrateFormationConditions_SkipsAPointWithoutWater()
+        Dim params = Hydrate(3.0, False)
+
+        Assert.Equal("-1000", params.HydrateOutputs(0, 3))
+        Assert.Equal("Finished", params.Calculation)
+    End Sub
+
+End Class

@@ -1,0 +1,62 @@
+Imports ThermoFAST_Library_VB
+Imports Xunit
+
+''' <summary>
+''' The phase-envelope job of the Visual Basic library (UserAPI.PhaseEnvelopeData) on the
+''' Peng-Robinson equation of state: a natural gas, a pure component and an empty feed.
+''' </summary>
+Public Class PhaseEnvelopeTests
+
+    Private ReadOnly Components() As String = {"Methane", "Ethane", "Propane"}
+
+    ''' <summary>A calculation set up for the given amounts, as a caller of PhaseEnvelopeData prepares it.</summary>
+    Private Function Feed(Amounts() As Double) As CalculationData.CalculationParameters
+        Dim params As New CalculationData.CalculationParameters
+        params.SelectedModel_EOS = EquationsOfState.EquationOfStateModel.FromID(EquationsOfState.EOSModelID.Cubic_PengRobinson)
+        params.SetMixtureComposition(Components, Amounts)
+        Return params
+    End Function
+
+    <Fact>
+    Public Sub PhaseEnvelopeData_TracesBothCurvesToTheCriticalPoint()
+        Dim params = Feed({0.7, 0.2, 0.1})
+        Dim Envelope As New UserAPI.PhaseEnvelopeData(params)
+        Dim Dew(,) As Double = Envelope.DewPointCurve, Bubble(,) As Double = Envelope.BubblePointCurve
+        Dim Pc As Double = Envelope.CriticalPoint(0), Tc As Double = Envelope.CriticalPoint(1)
+
+        Assert.Null(params.OutputMessage)
+        Assert.InRange(Pc, 7.0, 9.5)
+        Assert.InRange(Tc, 240.0, 270.0)
+        Assert.True(Dew.GetLength(0) > 20 And Bubble.GetLength(0) > 20)
+        ' Both curves end at the critical point; the dew curve passes the cricondentherm above Tc.
+        Assert.Equal(Tc, Dew(Dew.GetLength(0) - 1, 1), 1)
+        Assert.Equal(Tc, Bubble(Bubble.GetLength(0) - 1, 1), 1)
+        Dim Cricondentherm As Double = 0
+        For i As Integer = 0 To Dew.GetLength(0) - 1 : Cricondentherm = Math.Max(Cricondentherm, Dew(i, 1)) : Next
+        Assert.True(Cricondentherm > Tc + 5)
+        ' A point of the dew curve is the dew point that UserAPI.DewPointT finds at its pressure.
+        Dim Row As Integer = Dew.GetLength(0) \ 4
+        Assert.Equal(Dew(Row, 1), UserAPI.DewPointT(Components, {0.7, 0.2, 0.1}, Dew(Row, 0), EquationsOfState.EOSModelID.Cubic_PengRobinson, True), 1)
+    End Sub
+
+    <Fact>
+    Public Sub PhaseEnvelopeData_OfOneComponentIsItsVapourPressureCurve()
+        Dim Envelope As New UserAPI.PhaseEnvelopeData(Feed({0.0, 1.0, 0.0}))
+
+        ' Ethane: Tc 305.32 K, Pc 4.872 MPa
+        Assert.Equal(4.872, Envelope.CriticalPoint(0), 3)
+        Assert.Equal(305.32, Envelope.CriticalPoint(1), 2)
+        Assert.Equal(Envelope.BubblePointCurve.GetLength(0), Envelope.DewPointCurve.GetLength(0))
+        Assert.Equal(Envelope.BubblePointCurve(10, 0), Envelope.DewPointCurve(10, 0))
+    End Sub
+
+    <Fact>
+    Public Sub PhaseEnvelopeData_OfAnEmptyFeedReportsNoEnvelope()
+        Dim params = Feed({0.0, 0.0, 0.0})
+        Dim Envelope As New UserAPI.PhaseEnvelopeData(params)
+
+        Assert.True(Double.IsNaN(Envelope.CriticalPoint(1)))
+        Assert.StartsWith("Initial values", CStr(params.OutputMessage.Text))
+    End Sub
+
+End Class
