@@ -1,8 +1,10 @@
 Imports ThermoFAST_Library_VB
 
 ''' <summary>
-''' Example of the Visual Basic library's public API (UserAPI): a PT flash and the dew and bubble
-''' points of a methane/ethane/propane natural gas on the Peng-Robinson equation of state.
+''' Example of the Visual Basic library's public API (UserAPI): a PT flash, the dew and bubble
+''' points and the phase envelope's critical point of a methane/ethane/propane natural gas, and the
+''' temperature where solid carbon dioxide appears in a methane/carbon dioxide gas, on the
+''' Peng-Robinson equation of state.
 ''' </summary>
 Module Program
 
@@ -27,6 +29,17 @@ Module Program
         Console.WriteLine("Bubble point temperature at 3 MPa: {0:F2} K", UserAPI.BubblePointT(Components, Amounts, 3.0, PengRobinson, True))
         Console.WriteLine("Dew point pressure at 220 K:       {0:F4} MPa", UserAPI.DewPointP(Components, Amounts, 220.0, PengRobinson, True) / 1000000.0)
         Console.WriteLine("Bubble point pressure at 220 K:    {0:F4} MPa", UserAPI.BubblePointP(Components, Amounts, 220.0, PengRobinson, True) / 1000000.0)
+
+        ' Phase envelope: CriticalPoint holds p (MPa), T (K), v (m³/mol) and Z.
+        Dim params As New CalculationData.CalculationParameters
+        params.SelectedModel_EOS = EquationsOfState.EquationOfStateModel.FromID(PengRobinson)
+        params.SetMixtureComposition(Components, Amounts)
+        Dim Envelope As New UserAPI.PhaseEnvelopeData(params)
+        Console.WriteLine("Critical point:                    {0:F4} MPa, {1:F2} K", Envelope.CriticalPoint(0), Envelope.CriticalPoint(1))
+
+        ' Solid temperature at 3 MPa: row 0 holds the first transition, its temperature and the solid.
+        Dim Solid(,,) As String = UserAPI.SolidTemperature({"Methane", "Carbon Dioxide"}, {0.9, 0.1}, 3.0, PengRobinson)
+        Console.WriteLine("Solid {0} appears in 10 % CO2 in methane at 3 MPa below {1:F2} K ({2})", Solid(0, 0, 2), CDbl(Solid(0, 0, 1)), Solid(0, 0, 0))
     End Sub
 
 End Module
