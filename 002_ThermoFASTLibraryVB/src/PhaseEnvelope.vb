@@ -16,8 +16,8 @@ Public Module PhaseEnvelope
     ''' compressibility factor), and rows 2 onward the curve points: block 0 holds p, T, v, v(liquid), Z,
     ''' Z(liquid), block 1 holds p, T, v(liquid), v, Z(liquid), Z (v in m³/mol), each curve from low
     ''' pressure up to the critical point; p = 0 marks no point.
-    ''' "Point": the curves about the given T (or, with T = 0, the given P): rows 2 to 4 hold three
-    ''' points, (row, block, 0) = p and (row, block, 1) = T, and the last row holds at (·, 0, 0) the
+    ''' "Point": the curves about the given T (or, with T = 0, the given P), from SaturationPoint or,
+    ''' where that fails, from the traced envelope: rows 2 to 4 hold three points, (row, block, 0) = p and (row, block, 1) = T, and the last row holds at (·, 0, 0) the
     ''' index that DewPointPressure_FULL reads (4).
     ''' </summary>
     ''' <param name="Mode">"NORMAL" or "Point"</param>
@@ -25,15 +25,18 @@ Public Module PhaseEnvelope
     ''' <param name="Dew">Point mode: trace the dew curve</param>
     ''' <param name="T">Point mode: the temperature (K), or 0</param>
     ''' <param name="P">Point mode: the pressure (MPa) when T = 0</param>
-    ''' <param name="LocateFurthestPoint">Not used</param>
+    ''' <param name="LocateFurthestPoint">Point mode: take the traced points about the last crossing of T (or P), such
+    ''' as the upper (retrograde) dew point</param>
     Public Function PhaseEnvelope(ByRef params As CalculationParameters, ByVal z() As Double, ByVal Mode As String, ByVal Bubble As Boolean, ByVal Dew As Boolean,
                                   ByVal T As Double, ByVal P As Double, ByVal LocateFurthestPoint As Boolean) As Double(,,)
         If Mode = "Point" Then
             Dim Envelope(5, 1, 5) As Double
+            Dim Traced(,,) As Double = Nothing
             For Block As Integer = 0 To 1
                 If Not If(Block = 0, Dew, Bubble) Then Continue For
-                Dim Guess As Double = 0
+                Dim Guess As Double = 0, Found As Boolean = Not LocateFurthestPoint
                 For i As Integer = 0 To 2
+                    If LocateFurthestPoint Then Exit For
                     ' Three points 1 K (or 2 % in pressure) apart about the given value
                     Dim Point() As Double
                     If T <> 0 Then
@@ -45,6 +48,21 @@ Public Module PhaseEnvelope
                     End If
                     Envelope(2 + i, Block, 0) = Point(1) / 1000000.0
                     Envelope(2 + i, Block, 1) = Point(0)
+                    If Point(0) = 0 Then Found = False
+                Next
+                If Found Then Continue For
+                ' Otherwise the three traced points about the first crossing of T (or P) on the
+                ' curve, going from low pressure to the critical point, or about the last one.
+                If Traced Is Nothing Then Traced = PhaseEnvelope(params, z, "NORMAL", False, False, 0, 0, False)
+                Dim Key As Integer = If(T <> 0, 1, 0), Value As Double = If(T <> 0, T, P)
+                For Offset As Integer = 0 To Traced.GetLength(0) - 5
+                    Dim Row As Integer = If(LocateFurthestPoint, Traced.GetLength(0) - 2 - Offset, 3 + Offset)
+                    If Traced(Row + 1, Block, 0) <> 0 AndAlso (Traced(Row, Block, Key) - Value) * (Traced(Row + 1, Block, Key) - Value) <= 0 Then
+                        For i As Integer = 0 To 2
+                            Envelope(2 + i, Block, 0) = Traced(Row - 1 + i, Block, 0) : Envelope(2 + i, Block, 1) = Traced(Row - 1 + i, Block, 1)
+                        Next
+                        Exit For
+                    End If
                 Next
             Next
             Envelope(5, 0, 0) = 4

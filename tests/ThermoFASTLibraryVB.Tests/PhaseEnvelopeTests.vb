@@ -51,6 +51,23 @@ Public Class PhaseEnvelopeTests
     End Sub
 
     <Fact>
+    Public Sub FlashCalculations_FindsTheRetrogradeDewPointAsTheFurthestPoint()
+        ' 262 K lies between the critical temperature and the cricondentherm: two dew pressures.
+        Dim Pressures(1) As Double
+        For Each Furthest As Boolean In {False, True}
+            Dim params = Feed({0.7, 0.2, 0.1})
+            params.FlashType = "Dew"
+            params.Temperature(0) = 262.0
+            params.FindLastPoint_PE = Furthest
+            UserCalculations.FlashCalculations(params)
+            Pressures(If(Furthest, 1, 0)) = params.Pressure(0)
+        Next
+
+        Assert.InRange(Pressures(0), 2000000.0, 5000000.0)
+        Assert.InRange(Pressures(1), 7500000.0, 8500000.0)
+    End Sub
+
+    <Fact>
     Public Sub PhaseEnvelopeData_OfAnEmptyFeedReportsNoEnvelope()
         Dim params = Feed({0.0, 0.0, 0.0})
         Dim Envelope As New UserAPI.PhaseEnvelopeData(params)
