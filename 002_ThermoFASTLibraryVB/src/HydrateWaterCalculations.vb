@@ -3423,7 +3423,8 @@ Public Module HydrateWaterCalculations
             dvH0 = dv_H0 / (GasConstant.Value * Rr) + dv_h2O / GasConstant.Value * (1 / T - 1 / Rr) + dhH0
 
             hw0 = Integral_hw_EnthalpyWater(T, "sI")
-            vB = Integral_vwB(p, T, LH01, "sI")
+            ' The integral is over the cell volume a0³; per mole of water it is scaled by NA / Nw.
+            vB = Integral_vwB(p, T, LH01, "sI") * GasConstant.Value / BoltzmannConstant.Value / Hyd_Nw(0)
             ' Empty-lattice water potential: R·T·(g°/(R·298.15) − ∫h/(R·T²)dT + ∫v dP/(R·T)).
             vw0 = GasConstant.Value * T * ((gw0B / (GasConstant.Value * Rr)) - hw0 + vB)
 
@@ -3495,7 +3496,7 @@ Public Module HydrateWaterCalculations
             dvH1 = dv_H1 / (GasConstant.Value * Rr) + dv_h2O1 / GasConstant.Value * (1 / T - 1 / Rr) + dhH1
 
             hw1 = Integral_hw_EnthalpyWater(T, "sII")
-            vB2B = Integral_vwB(p, T, LH02, "sII")
+            vB2B = Integral_vwB(p, T, LH02, "sII") * GasConstant.Value / BoltzmannConstant.Value / Hyd_Nw(1)
             vw1 = GasConstant.Value * T * ((gw0B1 / (GasConstant.Value * Rr)) - hw1 + vB2B)
 
             For ii = 0 To iIndex
