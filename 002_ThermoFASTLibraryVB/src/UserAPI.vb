@@ -746,7 +746,7 @@ Public Module UserAPI
                     If UnitSet.Composition.Type = PhysicalUnitType.MassComposition Then
                         Dim molesperkilomoleSolidvapour(2) As Double, molesperkilomoleSolidvapour_temp(2) As Double, n As Double
                         molesperkilomoleSolidvapour(0) = CType(result(0, pt, 3), Double) ' NCs Vapour
-                        molesperkilomoleSolidvapour(1) = CType(result(0, pt, 4), Double) ' Solid 1
+                        molesperkilomoleSolidvapour(1) = CType(result(0, pt, 4), Double) ' Liquid
                         '========================================================================================================================================
                         ' This routine is valid for calculations for systems with solids having only one component. This is true in most cases where the user is
                         ' studying separation of solids from vapour or liquid phase. This merely means that systems where both CO2 and water solidify are not

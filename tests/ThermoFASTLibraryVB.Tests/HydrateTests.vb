@@ -25,7 +25,9 @@ Public Class HydrateTests
 
         Assert.Equal("Finished", Low.Calculation)
         Assert.Equal("Structure I", Low.HydrateOutputs(0, 3))
-        Assert.InRange(CDbl(Low.HydrateOutputs(0, 5)), 273.0, 290.0)
+        ' Measured: 275.5 K at 3 MPa, 285.6 K at 10 MPa.
+        Assert.InRange(CDbl(Low.HydrateOutputs(0, 5)), 273.0, 282.0)
+        Assert.InRange(CDbl(High.HydrateOutputs(0, 5)), 283.0, 291.0)
         Assert.True(CDbl(High.HydrateOutputs(0, 5)) > CDbl(Low.HydrateOutputs(0, 5)) + 5)
         ' sI filled with methane: 8 guests to 46 waters at most.
         Assert.InRange(CDbl(Low.HydrateOutputs(0, 12)), 0.12, 8 / 54)
