@@ -5,7 +5,8 @@ Imports ThermoFAST_Library_VB.SaturationCalculations
 
 ''' <summary>
 ''' Phase envelopes of a feed on the selected cubic equation of state: the whole saturation line
-''' traced by continuation, or points about a given T or P from SaturationPoint. Pressures in the returned tables are in MPa, temperatures in K.
+''' traced by continuation, or points about a given T or P from SaturationPoint. Pressures in the
+''' returned tables are in MPa, temperatures in K.
 ''' </summary>
 Public Module PhaseEnvelope
 
@@ -13,12 +14,13 @@ Public Module PhaseEnvelope
     ''' The dew (block 0) and bubble (block 1) curves of a mixture.
     ''' "NORMAL": the saturation line traced from the dew point at 0.1 MPa through the critical point
     ''' down to the bubble point at 0.1 MPa; row 0 holds the critical point (k = 0 p, 1 T, 2 v, 4
-    ''' compressibility factor), and rows 2 onward the curve points: block 0 holds p, T, v, v(liquid), Z,
-    ''' Z(liquid), block 1 holds p, T, v(liquid), v, Z(liquid), Z (v in m³/mol), each curve from low
-    ''' pressure up to the critical point; p = 0 marks no point.
+    ''' compressibility factor), and rows 2 onward the curve points: block 0 holds p, T, v,
+    ''' v(liquid), Z, Z(liquid), block 1 holds p, T, v(liquid), v, Z(liquid), Z (v in m³/mol), each
+    ''' curve from low pressure up to the critical point; p = 0 marks no point.
     ''' "Point": the curves about the given T (or, with T = 0, the given P), from SaturationPoint or,
-    ''' where that fails, from the traced envelope: rows 2 to 4 hold three points, (row, block, 0) = p and (row, block, 1) = T, and the last row holds at (·, 0, 0) the
-    ''' index that DewPointPressure_FULL reads (4).
+    ''' where that fails, from the traced envelope: rows 2 to 4 hold three points, (row, block, 0) = p
+    ''' and (row, block, 1) = T, and the last row holds at (·, 0, 0) the index that
+    ''' DewPointPressure_FULL reads (4).
     ''' </summary>
     ''' <param name="Mode">"NORMAL" or "Point"</param>
     ''' <param name="Bubble">Point mode: trace the bubble curve</param>
