@@ -76,9 +76,9 @@ Public Class SolidTests
     End Sub
 
     <Fact>
-    Public Sub FlashCalculations_SkipsAFlashWithoutTemperature()
-        Dim params = Feed(Gas, {0.9, 0.1}, 3.0, 0.0)
-        params.FlashType = "Flash"
+    Public Sub FlashCalculations_SkipsADewPointWithBothTemperatureAndPressureGiven()
+        Dim params = Feed(Gas, {0.9, 0.1}, 3.0, 190.0)
+        params.FlashType = "Dew"
 
         Assert.Equal(-1000.0, UserCalculations.FlashCalculations(params)(0, 0, 0))
     End Sub
