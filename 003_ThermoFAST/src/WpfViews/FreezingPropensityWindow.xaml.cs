@@ -490,8 +490,8 @@ namespace ThermoFAST.WpfViews
                 AxislineColor = OxyColors.Gray,
                 AxislineStyle = LineStyle.Solid,
                 AxislineThickness = 1,
-                MajorGridlineStyle = LineStyle.Hidden,
-                MinorGridlineStyle = LineStyle.Hidden,
+                MajorGridlineStyle = LineStyle.None,
+                MinorGridlineStyle = LineStyle.None,
                 StartPosition = 0,
                 EndPosition = 1,
             };
