@@ -216,7 +216,7 @@ namespace ThermoFAST.WpfViews
                         var pressure = Unit.Convert(
                             hydrate.Pressure, pressureUnit, Unit.Megapascals);
                         predictions.Add(calculation.Hydrate(guestNames,
-                            hydrate.MoleFraction1, hydrate.MoleFraction2,
+                            hydrate.Composition1, hydrate.Composition2,
                             waterMoleFraction, pressure, hydrate.Temperature,
                             temperatureUnit));
                     }
@@ -271,6 +271,9 @@ namespace ThermoFAST.WpfViews
                             : "Model minus measured / " + temperatureUnit,
                         $"ModelCells[{i}].Residual");
                 }
+
+                // Each row's explanation of its predictions (the model used, or why none).
+                AddComparisonColumn("Model note", "ModelNote");
             });
         }
 
