@@ -31,6 +31,8 @@ Public Module PhaseEnvelope
     ''' as the upper (retrograde) dew point</param>
     Public Function PhaseEnvelope(ByRef params As CalculationParameters, ByVal z() As Double, ByVal Mode As String, ByVal Bubble As Boolean, ByVal Dew As Boolean,
                                   ByVal T As Double, ByVal P As Double, ByVal LocateFurthestPoint As Boolean) As Double(,,)
+        ' The feed may come as mole amounts (PhaseEnvelopeData passes OverallComposition as given)
+        z = UtilityFunctions.Normalise(z.Clone())
         If Mode = "Point" Then
             Dim Envelope(5, 1, 5) As Double
             Dim Traced(,,) As Double = Nothing
