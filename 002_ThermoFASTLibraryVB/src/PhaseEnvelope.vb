@@ -83,20 +83,31 @@ Public Module PhaseEnvelope
         Dim X(M) As Double
         For i As Integer = 0 To N : X(i) = Log(Start(2 + i) / z(i)) : Next
         X(N + 1) = Log(Start(0)) : X(N + 2) = Log(Start(1))
-        ' The component whose ln K is largest changes sign where the line passes the critical point.
-        Dim Reference As Integer = 0
-        For i As Integer = 0 To N
-            If Abs(X(i)) > Abs(X(Reference)) Then Reference = i
-        Next
-        Dim Sign0 As Double = Sign(X(Reference))
         Dim DewPoints As New List(Of Double()), BubblePoints As New List(Of Double())
         Dim Critical() As Double = Nothing
         Dim Spec As Integer = N + 2, Stp As Double = 0.05
         Dim Xprev() As Double = Nothing, Tangent(M) As Double
         Tangent(Spec) = 1
         For Count As Integer = 1 To 600
+            ' All ln K pass zero together at the critical point. The step crosses it where ln K of
+            ' the component that leads at the last point (the largest |ln K|) changes sign: that
+            ' ln K is then specified at minus its last value, and the feed and incipient phases
+            ' change roles for this and every later point. The roles stay fixed within the Newton
+            ' iterations, and a point whose leading ln K changes sign otherwise is refused.
+            Dim Lead As Integer = 0, Crossing As Boolean = False
+            If Xprev IsNot Nothing And Critical Is Nothing Then
+                For i As Integer = 0 To N
+                    If Abs(Xprev(i)) > Abs(Xprev(Lead)) Then Lead = i
+                Next
+                Crossing = Sign(X(Lead)) <> Sign(Xprev(Lead))
+                If Crossing Then
+                    Spec = Lead
+                    For i As Integer = 0 To M : X(i) = Xprev(i) - Tangent(i) * 2 * Xprev(Lead) / Tangent(Lead) : Next
+                End If
+            End If
             Dim J(,) As Double = Nothing
-            If Not EnvelopeNewton(params, z, X, Spec, Sign0, Reference, J) Then
+            If Not EnvelopeNewton(params, z, X, Spec, Critical Is Nothing Xor Crossing, J) OrElse
+               (Xprev IsNot Nothing And Critical Is Nothing And Not Crossing AndAlso Sign(X(Lead)) <> Sign(Xprev(Lead))) Then
                 If Xprev Is Nothing Or Stp < 0.0001 Then Exit For
                 Stp /= 2
                 For i As Integer = 0 To M : X(i) = Xprev(i) + Tangent(i) * Stp : Next
@@ -108,9 +119,9 @@ Public Module PhaseEnvelope
             Dim Sum As Double = 0
             For i As Integer = 0 To N : Point(2 + i) = z(i) * Exp(X(i)) : Sum += Point(2 + i) : Next
             For i As Integer = 0 To N : Point(2 + i) /= Sum : Next
-            If Xprev IsNot Nothing AndAlso Sign(X(Reference)) <> Sign(Xprev(Reference)) And Critical Is Nothing Then
-                ' The critical point lies where ln K of the reference component is zero.
-                Dim f As Double = Xprev(Reference) / (Xprev(Reference) - X(Reference))
+            If Crossing Then
+                ' The critical point lies where the leading ln K is zero.
+                Dim f As Double = Xprev(Lead) / (Xprev(Lead) - X(Lead))
                 Critical = {Exp(Xprev(N + 2) + f * (X(N + 2) - Xprev(N + 2))), Exp(Xprev(N + 1) + f * (X(N + 1) - Xprev(N + 1)))}
             End If
             If Critical Is Nothing Then DewPoints.Add(Point) Else BubblePoints.Add(Point)
@@ -122,8 +133,13 @@ Public Module PhaseEnvelope
             If Inv Is Nothing Then Exit For
             Dim dXdS(M) As Double, Dot As Double = 0
             For i As Integer = 0 To M : dXdS(i) = Inv(i, M) : Next
-            Dim NewSpec As Integer = 0
-            For i As Integer = 0 To M
+            ' Near the critical point, where every |ln K| is small, a ln K stays the specified
+            ' variable: with T or P specified the Newton steps fall onto the trivial solution (all
+            ' K = 1), and the T and P entries of the tangent are differences of nearly equal
+            ' fugacities there.
+            Dim NewSpec As Integer = 0, LargestLnK As Double = 0
+            For i As Integer = 0 To N : LargestLnK = Max(LargestLnK, Abs(X(i))) : Next
+            For i As Integer = 0 To If(LargestLnK < 0.25, N, M)
                 If Abs(dXdS(i)) > Abs(dXdS(NewSpec)) Then NewSpec = i
             Next
             For i As Integer = 0 To M : dXdS(i) /= dXdS(NewSpec) : Dot += dXdS(i) * Tangent(i) : Next
@@ -165,21 +181,20 @@ Public Module PhaseEnvelope
     ''' <summary>
     ''' Newton iterations on the saturation-line equations ln Ki + ln φi(incipient) − ln φi(feed) = 0,
     ''' Σ zi·Ki = 1 and X(Spec) fixed, with a forward-difference Jacobian. The feed is the vapour
-    ''' while ln K of the reference component keeps its starting sign (the dew side), the liquid
-    ''' past it.
+    ''' on the dew side, the liquid past the critical point.
     ''' </summary>
     ''' <returns>True when converged; J holds the Jacobian at the solution</returns>
     Private Function EnvelopeNewton(ByRef params As CalculationParameters, ByVal z() As Double, ByRef X() As Double, ByVal Spec As Integer,
-                                    ByVal Sign0 As Double, ByVal Reference As Integer, ByRef J(,) As Double) As Boolean
+                                    ByVal DewSide As Boolean, ByRef J(,) As Double) As Boolean
         Dim M As Integer = X.Length - 1
         Dim S As Double = X(Spec)
         For Iteration As Integer = 1 To 25
-            Dim F() As Double = EnvelopeResiduals(params, z, X, Spec, S, Sign0, Reference)
+            Dim F() As Double = EnvelopeResiduals(params, z, X, Spec, S, DewSide)
             ReDim J(M, M)
             For k As Integer = 0 To M
                 Dim Xh() As Double = X.Clone()
                 Xh(k) += 0.000001
-                Dim Fh() As Double = EnvelopeResiduals(params, z, Xh, Spec, S, Sign0, Reference)
+                Dim Fh() As Double = EnvelopeResiduals(params, z, Xh, Spec, S, DewSide)
                 For i As Integer = 0 To M : J(i, k) = (Fh(i) - F(i)) / 0.000001 : Next
             Next
             Dim Norm As Double = 0
@@ -199,14 +214,13 @@ Public Module PhaseEnvelope
 
     ''' <summary>The residuals of the saturation-line equations at X (see EnvelopeNewton).</summary>
     Private Function EnvelopeResiduals(ByRef params As CalculationParameters, ByVal z() As Double, ByVal X() As Double, ByVal Spec As Integer, ByVal S As Double,
-                                       ByVal Sign0 As Double, ByVal Reference As Integer) As Double()
+                                       ByVal DewSide As Boolean) As Double()
         Dim N As Integer = params.NComps
         Dim T As Double = Exp(X(N + 1)), P As Double = Exp(X(N + 2))
         Dim w(N) As Double, Sum As Double = 0
         For i As Integer = 0 To N : w(i) = z(i) * Exp(X(i)) : Sum += w(i) : Next
         Dim Incipient() As Double = w.Clone()
         For i As Integer = 0 To N : Incipient(i) /= Sum : Next
-        Dim DewSide As Boolean = Sign(X(Reference)) = Sign0
         Dim PhiW() As Double = FugacityCoefficients(params, T, P, Incipient, If(DewSide, EOSPhaseType.Liquid, EOSPhaseType.Vapour), params.BIP_Calculations)
         Dim PhiZ() As Double = FugacityCoefficients(params, T, P, z, If(DewSide, EOSPhaseType.Vapour, EOSPhaseType.Liquid), params.BIP_Calculations)
         Dim F(N + 2) As Double

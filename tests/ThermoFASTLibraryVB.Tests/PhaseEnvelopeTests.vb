@@ -40,6 +40,34 @@ Public Class PhaseEnvelopeTests
     End Sub
 
     <Fact>
+    Public Sub PhaseEnvelopeData_OfAGasWithPentaneAndHexaneMeetsAtTheCriticalPoint()
+        ' Mole amounts of a natural gas with 1 % each of n-pentane and n-hexane, summing to 101.
+        Dim Gas() As String = {"Methane", "Ethane", "Propane", "n-Butane", "Carbon Dioxide", "Nitrogen", "n-Pentane", "n-Hexane"}
+        Dim Amounts() As Double = {85, 6, 3, 2, 2, 2, 1, 1}
+        Dim params As New CalculationData.CalculationParameters
+        params.SelectedModel_EOS = EquationsOfState.EquationOfStateModel.FromID(EquationsOfState.EOSModelID.Cubic_PengRobinson)
+        params.SetMixtureComposition(Gas, Amounts)
+        Dim Envelope As New UserAPI.PhaseEnvelopeData(params)
+        Dim Dew(,) As Double = Envelope.DewPointCurve, Bubble(,) As Double = Envelope.BubblePointCurve
+        Dim Pc As Double = Envelope.CriticalPoint(0), Tc As Double = Envelope.CriticalPoint(1)
+
+        Assert.Null(params.OutputMessage)
+        Assert.InRange(Tc, 200.0, 250.0)
+        ' Both curves end at the critical point, which lies below the cricondenbar of the dew curve.
+        Assert.Equal(Tc, Dew(Dew.GetLength(0) - 1, 1), 1)
+        Assert.Equal(Tc, Bubble(Bubble.GetLength(0) - 1, 1), 1)
+        Dim Cricondenbar As Double = 0
+        For i As Integer = 0 To Dew.GetLength(0) - 1 : Cricondenbar = Math.Max(Cricondenbar, Dew(i, 0)) : Next
+        Assert.True(Cricondenbar > Pc + 1)
+        ' The bubble curve runs from the critical point down to low pressure, and a point on it
+        ' is the bubble point that UserAPI.BubblePointT finds at its pressure.
+        Dim Row As Integer = Bubble.GetLength(0) - 1
+        Do While Bubble(Row, 0) > 0.6 * Pc : Row -= 1 : Loop
+        Assert.True(Bubble(Row, 0) < Pc - 1)
+        Assert.Equal(Bubble(Row, 1), UserAPI.BubblePointT(Gas, Amounts, Bubble(Row, 0), EquationsOfState.EOSModelID.Cubic_PengRobinson, True), 1)
+    End Sub
+
+    <Fact>
     Public Sub PhaseEnvelopeData_OfOneComponentIsItsVapourPressureCurve()
         Dim Envelope As New UserAPI.PhaseEnvelopeData(Feed({0.0, 1.0, 0.0}))
 
