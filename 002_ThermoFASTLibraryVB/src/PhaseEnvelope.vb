@@ -90,16 +90,17 @@ Public Module PhaseEnvelope
         Tangent(Spec) = 1
         For Count As Integer = 1 To 600
             ' All ln K pass zero together at the critical point. The step crosses it where ln K of
-            ' the component that leads at the last point (the largest |ln K|) changes sign: that
-            ' ln K is then specified at minus its last value, and the feed and incipient phases
-            ' change roles for this and every later point. The roles stay fixed within the Newton
-            ' iterations, and a point whose leading ln K changes sign otherwise is refused.
+            ' the component that leads at the last point (the largest |ln K|) would change sign or
+            ' come within half its value of zero: that ln K is then specified at minus its last
+            ' value, and the feed and incipient phases change roles for this and every later
+            ' point. The roles stay fixed within the Newton iterations, and a point whose leading
+            ' ln K changes sign otherwise is refused.
             Dim Lead As Integer = 0, Crossing As Boolean = False
             If Xprev IsNot Nothing And Critical Is Nothing Then
                 For i As Integer = 0 To N
                     If Abs(Xprev(i)) > Abs(Xprev(Lead)) Then Lead = i
                 Next
-                Crossing = Sign(X(Lead)) <> Sign(Xprev(Lead))
+                Crossing = Sign(X(Lead)) <> Sign(Xprev(Lead)) Or Abs(X(Lead)) < Abs(Xprev(Lead)) / 2
                 If Crossing Then
                     Spec = Lead
                     For i As Integer = 0 To M : X(i) = Xprev(i) - Tangent(i) * 2 * Xprev(Lead) / Tangent(Lead) : Next
@@ -202,7 +203,9 @@ Public Module PhaseEnvelope
             If Double.IsNaN(Norm) Then Return False
             If Norm < 0.000000001 Then Return True
             Dim Inv(,) As Double = Inverse(params, J)
-            If Inv Is Nothing Then Return False
+            ' A singular Jacobian fails this solve only, and the step is then shortened; the Kill
+            ' flag that Inverse sets would refuse every later inverse of the trace.
+            If Inv Is Nothing Then params.Kill = False : Return False
             Dim dX() As Double = MatrixMultiplication_NxN_Nx1_Fixed(Inv, F)
             Dim Largest As Double = 0
             For i As Integer = 0 To M : Largest = Max(Largest, Abs(dX(i))) : Next
