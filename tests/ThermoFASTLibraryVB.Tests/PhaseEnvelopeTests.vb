@@ -41,11 +41,13 @@ Public Class PhaseEnvelopeTests
 
     <Fact>
     Public Sub PhaseEnvelopeData_OfAGasWithPentaneAndHexaneMeetsAtTheCriticalPoint()
-        ' Mole amounts of a natural gas with 1 % each of n-pentane and n-hexane, summing to 101.
+        ' Mole amounts of a natural gas with 1 % each of n-pentane and n-hexane, summing to 102, on
+        ' the Wilson-Redlich-Kwong equation of state.
         Dim Gas() As String = {"Methane", "Ethane", "Propane", "n-Butane", "Carbon Dioxide", "Nitrogen", "n-Pentane", "n-Hexane"}
         Dim Amounts() As Double = {85, 6, 3, 2, 2, 2, 1, 1}
+        Dim Model As Integer = EquationsOfState.EOSModelID.Cubic_WilsonRedlichKwong
         Dim params As New CalculationData.CalculationParameters
-        params.SelectedModel_EOS = EquationsOfState.EquationOfStateModel.FromID(EquationsOfState.EOSModelID.Cubic_PengRobinson)
+        params.SelectedModel_EOS = EquationsOfState.EquationOfStateModel.FromID(Model)
         params.SetMixtureComposition(Gas, Amounts)
         Dim Envelope As New UserAPI.PhaseEnvelopeData(params)
         Dim Dew(,) As Double = Envelope.DewPointCurve, Bubble(,) As Double = Envelope.BubblePointCurve
@@ -64,7 +66,7 @@ Public Class PhaseEnvelopeTests
         Dim Row As Integer = Bubble.GetLength(0) - 1
         Do While Bubble(Row, 0) > 0.6 * Pc : Row -= 1 : Loop
         Assert.True(Bubble(Row, 0) < Pc - 1)
-        Assert.Equal(Bubble(Row, 1), UserAPI.BubblePointT(Gas, Amounts, Bubble(Row, 0), EquationsOfState.EOSModelID.Cubic_PengRobinson, True), 1)
+        Assert.Equal(Bubble(Row, 1), UserAPI.BubblePointT(Gas, Amounts, Bubble(Row, 0), Model, True), 1)
     End Sub
 
     <Fact>
