@@ -11,6 +11,12 @@ namespace ThermoFAST
             flashCalculator?.Invalidate();
             if (solidCalculator != null) solidCalculator.OutputValid = false;
             if (hydrateCalculator != null) hydrateCalculator.OutputValid = false;
+            precipitationCurveCalculator?.ClearOutputs();
+            solubilityCurveCalculator?.ClearOutputs();
+            freezingPropensityCalculator?.ClearOutputs();
+            phasePropertiesCalculator?.ClearOutputs();
+            phaseEnvelopeCalculator?.Invalidate();
+            if (hydrateEquilibriumCurveCalculator != null) hydrateEquilibriumCurveCalculator.OutputValid = false;
         }
     }
 }
