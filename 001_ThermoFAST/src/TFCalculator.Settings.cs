@@ -24,10 +24,10 @@ namespace ThermoFAST
         };
 
         /// <summary>
-        /// Whether the disclaimer is shown at start; it is shown until the settings of a run that
-        /// showed it have been saved.
+        /// Whether the disclaimer is shown at start; the start window's "show this window on
+        /// startup" box sets it, and the settings file keeps it.
         /// </summary>
-        public bool ShowDisclaimer { get; private set; } = true;
+        public bool ShowDisclaimer { get; set; } = true;
 
         /// <summary>Whether switching automatic model selection off still warns, once.</summary>
         public bool ShowAutomaticModelWarning { get; set; } = true;
@@ -198,14 +198,14 @@ namespace ThermoFAST
         }
 
         /// <summary>
-        /// Writes the general settings; a run that saves them has shown the disclaimer.
+        /// Writes the general settings.
         /// </summary>
         void WriteGeneralSettings()
         {
             Directory.CreateDirectory(UserDataDirectory);
             var settings = new GeneralSettings
             {
-                ShowDisclaimer = false,
+                ShowDisclaimer = ShowDisclaimer,
                 ShowAutomaticModelWarning = ShowAutomaticModelWarning,
                 ShowBipEditWarning = ShowBipEditWarning,
                 ShowElectrolytesNotice = ShowElectrolytesNotice,

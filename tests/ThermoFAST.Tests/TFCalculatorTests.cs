@@ -163,6 +163,7 @@ namespace ThermoFAST.Tests
             int unitUpdates = 0;
             var calculator = Start(() => unitUpdates++);
             Assert.True(calculator.ShowDisclaimer);
+            calculator.ShowDisclaimer = false;
             calculator.ShowBipEditWarning = false;
             calculator.ShowElectrolytesNotice = false;
             calculator.LastCustomCaseLoadDirectory = directory;
