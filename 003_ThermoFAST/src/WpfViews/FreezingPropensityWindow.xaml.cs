@@ -26,6 +26,7 @@ using ThermoFAST.Physical;
 using ThermoFAST.Solid;
 using ThermoFAST.WpfControls;
 using ThermoFAST.Utility;
+using UIElement = System.Windows.UIElement;
 
 namespace ThermoFAST.WpfViews
 {

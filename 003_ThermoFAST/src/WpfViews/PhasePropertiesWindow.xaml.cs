@@ -29,6 +29,7 @@ using ThermoFAST.Utility;
 using ThermoFAST.WpfControls;
 using Misc = ThermoFAST.Utility.Misc;
 using Calculator = ThermoFAST.PhaseProperties.Calculator;
+using UIElement = System.Windows.UIElement;
 
 namespace ThermoFAST.WpfViews
 {

@@ -24,6 +24,7 @@ using ThermoFAST.Message;
 using ThermoFAST.Utility;
 using ThermoFAST.WpfControls;
 using ThermoFAST.Solid;
+using UIElement = System.Windows.UIElement;
 
 namespace ThermoFAST.WpfViews
 {

@@ -21,6 +21,7 @@ using ThermoFAST.Physical;
 using ThermoFAST.Solid;
 using ThermoFAST.Utility;
 using ThermoFAST.WpfControls;
+using UIElement = System.Windows.UIElement;
 
 namespace ThermoFAST.WpfViews
 {
