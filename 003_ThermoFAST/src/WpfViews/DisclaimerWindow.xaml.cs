@@ -1,6 +1,6 @@
 /*
- * Disclaimer dialog whose OK button closes it and whose hyperlink opens the end user license
- * agreement through Documentation.ShowEula.
+ * Disclaimer dialog showing the disclaimer text of DisclaimerContent; its OK button closes it and
+ * its licence hyperlink opens the end user license agreement through Documentation.ShowEula.
  */
 using System.Windows;
 using ThermoFAST.Utility;
