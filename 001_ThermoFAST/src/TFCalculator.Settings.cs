@@ -3,7 +3,7 @@
  * dialogs remember, the display units and models, and the files that keep them between runs. The
  * general settings are written as JSON to UserSettingsFile; the models and units go to their own
  * files through their Save methods. This part also deletes and rereads the user's component sets
- * and puts the session back to its defaults.
+ * and puts the program back to its defaults.
  */
 using System;
 using System.Collections.Generic;
@@ -175,7 +175,7 @@ namespace ThermoFAST
         }
 
         /// <summary>
-        /// Puts the session back to how a run starts: the built-in component set, the empty
+        /// Puts the program back to how a run starts: the built-in component set, the empty
         /// default mixture, and the units and models the user saved as defaults, else the
         /// program's.
         /// </summary>
