@@ -596,7 +596,7 @@ internal sealed class ExperimentalModelComparison
         double? modelTemperature = null;
         int count = 0;
         if (!Positive(p)) result.Note = "Measured pressure is required to locate the solid transition.";
-        else if (Wrapper.SolidTransitions(p!.Value, ref count, model.Messages))
+        else if (Wrapper.FindSolidTransitions(p!.Value, out count, out _, model.Messages))
         {
             for (int index = 1; index <= count; index++)
             {
