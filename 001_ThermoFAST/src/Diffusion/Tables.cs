@@ -2,56 +2,31 @@
  * The tables the diffusion windows show: Maxwell–Stefan diffusivities of each pair, Fick diffusion
  * coefficients and the thermodynamic factor matrix, a row per phase and component, and the
  * self-diffusion coefficients of the pure components. Rows are refilled in place, so a grid handed
- * the rows once follows every run; the headers name the value columns as the windows parse them,
- * "D(i,j)" and "D(i,k)"/"Γ(i,k)" with k the column's component; ToString gives tab-separated text
- * for the clipboard.
+ * the rows once follows every run (they are the flash tables' OutputTable); the headers name the
+ * value columns as the windows parse them, "D(i,j)" and "D(i,k)"/"Γ(i,k)" with k the column's
+ * component; ToString gives tab-separated text for the clipboard.
  */
 using System;
 using System.Collections.Generic;
-using System.Collections.ObjectModel;
 using System.Linq;
 using ThermoFAST.Physical;
 
 namespace ThermoFAST.Diffusion
 {
     /// <summary>
-    /// Rows of diffusion output with their column headers.
+    /// Rows of diffusion output with their column headers, which a new table already holds.
     /// </summary>
-    public abstract class DiffusionTable<TRow>
+    public abstract class DiffusionTable<TRow> : Flash.OutputTable<TRow>
     {
-        private readonly Func<TRow, IEnumerable<string>> cells;
-
-        /// <summary>The rows, refilled in place by each calculation.</summary>
-        public ObservableCollection<TRow> Items { get; } = new ObservableCollection<TRow>();
-
-        /// <summary>The column headers: the names first, then the value columns.</summary>
-        public string[] ColumnNames { get; protected set; }
-
-        /// <summary>The number of columns.</summary>
-        public int ColumnCount => ColumnNames.Length;
-
-        /// <summary>Makes an empty table with its headers; cells gives a row's text, names then values.</summary>
-        protected DiffusionTable(string[] columnNames, Func<TRow, IEnumerable<string>> cells)
+        /// <summary>
+        /// Makes an empty table with its headers; name gives a row's name cells joined by tabs,
+        /// values its values.
+        /// </summary>
+        protected DiffusionTable(string[] columnNames, Func<TRow, string> name, Func<TRow, IEnumerable<double>> values)
+            : base(name, values)
         {
-            ColumnNames = columnNames;
-            this.cells = cells;
+            Fill(columnNames, Enumerable.Empty<TRow>());
         }
-
-        /// <summary>Replaces the headers and the rows.</summary>
-        internal void Fill(string[] columnNames, IEnumerable<TRow> rows)
-        {
-            Items.Clear();
-            ColumnNames = columnNames;
-            foreach (var row in rows)
-                Items.Add(row);
-        }
-
-        /// <summary>The table as tab-separated lines, headers first.</summary>
-        public override string ToString() =>
-            string.Join("\t", ColumnNames) + string.Concat(Items.Select(row => "\n" + string.Join("\t", cells(row))));
-
-        /// <summary>Values as the tables show them.</summary>
-        protected static IEnumerable<string> Format(IEnumerable<double> values) => values.Select(value => Validation.FormatDouble(value));
     }
 
     /// <summary>
@@ -61,7 +36,7 @@ namespace ThermoFAST.Diffusion
     {
         public MSDiffusionCoefficientTable()
             : base(new[] { "Phase", "Component 1", "Component 2", "D(i,j)" },
-                row => new[] { row.PhaseName, row.ComponentName1, row.ComponentName2 }.Concat(Format(new[] { row.Dij })))
+                row => row.PhaseName + "\t" + row.ComponentName1 + "\t" + row.ComponentName2, row => new[] { row.Dij })
         {
         }
     }
@@ -73,7 +48,7 @@ namespace ThermoFAST.Diffusion
     public class FickDiffusionCoefficientTable : DiffusionTable<FickDiffusionCoefficientRow>
     {
         public FickDiffusionCoefficientTable()
-            : base(new[] { "Phase", "Component" }, row => new[] { row.PhaseName, row.ComponentName }.Concat(Format(row.Values)))
+            : base(new[] { "Phase", "Component" }, row => row.PhaseName + "\t" + row.ComponentName, row => row.Values)
         {
         }
     }
@@ -84,7 +59,7 @@ namespace ThermoFAST.Diffusion
     public class ThermodynamicFactorTable : DiffusionTable<ThermodynamicFactorRow>
     {
         public ThermodynamicFactorTable()
-            : base(new[] { "Phase", "Component" }, row => new[] { row.PhaseName, row.ComponentName }.Concat(Format(row.Values)))
+            : base(new[] { "Phase", "Component" }, row => row.PhaseName + "\t" + row.ComponentName, row => row.Values)
         {
         }
     }
@@ -100,7 +75,7 @@ namespace ThermoFAST.Diffusion
         /// <summary>Makes an empty table whose values are in the diffusivity unit of units.</summary>
         public SelfDiffusionCoefficientTable(UnitSet units)
             : base(new[] { "Phase", "Component", "Self-Diffusion Coefficient" },
-                row => new[] { row.PhaseName, row.ComponentName }.Concat(Format(row.Values)))
+                row => row.PhaseName + "\t" + row.ComponentName, row => row.Values)
         {
             unit = units.DiffusivityUnit;
         }
