@@ -1,5 +1,4 @@
 using System;
-using System.IO;
 using System.Linq;
 using ThermoFAST.Diffusion;
 using ThermoFAST.Message;
@@ -14,32 +13,13 @@ namespace ThermoFAST.Tests
     /// calculators the windows build.
     /// </summary>
     [Collection("UserData")]
-    public class DiffusionTests : IDisposable
+    public class DiffusionTests : UserDataTest
     {
-        private readonly string directory = Path.Combine(Path.GetTempPath(), "ThermoFAST.Tests." + Guid.NewGuid().ToString("N"));
-        private readonly TFCalculator controller;
         private readonly Calculator diffusion;
 
         public DiffusionTests()
         {
-            TFCalculator.ConfigureUserDataDirectory(directory);
-            controller = new TFCalculator(TFCalculator.HostApplication.Desktop, null, null);
             diffusion = controller.DiffusionCalculator;
-        }
-
-        public void Dispose()
-        {
-            if (Directory.Exists(directory))
-                Directory.Delete(directory, true);
-        }
-
-        private void Compose(params string[] names)
-        {
-            foreach (var name in names)
-                controller.SelectedComponents.Items.Add(controller.ComponentSet.FromName(name));
-            controller.UpdateUserMixtureFromSelectedComponents();
-            foreach (var component in controller.UserMixture.Items)
-                component.Weight = 1;
         }
 
         private void Run(double p, double t)
@@ -55,7 +35,7 @@ namespace ThermoFAST.Tests
         [Fact]
         public void BinaryGasGivesFullerDiffusivityAndEqualFickCoefficient()
         {
-            Compose("Methane", "Nitrogen");
+            Compose(("Methane", 1), ("Nitrogen", 1));
             Run(0.101325, 298.15);
 
             var pair = Assert.Single(diffusion.MSDiffusionCoefficientTable.Items);
@@ -72,7 +52,7 @@ namespace ThermoFAST.Tests
         [Fact]
         public void LiquidMixtureDiffusesFarSlowerThanGas()
         {
-            Compose("Benzene", "n-Heptane");
+            Compose(("Benzene", 1), ("n-Heptane", 1));
             Run(0.1, 450);
             var gas = Assert.Single(diffusion.MSDiffusionCoefficientTable.Items);
             Assert.Equal("Vapour", gas.PhaseName);
@@ -93,7 +73,7 @@ namespace ThermoFAST.Tests
         [Fact]
         public void SelfDiffusionOfEachPureComponent()
         {
-            Compose("Methane", "Nitrogen");
+            Compose(("Methane", 1), ("Nitrogen", 1));
             controller.UserUnits.DiffusivityUnit = Unit.SquareCentimetresPerSecond;
             Run(0.101325, 298.15);
             double mixture = diffusion.MSDiffusionCoefficientTable.Items[0].Dij;
@@ -128,7 +108,7 @@ namespace ThermoFAST.Tests
         [Fact]
         public void NaNPressureOrTemperatureIsNotValid()
         {
-            Compose("Methane", "Nitrogen");
+            Compose(("Methane", 1), ("Nitrogen", 1));
             diffusion.Pressure = double.NaN;
             diffusion.Temperature = 300;
             Assert.False(diffusion.IsValid);

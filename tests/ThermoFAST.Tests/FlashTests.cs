@@ -1,5 +1,4 @@
 using System;
-using System.IO;
 using System.Linq;
 using ThermoFAST.Flash;
 using ThermoFAST.Message;
@@ -13,33 +12,14 @@ namespace ThermoFAST.Tests
     /// its properties in the user's units, then IsValid, Run and the output tables.
     /// </summary>
     [Collection("UserData")]
-    public class FlashTests : IDisposable
+    public class FlashTests : UserDataTest
     {
-        private readonly string directory = Path.Combine(Path.GetTempPath(), "ThermoFAST.Tests." + Guid.NewGuid().ToString("N"));
-        private readonly TFCalculator controller;
         private readonly Calculator flash;
 
         /// <summary>Methane and n-pentane, half and half, chosen as on the Fluid and Composition tabs.</summary>
         public FlashTests()
         {
-            TFCalculator.ConfigureUserDataDirectory(directory);
-            controller = new TFCalculator(TFCalculator.HostApplication.Desktop, null, null);
             flash = controller.FlashCalculator;
-        }
-
-        public void Dispose()
-        {
-            if (Directory.Exists(directory))
-                Directory.Delete(directory, true);
-        }
-
-        private void Compose(params (string Name, double Weight)[] components)
-        {
-            foreach (var (name, _) in components)
-                controller.SelectedComponents.Items.Add(controller.ComponentSet.FromName(name));
-            controller.UpdateUserMixtureFromSelectedComponents();
-            foreach (var (name, weight) in components)
-                controller.UserMixture.Items.Single(c => c.Name == name).Weight = weight;
         }
 
         private void Run(CalculationType type, double p = double.NaN, double t = double.NaN)

@@ -1,6 +1,5 @@
 using System;
 using System.Collections.Generic;
-using System.IO;
 using System.Linq;
 using System.Threading;
 using ThermoFAST.Message;
@@ -16,34 +15,15 @@ namespace ThermoFAST.Tests
     /// the tables.
     /// </summary>
     [Collection("UserData")]
-    public class PhaseEnvelopeTests : IDisposable
+    public class PhaseEnvelopeTests : UserDataTest
     {
-        private readonly string directory = Path.Combine(Path.GetTempPath(), "ThermoFAST.Tests." + Guid.NewGuid().ToString("N"));
-        private readonly TFCalculator controller;
         private readonly Calculator envelope;
 
         public PhaseEnvelopeTests()
         {
-            TFCalculator.ConfigureUserDataDirectory(directory);
-            controller = new TFCalculator(TFCalculator.HostApplication.Desktop, null, null);
             controller.UserUnits.PressureUnit = Unit.Megapascals;
             controller.UserUnits.TemperatureUnit = Unit.Kelvin;
             envelope = controller.PhaseEnvelopeCalculator;
-        }
-
-        public void Dispose()
-        {
-            if (Directory.Exists(directory))
-                Directory.Delete(directory, true);
-        }
-
-        private void Compose(params (string Name, double Weight)[] components)
-        {
-            foreach (var (name, _) in components)
-                controller.SelectedComponents.Items.Add(controller.ComponentSet.FromName(name));
-            controller.UpdateUserMixtureFromSelectedComponents();
-            foreach (var (name, weight) in components)
-                controller.UserMixture.Items.Single(c => c.Name == name).Weight = weight;
         }
 
         private void Run(EnvelopeType type, CancellationToken token = default, Action<Progress> progress = null)
