@@ -290,8 +290,9 @@ namespace ThermoFAST.WpfViews
 
         public void UpdateUnits()
         {
-            // Rebuilds the plot so its axis titles and labels take the current units; it does
-            // nothing when there is no valid result.
+            // The calculator converts its table to the current units first, then the plot is
+            // rebuilt so its axis titles and labels match; neither acts without a valid result.
+            calculator.UpdateUnits(controller.UserUnits);
             if (calculator.OutputValid)
             {
                 Populate();

@@ -350,11 +350,12 @@ namespace ThermoFAST.WpfViews
         }
 
         /// <summary>
-        /// Redraws in the new units only when valid output exists; otherwise the outputs are
-        /// already hidden.
+        /// Converts the table to the new units and redraws only when valid output exists;
+        /// otherwise the outputs are already hidden.
         /// </summary>
         public void UpdateUnits()
         {
+            calculator.UpdateUnits(controller.UserUnits);
             if (calculator.OutputValid)
             {
                 Populate();
