@@ -5,7 +5,15 @@
  * point), triple-point temperature (K) and pressure (MPa), melting point (K), enthalpy of fusion
  * (J/mol), and ideal-gas heat capacity Cp = a + bT + cT² + dT³ (J/(mol K)). NaN marks a value the
  * table does not hold. Ids are 1-based positions in the table.
+ * The n-alkanes from C8 to C40 that the listed rows lack follow them, with constants correlated from
+ * the molar mass: normal boiling point, Tb/Tc, Pc and critical density by Riazi and Al-Sahhaf (1996),
+ * acentric factor by Edmister (1958), melting point and enthalpy of fusion by Won (1986), ideal-gas
+ * Cp by Joback's (1987) group contributions.
  */
+using System;
+using System.Collections.Generic;
+using System.Linq;
+
 namespace ThermoFAST.Dll
 {
     /// <summary>
@@ -36,7 +44,7 @@ namespace ThermoFAST.Dll
         private const double NaN = double.NaN;
 
         /// <summary>The built-in components; the id of each is its position plus one.</summary>
-        internal static readonly BuiltinData[] Builtins =
+        internal static readonly BuiltinData[] Builtins = new[]
         {
             new BuiltinData("Water", "H2O", "7732-18-5", "H2O", 18.015, 647.096, 22.064, 0.3443, 55.95, 373.124, 273.16, 0.000611657, 273.15, 6007, new[] { 32.24, 1.924e-3, 1.055e-5, -3.596e-9 }, false),
             new BuiltinData("Methane", "CH4", "74-82-8", "CH4|C1", 16.043, 190.564, 4.5992, 0.011, 98.6, 111.667, 90.694, 0.011696, 90.69, 939, new[] { 19.25, 5.213e-2, 1.197e-5, -1.132e-8 }, true),
@@ -61,7 +69,46 @@ namespace ThermoFAST.Dll
             new BuiltinData("Ethylene Glycol", "C2H6O2", "107-21-1", "MEG|Monoethylene glycol|Ethane-1,2-diol", 62.068, 720.0, 8.20, 0.507, 191.0, 470.45, 260.6, NaN, 260.6, 9960, new[] { 35.70, 2.483e-1, -1.497e-4, 3.010e-8 }, false),
             new BuiltinData("Ammonia", "NH3", "7664-41-7", "NH3|R717", 17.031, 405.4, 11.333, 0.253, 72.5, 239.82, 195.49, 0.006091, 195.4, 5660, new[] { 27.31, 2.383e-2, 1.707e-5, -1.185e-8 }, false),
             new BuiltinData("R32", "CH2F2", "75-10-5", "Difluoromethane|HFC-32", 52.023, 351.255, 5.782, 0.277, 122.7, 221.499, 136.34, 4.8e-5, 136.3, NaN, new[] { NaN, NaN, NaN, NaN }, true),
-        };
+        }.Concat(NormalAlkanes()).ToArray();
+
+        /// <summary>
+        /// The n-alkanes from C8 to C40 missing above, by carbon number, name and CAS registry number,
+        /// with their constants correlated from the molar mass (see the top of this file).
+        /// </summary>
+        private static IEnumerable<BuiltinData> NormalAlkanes()
+        {
+            var alkanes = new (int N, string Name, string Cas)[]
+            {
+                (8, "Octane", "111-65-9"), (9, "Nonane", "111-84-2"), (11, "Undecane", "1120-21-4"),
+                (12, "Dodecane", "112-40-3"), (13, "Tridecane", "629-50-5"), (14, "Tetradecane", "629-59-4"),
+                (15, "Pentadecane", "629-62-9"), (17, "Heptadecane", "629-78-7"), (18, "Octadecane", "593-45-3"),
+                (19, "Nonadecane", "629-92-5"), (20, "Eicosane", "112-95-8"), (21, "Heneicosane", "629-94-7"),
+                (22, "Docosane", "629-97-0"), (23, "Tricosane", "638-67-5"), (24, "Tetracosane", "646-31-1"),
+                (25, "Pentacosane", "629-99-2"), (26, "Hexacosane", "630-01-3"), (27, "Heptacosane", "593-49-7"),
+                (28, "Octacosane", "630-02-4"), (29, "Nonacosane", "630-03-5"), (30, "Triacontane", "638-68-6"),
+                (31, "Hentriacontane", "630-04-6"), (32, "Dotriacontane", "544-85-4"), (33, "Tritriacontane", "630-05-7"),
+                (34, "Tetratriacontane", "14167-59-0"), (35, "Pentatriacontane", "630-07-9"), (36, "Hexatriacontane", "630-06-8"),
+                (37, "Heptatriacontane", "7194-84-5"), (38, "Octatriacontane", "7194-85-6"), (39, "Nonatriacontane", "7194-86-7"),
+                (40, "Tetracontane", "4181-95-7")
+            };
+            foreach (var (n, name, cas) in alkanes)
+            {
+                double m = 12.011 * n + 1.008 * (2 * n + 2), ch2 = n - 2;
+                // Riazi and Al-Sahhaf: θ = a − exp(b − c M^d), Pc in bar, critical density in g/cm³.
+                double tb = 1070 - Math.Exp(6.98291 - 0.02013 * Math.Pow(m, 2.0 / 3));
+                double tc = tb / (1.15 - Math.Exp(-0.41966 - 0.02436 * Math.Pow(m, 0.58)));
+                double pc = Math.Exp(4.65757 - 0.13423 * Math.Sqrt(m)) / 10;
+                double vc = m / (0.26 - Math.Exp(-3.50532 - 1.5e-8 * Math.Pow(m, 2.38)));
+                double acentric = 3.0 / 7 * tb / (tc - tb) * Math.Log10(pc / 0.101325) - 1;
+                // Won: Tm (K) and ΔHfus = 0.1426 M Tm cal/mol.
+                double tm = 374.5 + 0.02617 * m - 20172 / m;
+                // Joback: two CH3 and n − 2 CH2 groups.
+                double[] cp = { 2 * 19.5 - 0.909 * ch2 - 37.93, 2 * -8.08e-3 + 9.50e-2 * ch2 + 0.210,
+                    2 * 1.53e-4 - 5.44e-5 * ch2 - 3.91e-4, 2 * -9.67e-8 + 1.19e-8 * ch2 + 2.06e-7 };
+                yield return new BuiltinData("n-" + name, $"C{n}H{2 * n + 2}", cas, $"{name}|nC{n}", m, tc, pc,
+                    acentric, vc, tb, NaN, NaN, tm, 4.184 * 0.1426 * m * tm, cp, false);
+            }
+        }
 
         /// <summary>Returns the number of built-in components.</summary>
         public static void tf_get_builtin_component_count_c(ref int count)

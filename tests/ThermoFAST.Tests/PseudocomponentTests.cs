@@ -134,20 +134,18 @@ namespace ThermoFAST.Tests
             Assert.All(Enumerable.Range(5, 4), i => Assert.True(calculator.CriticalTemperature[i] > calculator.CriticalTemperature[i - 1]));
         }
 
-        [Fact]
-        public void PinaRowConvertsToDefinedComponentsWhoseFractionsSumToTheRows()
+        /// <summary>Converts one PINA row to defined components as the PINA window's Calculate does.</summary>
+        private static void ConvertPinaRow(TFCalculator controller, int carbonNumber, double moleFraction, params double[] fractions)
         {
-            var controller = new TFCalculator(null, null);
-            // A C6 row of mole fraction 0.3: P, I and N are renormalised, and only n-hexane (P) and
-            // benzene (A) are defined at C6, as the PINA window converts it.
-            double moleFraction = 0.3;
-            var fractions = new[] { 0.5, 0.2, 0.1, 0.2 };
             var names = new string[4];
-            double total = fractions[0] + fractions[1] + fractions[2];
-            for (int k = 0; k < 3; k++) fractions[k] /= total;
+            if (carbonNumber == 6)
+            {
+                double total = fractions[0] + fractions[1] + fractions[2];
+                for (int k = 0; k < 3; k++) fractions[k] /= total;
+            }
             for (int k = 0; k < 4; k++)
             {
-                var defined = DefinedComponent.FromId($"C6{"PINA"[k]}");
+                var defined = DefinedComponent.FromId($"C{carbonNumber}{"PINA"[k]}");
                 if (defined == null) fractions[k] = 0;
                 else names[k] = defined.ToString();
             }
@@ -159,10 +157,32 @@ namespace ThermoFAST.Tests
                 var component = controller.ComponentSets.FromName(ComponentSet.AllPureComponents.Name).FromName(names[k]);
                 controller.UserMixture.AddComponent(component, fractions[k] * moleFraction, true);
             }
+        }
+
+        [Fact]
+        public void PinaRowConvertsToDefinedComponentsWhoseFractionsSumToTheRows()
+        {
+            var controller = new TFCalculator(null, null);
+            // A C6 row of mole fraction 0.3: P, I and N are renormalised, and only n-hexane (P) and
+            // benzene (A) are defined at C6, as the PINA window converts it.
+            ConvertPinaRow(controller, 6, 0.3, 0.5, 0.2, 0.1, 0.2);
             controller.UserMixture.CompleteAdding();
 
             Assert.Equal(new[] { "n-Hexane", "Benzene" }, controller.UserMixture.Items.Select(c => c.FluidComponent.Name));
-            Assert.Equal(moleFraction, controller.UserMixture.TotalWeight, 12);
+            Assert.Equal(0.3, controller.UserMixture.TotalWeight, 12);
+        }
+
+        [Fact]
+        public void PinaRowsOfEveryCarbonNumberFromC7ToC40ConvertToTheirNormalParaffins()
+        {
+            var controller = new TFCalculator(null, null);
+            for (int n = 7; n <= 40; n++)
+                ConvertPinaRow(controller, n, 0.02, 0.6, 0.2, 0.1, 0.1);
+            controller.UserMixture.CompleteAdding();
+
+            Assert.Equal(34, controller.UserMixture.Items.Count);
+            Assert.Equal("n-Tetracontane", controller.UserMixture.Items.Last().FluidComponent.Name);
+            Assert.Equal(34 * 0.02, controller.UserMixture.TotalWeight, 12);
         }
 
         [Fact]

@@ -14,14 +14,19 @@ namespace ThermoFAST.PureFluid
     /// </summary>
     public class DefinedComponent
     {
-        private static readonly IReadOnlyList<DefinedComponent> items = new[]
+        /// <summary>The n-alkanes from C6 to C40, by carbon number less six.</summary>
+        private static readonly string[] alkanes =
         {
-            new DefinedComponent("C6P", "n-Hexane"),
-            new DefinedComponent("C7P", "n-Heptane"),
-            new DefinedComponent("C10P", "n-Decane"),
-            new DefinedComponent("C16P", "n-Hexadecane"),
-            new DefinedComponent("C6A", "Benzene")
+            "Hexane", "Heptane", "Octane", "Nonane", "Decane", "Undecane", "Dodecane", "Tridecane", "Tetradecane",
+            "Pentadecane", "Hexadecane", "Heptadecane", "Octadecane", "Nonadecane", "Eicosane", "Heneicosane",
+            "Docosane", "Tricosane", "Tetracosane", "Pentacosane", "Hexacosane", "Heptacosane", "Octacosane",
+            "Nonacosane", "Triacontane", "Hentriacontane", "Dotriacontane", "Tritriacontane", "Tetratriacontane",
+            "Pentatriacontane", "Hexatriacontane", "Heptatriacontane", "Octatriacontane", "Nonatriacontane", "Tetracontane"
         };
+
+        private static readonly IReadOnlyList<DefinedComponent> items = alkanes
+            .Select((name, i) => new DefinedComponent($"C{i + 6}P", "n-" + name))
+            .Append(new DefinedComponent("C6A", "Benzene")).ToList();
 
         /// <summary>The id, e.g. "C7P".</summary>
         public string Id { get; }
