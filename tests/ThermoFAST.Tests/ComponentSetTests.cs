@@ -137,6 +137,34 @@ namespace ThermoFAST.Tests
         }
 
         [Fact]
+        public void EditedCustomComponentInTheUserMixtureKeepsItsAmountAndReachesTheFeed()
+        {
+            var calculator = new TFCalculator(TFCalculator.HostApplication.Desktop);
+            var set = new CustomComponentSet(calculator, "Case");
+            CustomComponent Oil(double tc) => new CustomComponent(set, "Oil", 250, tc, 1.5, 0.8, double.NaN, double.NaN, double.NaN, double.NaN,
+                double.NaN, double.NaN, double.NaN, double.NaN, double.NaN, double.NaN, double.NaN, double.NaN, double.NaN, new double[0]);
+            var oil = Oil(700);
+            set.Add(oil);
+            calculator.ComponentSets.Add(set);
+            calculator.SelectedComponents.Items.Add(oil);
+            calculator.UpdateUserMixtureFromSelectedComponents();
+            calculator.UserMixture.Items[0].Weight = 1;
+
+            // The window's save of Tc 710 K: the set is rebuilt in place and the changes applied.
+            var changes = new CustomComponentSetChanges(set, "Case", new Dictionary<Component, string> { [oil] = "Oil" });
+            set.Clear();
+            var edited = Oil(710);
+            set.Add(edited);
+            changes.Apply(calculator, new Dictionary<Component, Component> { [oil] = edited });
+            calculator.UpdateUserMixtureFromSelectedComponents();
+
+            Assert.Same(edited, calculator.UserMixture.Items.Single().FluidComponent);
+            Assert.Equal(1, calculator.UserMixture.Items[0].Weight);
+            Assert.True(calculator.TrySetDllUserFeed());
+            Assert.Equal(710, Dll.Wrapper.GetComponentProperty(1, 1));
+        }
+
+        [Fact]
         public void PseudocomponentSetIsSavedAndReloaded()
         {
             var set = new PseudocomponentSet("Crude");

@@ -1,7 +1,7 @@
 /*
  * The renames and removals of one edit of a custom component set, taken before the set is rebuilt,
- * and applied afterwards to what refers to the old set: the selected components, and the saved
- * mixtures whose components name the set and its components.
+ * and applied afterwards to what refers to the old set: the selected components, the user mixture,
+ * and the saved mixtures whose components name the set and its components.
  */
 using System;
 using System.Collections.Generic;
@@ -33,7 +33,8 @@ namespace ThermoFAST.PureFluid
 
         /// <summary>
         /// Puts the rebuilt components (null where removed) in place of the old ones in the
-        /// selection, and rewrites the saved mixtures that use the set.
+        /// selection and the user mixture, where each keeps its alias, amount and solid flag, and
+        /// rewrites the saved mixtures that use the set.
         /// </summary>
         public void Apply(TFCalculator calculator, Dictionary<Component, Component> oldToNewComponent)
         {
@@ -48,6 +49,19 @@ namespace ThermoFAST.PureFluid
                     selected[i] = component;
             }
             calculator.RefreshAvailableComponents();
+            var mixture = calculator.UserMixture;
+            for (int i = mixture.Items.Count - 1; i >= 0; i--)
+            {
+                var old = mixture.Items[i];
+                if (!oldToNewComponent.TryGetValue(old.FluidComponent, out var component))
+                    continue;
+                if (component == null)
+                    mixture.Items.RemoveAt(i);
+                else
+                    mixture.Items[i] = new Mixture.MixtureComponent(component, old.Weight, old.CanFormSolid) { Alias = old.Alias, Owner = mixture };
+            }
+            mixture.FeedLoaded = false;
+            mixture.CompleteAdding();
 
             if (!Directory.Exists(TFCalculator.CustomFluidsDirectory))
                 return;
