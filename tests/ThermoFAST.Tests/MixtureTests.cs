@@ -53,6 +53,19 @@ namespace ThermoFAST.Tests
         }
 
         [Fact]
+        public void PastedNegativeAmountIsRefusedAsTypingRefusesIt()
+        {
+            var calculator = new TFCalculator(null, null);
+
+            calculator.UserMixture.PopulateFromString("Alias\tComponent\tWeight\nMethane\tMethane\t-0.5\nEthane\tEthane\t1");
+            calculator.UserMixture.PopulateComponentTables();
+
+            Assert.Equal(new Message.InvalidNonNegativeParameter("Weighting").Body, Assert.Single(calculator.Messages).Body);
+            Assert.Equal(new[] { 0.0, 1 }, calculator.UserMixture.Items.Select(c => c.Weight));
+            Assert.Contains(calculator.UserMixture.BasicComponentProperties.Items, row => row.PropertyIndex == 5);
+        }
+
+        [Fact]
         public void PropertyOverrideReachesTheDllAndClearingRestoresIt()
         {
             using var operation = DllOperation.Enter();

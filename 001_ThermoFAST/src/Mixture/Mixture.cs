@@ -248,7 +248,7 @@ namespace ThermoFAST.Mixture
         /// <summary>
         /// Replaces the components with those of text in the ToString form (the last two columns
         /// may be left out: the built-in set, no solid). Components not found are left out with a
-        /// message.
+        /// message; a negative amount becomes zero with a message, as when typed.
         /// </summary>
         public void PopulateFromString(string text)
         {
@@ -262,6 +262,11 @@ namespace ThermoFAST.Mixture
                 {
                     calculator.Messages.Enqueue(new Message.ComponentSetDoesNotContainComponent(setName, cells.Length > 1 ? cells[1] : cells[0]));
                     continue;
+                }
+                if (weight < 0)
+                {
+                    calculator.Messages.Enqueue(new Message.InvalidNonNegativeParameter("Weighting"));
+                    weight = 0;
                 }
                 AddComponent(new MixtureComponent(component, weight, cells.Length > 4 && bool.TryParse(cells[4], out bool solid) && solid) { Alias = cells[0] });
             }
