@@ -177,7 +177,7 @@ namespace ThermoFAST.Dll
 
         private static double[] WilsonK(double p, double t)
         {
-            var correction = CubicBipCorrection(t);
+            var correction = BipCorrection(t);
             return State.Feed.Select((c, i) => c.Pc / p * Math.Exp(5.373 * (1 + c.Acentric) * (1 - c.Tc / t) + correction[i])).ToArray();
         }
 

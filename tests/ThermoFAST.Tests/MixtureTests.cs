@@ -121,6 +121,35 @@ namespace ThermoFAST.Tests
         }
 
         [Fact]
+        public void NonCubicBipEditMovesTheFlashOfItsFluidModel()
+        {
+            using var operation = DllOperation.Enter();
+            foreach (var (model, first, second) in new[] { (Models.FluidModel.CpaPengRobinson, "Methane", "Water"),
+                (Models.FluidModel.QuantumCorrectedPengRobinson, "Hydrogen", "Propane"), (Models.FluidModel.Gerg2008, "Methane", "Propane") })
+            {
+                var calculator = Calculator((first, 1), (second, 1));
+                calculator.UserModels.AutomaticModelSelection = false;
+                calculator.UserModels.FluidModel = model;
+                Assert.True(calculator.TrySetDllUserFeed(false));
+                double before = LiquidFirstFraction(calculator);
+
+                // As the model's BIP window does: refresh, edit the pair, close.
+                var mixture = calculator.UserMixture;
+                if (model == Models.FluidModel.Gerg2008) Edit(mixture.HelmholtzBinary, new Bip.BipCoefficients(1, 0.9, 1, 1));
+                else Edit(model == Models.FluidModel.CpaPengRobinson ? mixture.CpaBip : mixture.QccBipK, new Bip.BipCoefficients(0.1, 0, 0, 0));
+                Assert.True(calculator.TrySetDllUserFeed());
+                Assert.NotEqual(before, LiquidFirstFraction(calculator), 3);
+            }
+
+            static void Edit<T>(Bip.PairTable<T> table, Bip.BipCoefficients value) where T : Bip.PairRow, new()
+            {
+                table.Refresh();
+                table.Items[0].Set(value);
+                table.UpdateOverridesLookup();
+            }
+        }
+
+        [Fact]
         public void AutomaticModelSelectionFollowsTheComponents()
         {
             using var operation = DllOperation.Enter();
