@@ -100,10 +100,11 @@ namespace ThermoFAST
 
         /// <summary>
         /// Selects the components of a mixture just read and brings what follows from it up to
-        /// date.
+        /// date; the binary parameter overrides of the mixture before are dropped.
         /// </summary>
         void UseLoadedMixture()
         {
+            UserMixture.BipOverrides = null;
             UpdateSelectedComponentsFromUserMixture();
             RefreshUserMixtureState();
             InvalidateCalculatorOutputs();

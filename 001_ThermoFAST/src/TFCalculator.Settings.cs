@@ -89,11 +89,15 @@ namespace ThermoFAST
             RefreshMixtures();
             if (settings.CustomMixture != null && Mixtures.Items.Contains(settings.CustomMixture))
                 LoadMixture(settings.CustomMixture);
+            // The binary parameter overrides belong to the saved mixture of the last run, if it is back.
+            if (CustomMixture == settings.CustomMixture && CustomMixture != Mixture.MixtureList.DefaultMixture)
+                TryReadFile(BipOverridesFile, file => UserMixture.BipOverrides =
+                    JsonSerializer.Deserialize<Dictionary<string, Dictionary<string, double[]>>>(File.ReadAllText(file), jsonOptions));
         }
 
         /// <summary>
         /// Saves the general settings, the models, the units and the user mixture's overrides of
-        /// component attributes, whatever the answer kept in PersistUserSettings.
+        /// component attributes and binary parameters, whatever the answer kept in PersistUserSettings.
         /// </summary>
         public void SaveUserData()
         {
@@ -103,6 +107,7 @@ namespace ThermoFAST
             File.WriteAllText(ComponentPropertyOverridesFile, JsonSerializer.Serialize(UserMixture.ComponentPropertyOverrides, jsonOptions));
             File.WriteAllText(ComponentFlagOverridesFile, JsonSerializer.Serialize(UserMixture.ComponentFlagOverrides, jsonOptions));
             File.WriteAllText(IdealHeatCapacityOverridesFile, JsonSerializer.Serialize(UserMixture.IdealHeatCapacityOverrides, jsonOptions));
+            File.WriteAllText(BipOverridesFile, JsonSerializer.Serialize(UserMixture.BipOverrides, jsonOptions));
         }
 
         /// <summary>

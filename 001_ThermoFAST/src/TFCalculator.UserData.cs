@@ -65,5 +65,8 @@ namespace ThermoFAST
 
         /// <summary>Overrides of ideal-gas heat capacities.</summary>
         public static string IdealHeatCapacityOverridesFile => Path.Combine(UserDataDirectory, "IdealHeatCapacityOverrides.json");
+
+        /// <summary>Overrides of the user mixture's binary parameters.</summary>
+        public static string BipOverridesFile => Path.Combine(UserDataDirectory, "BipOverrides.json");
     }
 }

@@ -206,6 +206,25 @@ namespace ThermoFAST.Tests
         }
 
         [Fact]
+        public void BipOverridesAreKeptWithTheirMixtureOnly()
+        {
+            var calculator = Start();
+            Compose(calculator, ("Methane", 0.7), ("Propane", 0.3));
+            calculator.SaveMixture("Custom Mixture 1");
+            // As the cubic BIP window does: refresh, edit, close; then Save Settings.
+            calculator.UserMixture.CubicBipVle.Refresh();
+            calculator.UserMixture.CubicBipVle.Items[0].C0 = 0.05;
+            calculator.UserMixture.CubicBipVle.UpdateOverridesLookup();
+            calculator.SaveUserData();
+
+            var next = Start();
+            Assert.Equal(0.05, next.UserMixture.CubicBipVle.Items[0].C0);
+            next.LoadMixture(MixtureList.DefaultMixture);
+            Compose(next, ("Methane", 0.5), ("Propane", 0.5));
+            Assert.Equal(0, next.UserMixture.CubicBipVle.Items[0].C0);
+        }
+
+        [Fact]
         public void UserDataAreDeleted()
         {
             var calculator = Start();

@@ -142,6 +142,30 @@ namespace ThermoFAST.Mixture
 
         private IEnumerable<BipTable> BipTables => new[] { CubicBipVle, CubicBipSfe, CpaBip, QccBipK, QccBipL, EcsViscH, EcsViscF, EcsTcndH, EcsTcndF };
 
+        /// <summary>
+        /// The overrides of every binary table as the user data keep them: by table (its BipType,
+        /// or HelmholtzBinary), then by pair ("component 1\tcomponent 2"), the four values. Setting
+        /// it replaces them all (null drops them) and rebuilds the tables.
+        /// </summary>
+        public Dictionary<string, Dictionary<string, double[]>> BipOverrides
+        {
+            get => OverrideTables.ToDictionary(t => t.Name, t => t.Overrides.ToDictionary(o => o.Key.Item1 + "\t" + o.Key.Item2, o => o.Value.ToArray()));
+            set
+            {
+                foreach (var (name, overrides) in OverrideTables)
+                {
+                    overrides.Clear();
+                    if (value != null && value.TryGetValue(name, out var pairs))
+                        foreach (var pair in pairs)
+                            overrides[(pair.Key.Split('\t')[0], pair.Key.Split('\t')[1])] = new BipCoefficients(pair.Value[0], pair.Value[1], pair.Value[2], pair.Value[3]);
+                }
+                RefreshBinaryAttributes();
+            }
+        }
+
+        private IEnumerable<(string Name, Dictionary<(string, string), BipCoefficients> Overrides)> OverrideTables =>
+            BipTables.Select((table, i) => (((Enum.BipType)(i + 1)).ToString(), table.Overrides)).Append((nameof(HelmholtzBinary), HelmholtzBinary.Overrides));
+
         public ModelSourceList<MixtureModelSource> MixtureModelSources { get; } =
             new ModelSourceList<MixtureModelSource>(new[] { "Property", "Value" }, row => new[] { row.Property, row.Value });
         public ModelSourceList<ComponentModelSource> ComponentFluidModelSources { get; } =
