@@ -164,6 +164,20 @@ namespace ThermoFAST.Tests
         }
 
         [Fact]
+        public void ModelSourcesListTheIdealHeatCapacityAndSolidModelOfEachComponent()
+        {
+            using var operation = DllOperation.Enter();
+            var calculator = Calculator(("Methane", 1), ("Carbon Dioxide", 1));
+            var mixture = calculator.UserMixture;
+
+            // As the Model Sources menu does before the window opens.
+            mixture.RefreshModelSources();
+            Assert.Equal(mixture.ComponentNames, mixture.IdealHeatCapacityComponents.Select(c => c.Component));
+            Assert.All(mixture.IdealHeatCapacityComponents, c => Assert.True(Assert.Single(c.Sources).HasCitation));
+            Assert.Equal(mixture.ComponentNames, mixture.ComponentSolidModelSources.Items.Where(s => s.HasCitation).Select(s => s.Component));
+        }
+
+        [Fact]
         public void ModelSourceIsFoundByKey()
         {
             var source = SourceCatalogue.Find("1976-PEN-ROB-0");

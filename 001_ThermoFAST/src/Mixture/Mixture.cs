@@ -59,7 +59,11 @@ namespace ThermoFAST.Mixture
             [Models.FluidModel.PengRobinson76.Name] = "1976-PEN-ROB-0", [Models.FluidModel.PengRobinson78.Name] = "1976-PEN-ROB-0",
             [Models.FluidModel.SoaveRedlichKwong.Name] = "1972-SOA-SOA-0", [Models.FluidModel.CpaPengRobinson.Name] = "1996-KON-TAS-0",
             [Models.FluidModel.CpaSoaveRedlichKwong.Name] = "1996-KON-TAS-0", [Models.FluidModel.Gerg2008.Name] = "2012-KUN-WAG-0",
-            [Models.MixingRuleModel.CompositionDependent.Name] = "2007-ZHU-ZHU-0"
+            [Models.MixingRuleModel.CompositionDependent.Name] = "2007-ZHU-ZHU-0",
+            [Models.SolidModel.Classical.Name] = "1999-PRA-AZE-0", [Models.SolidModel.Poynting.Name] = "1999-PRA-AZE-0",
+            [Models.SolidModel.Helmholtz.Name] = "2011-TRU-TRU-0", [Models.TransportModel.ResidualEntropyScaling.Name] = "1977-ROS-ROS-0",
+            [Models.TransportModel.ExtendedCorrespondingStates.Name] = "1981-ELY-HAN-0",
+            ["Temperature Polynomial"] = "1987-REI-POL-0", ["GERG Hyperbolic"] = "2012-KUN-WAG-0"
         };
 
         private readonly TFCalculator calculator;
@@ -520,12 +524,16 @@ namespace ThermoFAST.Mixture
 
         /// <summary>
         /// Lists the sources of the models in use for the model sources window: the mixture's
-        /// models, the fluid and solid model of each component and the fluid model of each pair.
+        /// models, the fluid, solid and ideal-gas heat capacity model of each component and the
+        /// fluid model of each pair.
         /// </summary>
         public void RefreshModelSources()
         {
             var models = calculator.UserModels;
             ModelSource Source(string name) => modelSourceKeys.TryGetValue(name, out var key) ? SourceCatalogue.Find(key) : null;
+            PopulateComponentTables();
+            foreach (var ideal in IdealHeatCapacityComponents)
+                if (Source(ideal.ModelName) is ModelSource source) ideal.Sources.Add(source);
             MixtureModelSources.Items.Clear();
             foreach (var (property, value) in new[] { ("Fluid model", models.FluidModel.Name), ("Mixing rule", models.MixingRuleModel.Name),
                 ("Solid model", models.SolidModel.Name), ("Hydrate model", models.HydrateModel.Name), ("Transport model", models.TransportModel.Name) })
