@@ -61,8 +61,7 @@ namespace ThermoFAST.Mixture
             [Models.FluidModel.CpaSoaveRedlichKwong.Name] = "1996-KON-TAS-0", [Models.FluidModel.Gerg2008.Name] = "2012-KUN-WAG-0",
             [Models.MixingRuleModel.CompositionDependent.Name] = "2007-ZHU-ZHU-0",
             [Models.SolidModel.Classical.Name] = "1999-PRA-AZE-0", [Models.SolidModel.Poynting.Name] = "1999-PRA-AZE-0",
-            [Models.SolidModel.Helmholtz.Name] = "2011-TRU-TRU-0", [Models.TransportModel.ResidualEntropyScaling.Name] = "1977-ROS-ROS-0",
-            [Models.TransportModel.ExtendedCorrespondingStates.Name] = "1981-ELY-HAN-0",
+            [Models.TransportModel.ResidualEntropyScaling.Name] = "1977-ROS-ROS-0", [Models.TransportModel.ExtendedCorrespondingStates.Name] = "1981-ELY-HAN-0",
             ["Temperature Polynomial"] = "1987-REI-POL-0", ["GERG Hyperbolic"] = "2012-KUN-WAG-0"
         };
 
