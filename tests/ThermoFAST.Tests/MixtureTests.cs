@@ -134,6 +134,35 @@ namespace ThermoFAST.Tests
         }
 
         [Fact]
+        public void NonCubicBipEditMovesTheFlashOfItsFluidModel()
+        {
+            using var operation = DllOperation.Enter();
+            foreach (var (model, first, second) in new[] { (Models.FluidModel.CpaPengRobinson, "Methane", "Water"),
+                (Models.FluidModel.QuantumCorrectedPengRobinson, "Hydrogen", "Propane"), (Models.FluidModel.Gerg2008, "Methane", "Propane") })
+            {
+                var calculator = Calculator((first, 1), (second, 1));
+                calculator.UserModels.AutomaticModelSelection = false;
+                calculator.UserModels.FluidModel = model;
+                Assert.True(calculator.TrySetDllUserFeed(false));
+                double before = LiquidFirstFraction(calculator);
+
+                // As the model's BIP window does: refresh, edit the pair, close.
+                var mixture = calculator.UserMixture;
+                if (model == Models.FluidModel.Gerg2008) Edit(mixture.HelmholtzBinary, new Bip.BipCoefficients(1, 0.9, 1, 1));
+                else Edit(model == Models.FluidModel.CpaPengRobinson ? mixture.CpaBip : mixture.QccBipK, new Bip.BipCoefficients(0.1, 0, 0, 0));
+                Assert.True(calculator.TrySetDllUserFeed());
+                Assert.NotEqual(before, LiquidFirstFraction(calculator), 3);
+            }
+
+            static void Edit<T>(Bip.PairTable<T> table, Bip.BipCoefficients value) where T : Bip.PairRow, new()
+            {
+                table.Refresh();
+                table.Items[0].Set(value);
+                table.UpdateOverridesLookup();
+            }
+        }
+
+        [Fact]
         public void AutomaticModelSelectionFollowsTheComponents()
         {
             using var operation = DllOperation.Enter();
@@ -145,6 +174,20 @@ namespace ThermoFAST.Tests
             Assert.True(dry.TrySetDllUserFeed());
             Assert.Same(Models.FluidModel.PengRobinson78, dry.UserModels.FluidModel);
             Assert.Equal(Enum.FluidModelType.Cubic, dry.UserModels.FluidModel.Type);
+        }
+
+        [Fact]
+        public void ModelSourcesListTheIdealHeatCapacityAndSolidModelOfEachComponent()
+        {
+            using var operation = DllOperation.Enter();
+            var calculator = Calculator(("Methane", 1), ("Carbon Dioxide", 1));
+            var mixture = calculator.UserMixture;
+
+            // As the Model Sources menu does before the window opens.
+            mixture.RefreshModelSources();
+            Assert.Equal(mixture.ComponentNames, mixture.IdealHeatCapacityComponents.Select(c => c.Component));
+            Assert.All(mixture.IdealHeatCapacityComponents, c => Assert.True(Assert.Single(c.Sources).HasCitation));
+            Assert.Equal(mixture.ComponentNames, mixture.ComponentSolidModelSources.Items.Where(s => s.HasCitation).Select(s => s.Component));
         }
 
         [Fact]

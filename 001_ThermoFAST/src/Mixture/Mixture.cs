@@ -59,7 +59,10 @@ namespace ThermoFAST.Mixture
             [Models.FluidModel.PengRobinson76.Name] = "1976-PEN-ROB-0", [Models.FluidModel.PengRobinson78.Name] = "1976-PEN-ROB-0",
             [Models.FluidModel.SoaveRedlichKwong.Name] = "1972-SOA-SOA-0", [Models.FluidModel.CpaPengRobinson.Name] = "1996-KON-TAS-0",
             [Models.FluidModel.CpaSoaveRedlichKwong.Name] = "1996-KON-TAS-0", [Models.FluidModel.Gerg2008.Name] = "2012-KUN-WAG-0",
-            [Models.MixingRuleModel.CompositionDependent.Name] = "2007-ZHU-ZHU-0"
+            [Models.MixingRuleModel.CompositionDependent.Name] = "2007-ZHU-ZHU-0",
+            [Models.SolidModel.Classical.Name] = "1999-PRA-AZE-0", [Models.SolidModel.Poynting.Name] = "1999-PRA-AZE-0",
+            [Models.TransportModel.ResidualEntropyScaling.Name] = "1977-ROS-ROS-0", [Models.TransportModel.ExtendedCorrespondingStates.Name] = "1981-ELY-HAN-0",
+            ["Temperature Polynomial"] = "1987-REI-POL-0", ["GERG Hyperbolic"] = "2012-KUN-WAG-0"
         };
 
         private readonly TFCalculator calculator;
@@ -141,6 +144,30 @@ namespace ThermoFAST.Mixture
         public HelmholtzBinaryTable HelmholtzBinary { get; }
 
         private IEnumerable<BipTable> BipTables => new[] { CubicBipVle, CubicBipSfe, CpaBip, QccBipK, QccBipL, EcsViscH, EcsViscF, EcsTcndH, EcsTcndF };
+
+        /// <summary>
+        /// The overrides of every binary table as the user data keep them: by table (its BipType,
+        /// or HelmholtzBinary), then by pair ("component 1\tcomponent 2"), the four values. Setting
+        /// it replaces them all (null drops them) and rebuilds the tables.
+        /// </summary>
+        public Dictionary<string, Dictionary<string, double[]>> BipOverrides
+        {
+            get => OverrideTables.ToDictionary(t => t.Name, t => t.Overrides.ToDictionary(o => o.Key.Item1 + "\t" + o.Key.Item2, o => o.Value.ToArray()));
+            set
+            {
+                foreach (var (name, overrides) in OverrideTables)
+                {
+                    overrides.Clear();
+                    if (value != null && value.TryGetValue(name, out var pairs))
+                        foreach (var pair in pairs)
+                            overrides[(pair.Key.Split('\t')[0], pair.Key.Split('\t')[1])] = new BipCoefficients(pair.Value[0], pair.Value[1], pair.Value[2], pair.Value[3]);
+                }
+                RefreshBinaryAttributes();
+            }
+        }
+
+        private IEnumerable<(string Name, Dictionary<(string, string), BipCoefficients> Overrides)> OverrideTables =>
+            BipTables.Select((table, i) => (((Enum.BipType)(i + 1)).ToString(), table.Overrides)).Append((nameof(HelmholtzBinary), HelmholtzBinary.Overrides));
 
         public ModelSourceList<MixtureModelSource> MixtureModelSources { get; } =
             new ModelSourceList<MixtureModelSource>(new[] { "Property", "Value" }, row => new[] { row.Property, row.Value });
@@ -501,12 +528,16 @@ namespace ThermoFAST.Mixture
 
         /// <summary>
         /// Lists the sources of the models in use for the model sources window: the mixture's
-        /// models, the fluid and solid model of each component and the fluid model of each pair.
+        /// models, the fluid, solid and ideal-gas heat capacity model of each component and the
+        /// fluid model of each pair.
         /// </summary>
         public void RefreshModelSources()
         {
             var models = calculator.UserModels;
             ModelSource Source(string name) => modelSourceKeys.TryGetValue(name, out var key) ? SourceCatalogue.Find(key) : null;
+            PopulateComponentTables();
+            foreach (var ideal in IdealHeatCapacityComponents)
+                if (Source(ideal.ModelName) is ModelSource source) ideal.Sources.Add(source);
             MixtureModelSources.Items.Clear();
             foreach (var (property, value) in new[] { ("Fluid model", models.FluidModel.Name), ("Mixing rule", models.MixingRuleModel.Name),
                 ("Solid model", models.SolidModel.Name), ("Hydrate model", models.HydrateModel.Name), ("Transport model", models.TransportModel.Name) })
