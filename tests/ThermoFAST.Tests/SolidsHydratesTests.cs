@@ -58,6 +58,22 @@ namespace ThermoFAST.Tests
         }
 
         [Fact]
+        public void SolubilityIsShownInTheCompositionUnitChosen()
+        {
+            var calculator = Calculator(("n-Decane", 0.5, false), ("n-Hexadecane", 0.5, true));
+            calculator.UserUnits.CompositionUnit = Unit.KilogramsPerKilogram;
+            var solids = calculator.SolidCalculator;
+            solids.CalculationType = SolidCalculationType.SolubilityGivenPT;
+            solids.Pressure = 0.1;
+            solids.Temperature = 280;
+            solids.Solute = calculator.UserMixture.Items[1];
+            solids.Run();
+            Assert.True(solids.OutputValid);
+            Assert.Equal(solids.MassSolubility, solids.Solubility);
+            Assert.EndsWith("\t" + Validation.FormatDouble(solids.MassSolubility), solids.ResultString());
+        }
+
+        [Fact]
         public void MethaneHydrateMeltsHigherAtHigherPressureWithAWaterRichHydratePhase()
         {
             var calculator = Calculator(("Methane", 0.3, false), ("Water", 0.7, false));

@@ -3,8 +3,9 @@
  * into the calculation DLL and lists the solid transitions on cooling at the pressure, each with
  * the Baker–May pathway it follows (as a link by name), its temperature and the component whose
  * solid appears; SolubilityGivenPT gives the solute's solubility at the pressure and temperature,
- * as a mole and a mass fraction. IsValid checks the inputs and queues a message for each fault;
- * Run queues the DLL's messages when it fails and leaves OutputValid false.
+ * as a mole and a mass fraction, and shows the one the user's composition unit takes. IsValid
+ * checks the inputs and queues a message for each fault; Run queues the DLL's messages when it
+ * fails and leaves OutputValid false.
  */
 using System;
 using System.ComponentModel;
@@ -53,6 +54,7 @@ namespace ThermoFAST.Solid
         public Calculator(TFCalculator calculator)
         {
             this.calculator = calculator;
+            calculator.UserUnits.PropertyChanged += (sender, e) => Notify(nameof(Solubility));
         }
 
         public CalculationType CalculationType { get => calculationType; set => Set(ref calculationType, value); }
@@ -67,10 +69,13 @@ namespace ThermoFAST.Solid
         public MixtureComponent Solute { get => solute; set => Set(ref solute, value); }
 
         /// <summary>Solubility as a mole fraction, in the user's composition unit where that is molar.</summary>
-        public double MolarSolubility { get => molarSolubility; set => Set(ref molarSolubility, value); }
+        public double MolarSolubility { get => molarSolubility; set { Set(ref molarSolubility, value); Notify(nameof(Solubility)); } }
 
         /// <summary>Solubility as a mass fraction, in the user's composition unit where that is by mass.</summary>
-        public double MassSolubility { get => massSolubility; set => Set(ref massSolubility, value); }
+        public double MassSolubility { get => massSolubility; set { Set(ref massSolubility, value); Notify(nameof(Solubility)); } }
+
+        /// <summary>Solubility in the user's composition unit: the mass fraction where that is by mass, the mole fraction otherwise.</summary>
+        public double Solubility => calculator.UserUnits.CompositionUnit.Type == UnitType.MassComposition ? MassSolubility : MolarSolubility;
 
         /// <summary>Whether the last run gave results that still hold.</summary>
         public bool OutputValid { get => outputValid; internal set => Set(ref outputValid, value); }
@@ -159,7 +164,7 @@ namespace ThermoFAST.Solid
             if (CalculationType == CalculationType.TGivenP) return TransitionOutput.ToString();
             var units = calculator.UserUnits;
             return string.Join("\t", "Solute", units.PressureHeader, units.TemperatureHeader, "Solubility / " + units.CompositionUnit) + "\n" +
-                string.Join("\t", Solute?.Alias, Validation.FormatDouble(Pressure), Validation.FormatDouble(Temperature), Validation.FormatDouble(MolarSolubility));
+                string.Join("\t", Solute?.Alias, Validation.FormatDouble(Pressure), Validation.FormatDouble(Temperature), Validation.FormatDouble(Solubility));
         }
 
         private bool Fault(string text)
@@ -171,7 +176,9 @@ namespace ThermoFAST.Solid
         private void Set<T>(ref T field, T value, [CallerMemberName] string name = null)
         {
             field = value;
-            DllOperation.Notify(() => PropertyChanged?.Invoke(this, new PropertyChangedEventArgs(name)));
+            Notify(name);
         }
+
+        private void Notify(string name) => DllOperation.Notify(() => PropertyChanged?.Invoke(this, new PropertyChangedEventArgs(name)));
     }
 }
