@@ -60,6 +60,18 @@ namespace ThermoFAST.Tests
         }
 
         [Fact]
+        public void PtFlashOnAMassBasis_TakesTheAmountsAsMassFractions()
+        {
+            controller.UserUnits.SetUnits(UnitSet.SIAcademicUnits);
+            Compose(("Methane", 0.5), ("n-Pentane", 0.5));
+            Run(CalculationType.FlashPT, 20, 26.85);
+            Assert.Equal(0.5, flash.PhaseCompositionOutput.Items[0].Fractions[0], 9);
+            flash.Enthalpy = Overall("Enthalpy", true);
+            Run(CalculationType.FlashPH, 20, 0);
+            Assert.Equal(26.85, flash.Temperature, 4);
+        }
+
+        [Fact]
         public void BubbleAndDewPoints_BoundTheTwoPhaseRegion()
         {
             Compose(("Methane", 0.5), ("n-Pentane", 0.5));

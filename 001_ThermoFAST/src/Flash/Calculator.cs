@@ -146,7 +146,9 @@ namespace ThermoFAST.Flash
                     var mixture = calculator.UserMixture;
                     componentNames = mixture.Items.Select(c => c.Alias).ToArray();
                     molarMasses = mixture.Items.Select(c => c.MolarMass).ToArray();
-                    feed = mixture.Items.Select(c => c.Weight / mixture.TotalWeight).ToArray();
+                    // The amounts are held in the user's composition basis; the feed is in mole fractions.
+                    feed = Unit.ConvertComposition(mixture.Items.Select(c => c.Weight / mixture.TotalWeight).ToArray(), molarMasses,
+                        calculator.UserUnits.CompositionUnit.Type, UnitType.MolarComposition);
                     bool ran = calculator.UserModels.UseLegacyVB && CalculationType == CalculationType.FlashPT ? RunLegacy() : RunDll();
                     if (!ran) return;
                 }
