@@ -146,6 +146,9 @@ namespace ThermoFAST.Tests
             foreach (var row in flash.PhaseCompositionOutput.Items)
                 Assert.Equal(row.Fractions[0], amounts[0] * row.Fractions[1] + amounts[1] * row.Fractions[2], 6);
             Assert.Empty(flash.FugacityOutput.Items);
+            // The window builds those grids from the headers, on a first flash too.
+            Assert.Equal(amounts.Length + 2, flash.FugacityOutput.ColumnCount);
+            Assert.Equal(amounts.Length + 1, flash.PhasePropertiesOutput.ColumnCount);
         }
 
         [Fact]

@@ -276,8 +276,9 @@ namespace ThermoFAST.Flash
                 Fractions = fractions.Select(x => x[i]).ToArray()
             }));
 
-            if (phases.Any(phase => phase.Fugacity == null)) return;
-            FugacityOutput.Fill(new[] { "Component", units.FugacityHeader }.Concat(names).ToArray(), componentNames.Select((name, i) => new FugacityRow
+            // The legacy flash gives no fugacities or phase properties: their tables get the headers the grids are built from, and no rows.
+            bool legacy = phases.Any(phase => phase.Fugacity == null);
+            FugacityOutput.Fill(new[] { "Component", units.FugacityHeader }.Concat(names).ToArray(), componentNames.Where(_ => !legacy).Select((name, i) => new FugacityRow
             {
                 ComponentName = name,
                 Fugacity = Unit.Convert(phases[0].Fugacity[i], Unit.Megapascals, units.PressureUnit),
@@ -296,7 +297,7 @@ namespace ThermoFAST.Flash
                 Row("Enthalpy", units.EnthalpyUnit, (phase, k) => ToUser(phase.Enthalpy, phaseMolarMass[k], units.EnthalpyUnit, EnergyUnits)),
                 Row("Entropy", units.HeatCapacityUnit, (phase, k) => ToUser(phase.Entropy, phaseMolarMass[k], units.HeatCapacityUnit, EntropyUnits)),
                 Row("Internal energy", units.EnthalpyUnit, (phase, k) => ToUser(phase.InternalEnergy, phaseMolarMass[k], units.EnthalpyUnit, EnergyUnits))
-            });
+            }.Where(_ => !legacy));
         }
 
         private void ClearTables()
