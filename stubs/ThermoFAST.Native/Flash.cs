@@ -10,7 +10,8 @@
  * sᵢ = ∫cpᵢ/T dT − R ln(yᵢ p/p₀); the liquid is an ideal solution below it by the vaporisation
  * enthalpy ΔHᵢ = 5.373 (1 + ωᵢ) R Tcᵢ that the Wilson vapour pressure implies, with
  * sᵢ = ∫cpᵢ/T dT − R ln(xᵢ psatᵢ/p₀) − ΔHᵢ/T, so that the two agree at equilibrium. The internal
- * energy is h − pv. A pure solid lies below its liquid by ΔHfus in enthalpy and ΔHfus/Tm in entropy.
+ * energy is h − pv. A pure solid lies below its liquid by ΔHfus in enthalpy and ΔHfus/Tm in entropy;
+ * a hydrate, which the PT flash holds where it forms (Hydrates.cs), has none of these properties.
  */
 using System;
 using System.Linq;
@@ -33,7 +34,8 @@ namespace ThermoFAST.Dll
         /// inputs or outputs by type; specification is the vapour fraction for PQ and TQ (basis 1
         /// molar, 2 mass), the enthalpy (J/mol) for PH, the entropy (J/(mol K)) for PS, the
         /// density (mol/dm³) for TD and the internal energy (J/mol) for UD, whose density is
-        /// given in density. At bubble and dew points the incipient phase is set with amount zero.
+        /// given in density. At bubble and dew points the incipient phase is set with amount zero;
+        /// the PT flash holds a hydrate where the feed forms one.
         /// </summary>
         public static void tf_flash_spec_c(ref int type, ref double p, ref double t, ref double specification,
             ref double density, ref int basis, ref int phaseCount, ref int error)
@@ -80,6 +82,8 @@ namespace ThermoFAST.Dll
             t = temperature;
             if (type >= 2 && type <= 5)
                 SetSaturationPhases(z, p, t, type == 3 || type == 5);
+            else if (type == 1 && HydrateForms(p, t))
+                SetHydratePhases(p, t, t + HammerschmidtDepression(), true);
             else
             {
                 int pt = 1;
@@ -124,7 +128,7 @@ namespace ThermoFAST.Dll
             if (attribute == AmountAttribute)
                 return basis == 1 ? phase.Amount : phase.Amount * MolarMass(phase) / State.Phases.Sum(p => p.Amount * MolarMass(p));
             double value = ThermalProperty(attribute, phase);
-            if (double.IsNaN(value)) code = UnknownAttribute;
+            if (double.IsNaN(value) && phase.Name != "Hydrate") code = UnknownAttribute;
             return basis == 1 ? value : value * 1000 / MolarMass(phase);
         }
 

@@ -8,7 +8,9 @@
  * glycol) lowers the formation temperature by the Hammerschmidt depression ΔT = K W/(M (100 − W)),
  * K = 1297 K, W its mass percent in the aqueous part. At the formation point the phases are those
  * of the PT flash plus an incipient hydrate: large cages full, small cages shared by the formers
- * that fit them, in proportion to yᵢ/pᵢ(T). The brine's water activity comes from the Davies
+ * that fit them, in proportion to yᵢ/pᵢ(T). Where the hydrate forms (p at or above its formation
+ * pressure), the PT flash of the flash specifications holds as much hydrate as the water or the
+ * formers allow, and the fluid phases of the rest. The brine's water activity comes from the Davies
  * equation at 25 °C, ln a_w = −φ M_w Σmᵢ.
  */
 using System;
@@ -140,6 +142,9 @@ namespace ThermoFAST.Dll
             return water && HydrateGuests().Any() ? 0 : InvalidFeed;
         }
 
+        /// <summary>Whether the feed forms hydrate at p (MPa) and t (K), its formation temperature lowered by the inhibitors.</summary>
+        private static bool HydrateForms(double p, double t) => CheckHydrateFeed(p, t) == 0 && p >= HydrateFormationPressure(t + HammerschmidtDepression());
+
         /// <summary>Feed positions and fractions of the formers in the feed's non-aqueous part.</summary>
         private static List<(int Index, double Fraction)> HydrateGuests()
         {
@@ -198,23 +203,29 @@ namespace ThermoFAST.Dll
         }
 
         /// <summary>
-        /// Sets the phases at the formation point (p MPa, t K): those of the PT flash, then the
-        /// incipient hydrate formed at the uninhibited temperature.
+        /// Sets the phases at p (MPa) and t (K): those of the PT flash, then the hydrate formed at
+        /// the uninhibited temperature, incipient at the formation point or, where formed, as much
+        /// as the water or the formers allow, the fluid phases holding the rest.
         /// </summary>
-        private static void SetHydratePhases(double p, double t, double uninhibited)
+        private static void SetHydratePhases(double p, double t, double uninhibited, bool formed = false)
         {
-            int type = 1, count = 0, error = 0;
-            tf_flash_c(ref type, ref p, ref t, ref count, ref error);
             var cages = HydrateCages(HydrateAffinities(uninhibited));
             var composition = (double[])cages.Guests.Clone();
             composition[State.Feed.FindIndex(c => c.Name == "Water")] = cages.Water;
-            double sum = composition.Sum();
+            double[] z = State.Weights;
+            double cells = formed ? Enumerable.Range(0, z.Length).Where(i => composition[i] > 0).Min(i => z[i] / composition[i]) : 0;
+            double sum = composition.Sum(), amount = cells * sum;
+            State.Weights = z.Select((zi, i) => Math.Max(zi - cells * composition[i], 0)).ToArray();
+            int type = 1, count = 0, error = 0;
+            tf_flash_c(ref type, ref p, ref t, ref count, ref error);
+            State.Weights = z;
+            foreach (var phase in State.Phases) phase.Amount *= 1 - amount;
             double cellMass = composition.Select((n, i) => n * State.Feed[i].MolarMass).Sum();
             double cell = cages.Structure == 1 ? 1.20e-9 : 1.73e-9;
             State.Phases.Add(new Phase
             {
                 Name = "Hydrate",
-                Amount = 0,
+                Amount = amount,
                 Composition = composition.Select(n => n / sum).ToArray(),
                 Fugacity = State.Phases.Count > 0 ? State.Phases.Last().Fugacity : new double[State.Feed.Count]
             });

@@ -7,7 +7,8 @@
  * (1 liquid, 2 vapour, 3 solid); vectors by attribute (1 composition, 3 fugacity in MPa) on a
  * molar (1) or mass (2) basis; scalars by attribute (5 density: mol/dm³ molar, kg/m³ mass; vapour
  * from the ideal gas, liquid (and a pure solid, as its liquid) from the Rackett equation with
- * Yamada–Gunn compressibility; the thermal properties 9-11 and the amount 12 are those of Flash.cs).
+ * Yamada–Gunn compressibility, a hydrate from its unit cell (Hydrates.cs); the thermal
+ * properties 9-11 and the amount 12 are those of Flash.cs).
  */
 using System;
 using System.Linq;
@@ -152,7 +153,7 @@ namespace ThermoFAST.Dll
             var selected = State.Phases[phase - 1];
             double[] x = selected.Composition;
             double t = State.Temperature;
-            double density;
+            double density, molarMass = x.Select((xi, i) => xi * State.Feed[i].MolarMass).Sum();
             if (attribute != 5)
             {
                 value = FlashPhaseProperty(attribute, selected, basis, ref code);
@@ -162,8 +163,9 @@ namespace ThermoFAST.Dll
                 density = State.Pressure / (R * t);
             else if (selected.Name == "Liquid" || selected.Name == "Solid")
                 density = 1 / x.Select((xi, i) => xi * RackettVolume(State.Feed[i], t)).Sum();
+            else if (selected.Name == "Hydrate")
+                density = hydrateProperties[4] / molarMass;
             else { code = UnknownAttribute; return; }
-            double molarMass = x.Select((xi, i) => xi * State.Feed[i].MolarMass).Sum();
             value = basis == 1 ? density : density * molarMass;
         }
 

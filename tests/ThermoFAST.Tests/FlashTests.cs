@@ -72,6 +72,24 @@ namespace ThermoFAST.Tests
         }
 
         [Fact]
+        public void PtFlashInsideTheHydrateRegion_ReportsTheHydratePhase()
+        {
+            Compose(("Methane", 0.3), ("Water", 0.7));
+            Run(CalculationType.FlashPT, 10, 275);
+            Assert.True(flash.HaveHydratePhase);
+            var amounts = flash.PhaseAmountsOutput.Items.Select(row => row.MoleFraction).ToArray();
+            Assert.Equal(1, amounts.Sum(), 9);
+            foreach (var row in flash.PhaseCompositionOutput.Items)
+                Assert.Equal(row.Fractions[0], amounts.Select((a, k) => a * row.Fractions[k + 1]).Sum(), 9);
+
+            // The HYDRATES tab's table of the same hydrate, at its formation temperature.
+            var hydrates = controller.HydrateCalculator;
+            hydrates.Pressure = 10;
+            hydrates.Run();
+            Assert.Equal(hydrates.HydratePropertiesOutput.ToString(), flash.HydratePropertiesOutput.ToString());
+        }
+
+        [Fact]
         public void BubbleAndDewPoints_BoundTheTwoPhaseRegion()
         {
             Compose(("Methane", 0.5), ("n-Pentane", 0.5));

@@ -2,10 +2,11 @@
  * The FLASH tab's calculator. It holds the inputs in the user's units, checks them, loads the
  * user mixture into the calculation DLL, runs the flash of the chosen type there and reads back
  * each phase: amount, composition, fugacities, density, enthalpy, entropy and internal energy
- * (per mole, in SI). The pressure or temperature a type finds is written back to its input. The
- * output tables are filled from those results in the user's units and filled again when the
- * units change. With "use legacy code" set, the PT flash runs through the original algorithms
- * of the Visual Basic library instead, which give the phase amounts and compositions.
+ * (per mole, in SI), and of a hydrate phase its structure, cage occupancies and hydration number.
+ * The pressure or temperature a type finds is written back to its input. The output tables are
+ * filled from those results in the user's units and filled again when the units change. With
+ * "use legacy code" set, the PT flash runs through the original algorithms of the Visual Basic
+ * library instead, which give the phase amounts and compositions.
  */
 using System;
 using System.Collections.Generic;
@@ -94,9 +95,8 @@ namespace ThermoFAST.Flash
         public OutputTable<PhasePropertyRow> PhasePropertiesOutput { get; } =
             new OutputTable<PhasePropertyRow>(row => row.NameWithUnit, row => row.Values);
 
-        /// <summary>Properties of a hydrate phase, when the flash finds one.</summary>
-        public OutputTable<PhasePropertyRow> HydratePropertiesOutput { get; } =
-            new OutputTable<PhasePropertyRow>(row => row.NameWithUnit, row => row.Values);
+        /// <summary>Structure, cage occupancies and hydration number of a hydrate phase, when the flash finds one.</summary>
+        public Hydrate.HydratePropertiesTable HydratePropertiesOutput { get; } = new Hydrate.HydratePropertiesTable();
 
         /// <summary>
         /// Checks the mixture and the inputs the calculation type takes; each fault queues a
@@ -210,6 +210,7 @@ namespace ThermoFAST.Flash
                     InternalEnergy = Wrapper.GetPhaseProperty(InternalEnergyId, k, molar)
                 };
             }).ToList();
+            HydratePropertiesOutput.FillHydrates(phases.Select(phase => phase.Name).ToArray());
             resultPressure = p;
             if (!type.PressureGiven) Pressure = Unit.Convert(p, Unit.Megapascals, units.PressureUnit);
             if (!type.TemperatureGiven) Temperature = Unit.Convert(t, Unit.Kelvin, units.TemperatureUnit);

@@ -46,6 +46,30 @@ namespace ThermoFAST.Hydrate
     }
 
     /// <summary>
+    /// A table of the structure, cage occupancies and hydration number of each hydrate phase.
+    /// </summary>
+    public class HydratePropertiesTable : Flash.OutputTable<HydratePropertiesRow>
+    {
+        /// <summary>Makes an empty table whose rows show the phase and structure, then the occupancies and hydration number.</summary>
+        public HydratePropertiesTable() : base(row => row.Phase + "\t" + row.Structure,
+            row => new[] { row.SmallCageOccupancy, row.LargeCageOccupancy, row.HydrationNumber })
+        {
+        }
+
+        /// <summary>Fills the table from the hydrate phases of the DLL's last calculation, whose phase names are given in order.</summary>
+        internal void FillHydrates(string[] names) =>
+            Fill(new[] { "Phase", "Structure", "Small Cage Occupancy", "Large Cage Occupancy", "Hydration Number" },
+                Enumerable.Range(1, names.Length).Where(k => names[k - 1] == "Hydrate").Select(k => new HydratePropertiesRow
+                {
+                    Phase = names[k - 1],
+                    Structure = Wrapper.GetHydrateProperty(1, k) == 1 ? "sI" : "sII",
+                    SmallCageOccupancy = Wrapper.GetHydrateProperty(2, k),
+                    LargeCageOccupancy = Wrapper.GetHydrateProperty(3, k),
+                    HydrationNumber = Wrapper.GetHydrateProperty(4, k)
+                }));
+    }
+
+    /// <summary>
     /// Hydrate melting point of the user mixture and its phases there.
     /// </summary>
     public class Calculator : INotifyPropertyChanged
@@ -84,8 +108,7 @@ namespace ThermoFAST.Hydrate
             new Flash.OutputTable<Flash.CompositionRow>(row => row.ComponentName, row => row.Fractions);
 
         /// <summary>Structure, cage occupancies and hydration number of each hydrate phase.</summary>
-        public Flash.OutputTable<HydratePropertiesRow> HydratePropertiesOutput { get; } = new Flash.OutputTable<HydratePropertiesRow>(
-            row => row.Phase + "\t" + row.Structure, row => new[] { row.SmallCageOccupancy, row.LargeCageOccupancy, row.HydrationNumber });
+        public HydratePropertiesTable HydratePropertiesOutput { get; } = new HydratePropertiesTable();
 
         /// <summary>Density and molar mass of each phase.</summary>
         public PhasePropertiesTable PhasePropertiesOutput { get; } = new PhasePropertiesTable();
@@ -173,16 +196,7 @@ namespace ThermoFAST.Hydrate
                     Fractions = new[] { feed[i] }.Concat(fractions.Select(x => x[c.DllIndex - 1])).Select(x => Unit.Convert(x, standard, unit)).ToArray()
                 }));
 
-            var hydrates = Enumerable.Range(1, phases).Where(k => names[k - 1] == "Hydrate").ToList();
-            HydratePropertiesOutput.Fill(new[] { "Phase", "Structure", "Small Cage Occupancy", "Large Cage Occupancy", "Hydration Number" },
-                hydrates.Select(k => new HydratePropertiesRow
-                {
-                    Phase = names[k - 1],
-                    Structure = Wrapper.GetHydrateProperty(1, k) == 1 ? "sI" : "sII",
-                    SmallCageOccupancy = Wrapper.GetHydrateProperty(2, k),
-                    LargeCageOccupancy = Wrapper.GetHydrateProperty(3, k),
-                    HydrationNumber = Wrapper.GetHydrateProperty(4, k)
-                }));
+            HydratePropertiesOutput.FillHydrates(names);
 
             PhasePropertiesOutput.Fill(new[] { "Property" }.Concat(names).ToArray(), new[]
             {
