@@ -90,6 +90,24 @@ namespace ThermoFAST.Tests
         }
 
         [Fact]
+        public void UnitChange_ConvertsTheFoundPressureAndTemperature()
+        {
+            Compose(("Methane", 0.3), ("Water", 0.7));
+            controller.UserUnits.PressureUnit = Unit.Bars;
+            Run(CalculationType.BubbleP, t: 300);
+            double bar = flash.Pressure;
+            controller.UserUnits.PressureUnit = Unit.Megapascals;
+            Assert.Equal(bar / 10, flash.Pressure, 9);
+
+            var hydrates = controller.HydrateCalculator;
+            hydrates.Pressure = 10;
+            hydrates.Run();
+            double kelvin = hydrates.Temperature;
+            controller.UserUnits.TemperatureUnit = Unit.DegreesCelsius;
+            Assert.Equal(kelvin - 273.15, hydrates.Temperature, 9);
+        }
+
+        [Fact]
         public void BubbleAndDewPoints_BoundTheTwoPhaseRegion()
         {
             Compose(("Methane", 0.5), ("n-Pentane", 0.5));

@@ -4,9 +4,10 @@
  * each phase: amount, composition, fugacities, density, enthalpy, entropy and internal energy
  * (per mole, in SI), and of a hydrate phase its structure, cage occupancies and hydration number.
  * The pressure or temperature a type finds is written back to its input. The output tables are
- * filled from those results in the user's units and filled again when the units change. With
- * "use legacy code" set, the PT flash runs through the original algorithms of the Visual Basic
- * library instead, which give the phase amounts and compositions.
+ * filled from those results in the user's units and filled again when the units change, which
+ * also convert the pressure and temperature. With "use legacy code" set, the PT flash runs
+ * through the original algorithms of the Visual Basic library instead, which give the phase
+ * amounts and compositions.
  */
 using System;
 using System.Collections.Generic;
@@ -39,6 +40,7 @@ namespace ThermoFAST.Flash
         private string[] componentNames = new string[0];
         private double[] feed = new double[0], molarMasses = new double[0];
         private double resultPressure;
+        private Unit pressureUnit, temperatureUnit;
 
         public event PropertyChangedEventHandler PropertyChanged;
 
@@ -46,7 +48,16 @@ namespace ThermoFAST.Flash
         public Calculator(TFCalculator calculator)
         {
             this.calculator = calculator;
-            calculator.UserUnits.PropertyChanged += (sender, e) => { if (OutputValid) FillTables(); };
+            var units = calculator.UserUnits;
+            (pressureUnit, temperatureUnit) = (units.PressureUnit, units.TemperatureUnit);
+            units.PropertyChanged += (sender, e) =>
+            {
+                // The pressure and temperature, given or found, are converted into the new units.
+                Pressure = Unit.Convert(Pressure, pressureUnit, units.PressureUnit);
+                Temperature = Unit.Convert(Temperature, temperatureUnit, units.TemperatureUnit);
+                (pressureUnit, temperatureUnit) = (units.PressureUnit, units.TemperatureUnit);
+                if (OutputValid) FillTables();
+            };
         }
 
         /// <summary>The kind of flash.</summary>

@@ -2,8 +2,9 @@
  * The HYDRATES tab's calculator. It loads the user mixture into the calculation DLL with the water
  * activity of the brine (1 for pure water) and finds where hydrates melt: TMeltGivenP gives the
  * temperature at the pressure, PMeltGivenT the pressure at the temperature, both in the user's
- * units. At that point it tabulates each phase's composition, the properties of each phase (the
- * columns typed by phase, so hydrate and ice columns can be picked) and of each hydrate phase.
+ * units, which a change of units converts. At that point it tabulates each phase's composition,
+ * the properties of each phase (the columns typed by phase, so hydrate and ice columns can be
+ * picked) and of each hydrate phase.
  * IsValid checks the inputs and queues a message for each fault; Run queues the DLL's messages
  * when it fails and leaves OutputValid false.
  */
@@ -78,12 +79,22 @@ namespace ThermoFAST.Hydrate
         private CalculationType calculationType = CalculationType.TMeltGivenP;
         private double pressure = double.NaN, temperature = double.NaN, waterActivity = 1;
         private bool outputValid;
+        private Unit pressureUnit, temperatureUnit;
 
         public event PropertyChangedEventHandler PropertyChanged;
 
         public Calculator(TFCalculator calculator)
         {
             this.calculator = calculator;
+            var units = calculator.UserUnits;
+            (pressureUnit, temperatureUnit) = (units.PressureUnit, units.TemperatureUnit);
+            units.PropertyChanged += (sender, e) =>
+            {
+                // The pressure and temperature, given or found, are converted into the new units.
+                Pressure = Unit.Convert(Pressure, pressureUnit, units.PressureUnit);
+                Temperature = Unit.Convert(Temperature, temperatureUnit, units.TemperatureUnit);
+                (pressureUnit, temperatureUnit) = (units.PressureUnit, units.TemperatureUnit);
+            };
         }
 
         public CalculationType CalculationType { get => calculationType; set => Set(ref calculationType, value); }

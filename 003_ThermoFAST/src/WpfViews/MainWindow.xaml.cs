@@ -3874,11 +3874,12 @@ namespace ThermoFAST.WpfViews
 
         /// <summary>
         /// Any edit to a flash input hides the results, so old numbers are never shown next to new
-        /// inputs. The calculator's output remains valid, so Copy Data still works.
+        /// inputs. The calculator's output remains valid, so Copy Data still works. A change of
+        /// units, which converts the pressure and temperature in their boxes, is no edit.
         /// </summary>
         private void TextBoxFlashPressure_TextChanged(object sender, TextChangedEventArgs e)
         {
-            gridFlashOutput.Visibility = Visibility.Hidden;
+            if (textBoxFlashPressure.IsKeyboardFocusWithin) gridFlashOutput.Visibility = Visibility.Hidden;
         }
 
         private void TextBoxFlashEnthalpy_TextChanged(object sender, TextChangedEventArgs e)
@@ -3903,7 +3904,7 @@ namespace ThermoFAST.WpfViews
 
         private void TextBoxFlashTemperature_TextChanged(object sender, TextChangedEventArgs e)
         {
-            gridFlashOutput.Visibility = Visibility.Hidden;
+            if (textBoxFlashTemperature.IsKeyboardFocusWithin) gridFlashOutput.Visibility = Visibility.Hidden;
         }
 
         /// <summary>
@@ -3922,13 +3923,13 @@ namespace ThermoFAST.WpfViews
         private void TextBoxHydratesPressure_TextChanged(object sender, TextChangedEventArgs e)
         {
             //Must ensure that any subsequent calculation is redone
-            gridHydratesOutput.Visibility = Visibility.Hidden;
+            if (textBoxHydratesPressure.IsKeyboardFocusWithin) gridHydratesOutput.Visibility = Visibility.Hidden;
         }
 
         private void TextBoxHydratesTemperature_TextChanged(object sender, TextChangedEventArgs e)
         {
             //Must ensure that any subsequent calculation is redone
-            gridHydratesOutput.Visibility = Visibility.Hidden;
+            if (textBoxHydratesTemperature.IsKeyboardFocusWithin) gridHydratesOutput.Visibility = Visibility.Hidden;
         }
 
         private void TextBoxWaterActivity_TextChanged(object sender, TextChangedEventArgs e)
