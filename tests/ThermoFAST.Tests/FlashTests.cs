@@ -60,6 +60,54 @@ namespace ThermoFAST.Tests
         }
 
         [Fact]
+        public void PtFlashOnAMassBasis_TakesTheAmountsAsMassFractions()
+        {
+            controller.UserUnits.SetUnits(UnitSet.SIAcademicUnits);
+            Compose(("Methane", 0.5), ("n-Pentane", 0.5));
+            Run(CalculationType.FlashPT, 20, 26.85);
+            Assert.Equal(0.5, flash.PhaseCompositionOutput.Items[0].Fractions[0], 9);
+            flash.Enthalpy = Overall("Enthalpy", true);
+            Run(CalculationType.FlashPH, 20, 0);
+            Assert.Equal(26.85, flash.Temperature, 4);
+        }
+
+        [Fact]
+        public void PtFlashInsideTheHydrateRegion_ReportsTheHydratePhase()
+        {
+            Compose(("Methane", 0.3), ("Water", 0.7));
+            Run(CalculationType.FlashPT, 10, 275);
+            Assert.True(flash.HaveHydratePhase);
+            var amounts = flash.PhaseAmountsOutput.Items.Select(row => row.MoleFraction).ToArray();
+            Assert.Equal(1, amounts.Sum(), 9);
+            foreach (var row in flash.PhaseCompositionOutput.Items)
+                Assert.Equal(row.Fractions[0], amounts.Select((a, k) => a * row.Fractions[k + 1]).Sum(), 9);
+
+            // The HYDRATES tab's table of the same hydrate, at its formation temperature.
+            var hydrates = controller.HydrateCalculator;
+            hydrates.Pressure = 10;
+            hydrates.Run();
+            Assert.Equal(hydrates.HydratePropertiesOutput.ToString(), flash.HydratePropertiesOutput.ToString());
+        }
+
+        [Fact]
+        public void UnitChange_ConvertsTheFoundPressureAndTemperature()
+        {
+            Compose(("Methane", 0.3), ("Water", 0.7));
+            controller.UserUnits.PressureUnit = Unit.Bars;
+            Run(CalculationType.BubbleP, t: 300);
+            double bar = flash.Pressure;
+            controller.UserUnits.PressureUnit = Unit.Megapascals;
+            Assert.Equal(bar / 10, flash.Pressure, 9);
+
+            var hydrates = controller.HydrateCalculator;
+            hydrates.Pressure = 10;
+            hydrates.Run();
+            double kelvin = hydrates.Temperature;
+            controller.UserUnits.TemperatureUnit = Unit.DegreesCelsius;
+            Assert.Equal(kelvin - 273.15, hydrates.Temperature, 9);
+        }
+
+        [Fact]
         public void BubbleAndDewPoints_BoundTheTwoPhaseRegion()
         {
             Compose(("Methane", 0.5), ("n-Pentane", 0.5));
@@ -134,6 +182,9 @@ namespace ThermoFAST.Tests
             foreach (var row in flash.PhaseCompositionOutput.Items)
                 Assert.Equal(row.Fractions[0], amounts[0] * row.Fractions[1] + amounts[1] * row.Fractions[2], 6);
             Assert.Empty(flash.FugacityOutput.Items);
+            // The window builds those grids from the headers, on a first flash too.
+            Assert.Equal(amounts.Length + 2, flash.FugacityOutput.ColumnCount);
+            Assert.Equal(amounts.Length + 1, flash.PhasePropertiesOutput.ColumnCount);
         }
 
         [Fact]

@@ -2,10 +2,12 @@
  * The FLASH tab's calculator. It holds the inputs in the user's units, checks them, loads the
  * user mixture into the calculation DLL, runs the flash of the chosen type there and reads back
  * each phase: amount, composition, fugacities, density, enthalpy, entropy and internal energy
- * (per mole, in SI). The pressure or temperature a type finds is written back to its input. The
- * output tables are filled from those results in the user's units and filled again when the
- * units change. With "use legacy code" set, the PT flash runs through the original algorithms
- * of the Visual Basic library instead, which give the phase amounts and compositions.
+ * (per mole, in SI), and of a hydrate phase its structure, cage occupancies and hydration number.
+ * The pressure or temperature a type finds is written back to its input. The output tables are
+ * filled from those results in the user's units and filled again when the units change, which
+ * also convert the pressure and temperature. With "use legacy code" set, the PT flash runs
+ * through the original algorithms of the Visual Basic library instead, which give the phase
+ * amounts and compositions.
  */
 using System;
 using System.Collections.Generic;
@@ -38,6 +40,7 @@ namespace ThermoFAST.Flash
         private string[] componentNames = new string[0];
         private double[] feed = new double[0], molarMasses = new double[0];
         private double resultPressure;
+        private Unit pressureUnit, temperatureUnit;
 
         public event PropertyChangedEventHandler PropertyChanged;
 
@@ -45,7 +48,16 @@ namespace ThermoFAST.Flash
         public Calculator(TFCalculator calculator)
         {
             this.calculator = calculator;
-            calculator.UserUnits.PropertyChanged += (sender, e) => { if (OutputValid) FillTables(); };
+            var units = calculator.UserUnits;
+            (pressureUnit, temperatureUnit) = (units.PressureUnit, units.TemperatureUnit);
+            units.PropertyChanged += (sender, e) =>
+            {
+                // The pressure and temperature, given or found, are converted into the new units.
+                Pressure = Unit.Convert(Pressure, pressureUnit, units.PressureUnit);
+                Temperature = Unit.Convert(Temperature, temperatureUnit, units.TemperatureUnit);
+                (pressureUnit, temperatureUnit) = (units.PressureUnit, units.TemperatureUnit);
+                if (OutputValid) FillTables();
+            };
         }
 
         /// <summary>The kind of flash.</summary>
@@ -94,9 +106,8 @@ namespace ThermoFAST.Flash
         public OutputTable<PhasePropertyRow> PhasePropertiesOutput { get; } =
             new OutputTable<PhasePropertyRow>(row => row.NameWithUnit, row => row.Values);
 
-        /// <summary>Properties of a hydrate phase, when the flash finds one.</summary>
-        public OutputTable<PhasePropertyRow> HydratePropertiesOutput { get; } =
-            new OutputTable<PhasePropertyRow>(row => row.NameWithUnit, row => row.Values);
+        /// <summary>Structure, cage occupancies and hydration number of a hydrate phase, when the flash finds one.</summary>
+        public Hydrate.HydratePropertiesTable HydratePropertiesOutput { get; } = new Hydrate.HydratePropertiesTable();
 
         /// <summary>
         /// Checks the mixture and the inputs the calculation type takes; each fault queues a
@@ -146,7 +157,9 @@ namespace ThermoFAST.Flash
                     var mixture = calculator.UserMixture;
                     componentNames = mixture.Items.Select(c => c.Alias).ToArray();
                     molarMasses = mixture.Items.Select(c => c.MolarMass).ToArray();
-                    feed = mixture.Items.Select(c => c.Weight / mixture.TotalWeight).ToArray();
+                    // The amounts are held in the user's composition basis; the feed is in mole fractions.
+                    feed = Unit.ConvertComposition(mixture.Items.Select(c => c.Weight / mixture.TotalWeight).ToArray(), molarMasses,
+                        calculator.UserUnits.CompositionUnit.Type, UnitType.MolarComposition);
                     bool ran = calculator.UserModels.UseLegacyVB && CalculationType == CalculationType.FlashPT ? RunLegacy() : RunDll();
                     if (!ran) return;
                 }
@@ -208,6 +221,7 @@ namespace ThermoFAST.Flash
                     InternalEnergy = Wrapper.GetPhaseProperty(InternalEnergyId, k, molar)
                 };
             }).ToList();
+            HydratePropertiesOutput.FillHydrates(phases.Select(phase => phase.Name).ToArray());
             resultPressure = p;
             if (!type.PressureGiven) Pressure = Unit.Convert(p, Unit.Megapascals, units.PressureUnit);
             if (!type.TemperatureGiven) Temperature = Unit.Convert(t, Unit.Kelvin, units.TemperatureUnit);
@@ -274,8 +288,9 @@ namespace ThermoFAST.Flash
                 Fractions = fractions.Select(x => x[i]).ToArray()
             }));
 
-            if (phases.Any(phase => phase.Fugacity == null)) return;
-            FugacityOutput.Fill(new[] { "Component", units.FugacityHeader }.Concat(names).ToArray(), componentNames.Select((name, i) => new FugacityRow
+            // The legacy flash gives no fugacities or phase properties: their tables get the headers the grids are built from, and no rows.
+            bool legacy = phases.Any(phase => phase.Fugacity == null);
+            FugacityOutput.Fill(new[] { "Component", units.FugacityHeader }.Concat(names).ToArray(), componentNames.Where(_ => !legacy).Select((name, i) => new FugacityRow
             {
                 ComponentName = name,
                 Fugacity = Unit.Convert(phases[0].Fugacity[i], Unit.Megapascals, units.PressureUnit),
@@ -294,7 +309,7 @@ namespace ThermoFAST.Flash
                 Row("Enthalpy", units.EnthalpyUnit, (phase, k) => ToUser(phase.Enthalpy, phaseMolarMass[k], units.EnthalpyUnit, EnergyUnits)),
                 Row("Entropy", units.HeatCapacityUnit, (phase, k) => ToUser(phase.Entropy, phaseMolarMass[k], units.HeatCapacityUnit, EntropyUnits)),
                 Row("Internal energy", units.EnthalpyUnit, (phase, k) => ToUser(phase.InternalEnergy, phaseMolarMass[k], units.EnthalpyUnit, EnergyUnits))
-            });
+            }.Where(_ => !legacy));
         }
 
         private void ClearTables()

@@ -2,8 +2,9 @@
  * The HYDRATES tab's calculator. It loads the user mixture into the calculation DLL with the water
  * activity of the brine (1 for pure water) and finds where hydrates melt: TMeltGivenP gives the
  * temperature at the pressure, PMeltGivenT the pressure at the temperature, both in the user's
- * units. At that point it tabulates each phase's composition, the properties of each phase (the
- * columns typed by phase, so hydrate and ice columns can be picked) and of each hydrate phase.
+ * units, which a change of units converts. At that point it tabulates each phase's composition,
+ * the properties of each phase (the columns typed by phase, so hydrate and ice columns can be
+ * picked) and of each hydrate phase.
  * IsValid checks the inputs and queues a message for each fault; Run queues the DLL's messages
  * when it fails and leaves OutputValid false.
  */
@@ -46,6 +47,30 @@ namespace ThermoFAST.Hydrate
     }
 
     /// <summary>
+    /// A table of the structure, cage occupancies and hydration number of each hydrate phase.
+    /// </summary>
+    public class HydratePropertiesTable : Flash.OutputTable<HydratePropertiesRow>
+    {
+        /// <summary>Makes an empty table whose rows show the phase and structure, then the occupancies and hydration number.</summary>
+        public HydratePropertiesTable() : base(row => row.Phase + "\t" + row.Structure,
+            row => new[] { row.SmallCageOccupancy, row.LargeCageOccupancy, row.HydrationNumber })
+        {
+        }
+
+        /// <summary>Fills the table from the hydrate phases of the DLL's last calculation, whose phase names are given in order.</summary>
+        internal void FillHydrates(string[] names) =>
+            Fill(new[] { "Phase", "Structure", "Small Cage Occupancy", "Large Cage Occupancy", "Hydration Number" },
+                Enumerable.Range(1, names.Length).Where(k => names[k - 1] == "Hydrate").Select(k => new HydratePropertiesRow
+                {
+                    Phase = names[k - 1],
+                    Structure = Wrapper.GetHydrateProperty(1, k) == 1 ? "sI" : "sII",
+                    SmallCageOccupancy = Wrapper.GetHydrateProperty(2, k),
+                    LargeCageOccupancy = Wrapper.GetHydrateProperty(3, k),
+                    HydrationNumber = Wrapper.GetHydrateProperty(4, k)
+                }));
+    }
+
+    /// <summary>
     /// Hydrate melting point of the user mixture and its phases there.
     /// </summary>
     public class Calculator : INotifyPropertyChanged
@@ -54,12 +79,22 @@ namespace ThermoFAST.Hydrate
         private CalculationType calculationType = CalculationType.TMeltGivenP;
         private double pressure = double.NaN, temperature = double.NaN, waterActivity = 1;
         private bool outputValid;
+        private Unit pressureUnit, temperatureUnit;
 
         public event PropertyChangedEventHandler PropertyChanged;
 
         public Calculator(TFCalculator calculator)
         {
             this.calculator = calculator;
+            var units = calculator.UserUnits;
+            (pressureUnit, temperatureUnit) = (units.PressureUnit, units.TemperatureUnit);
+            units.PropertyChanged += (sender, e) =>
+            {
+                // The pressure and temperature, given or found, are converted into the new units.
+                Pressure = Unit.Convert(Pressure, pressureUnit, units.PressureUnit);
+                Temperature = Unit.Convert(Temperature, temperatureUnit, units.TemperatureUnit);
+                (pressureUnit, temperatureUnit) = (units.PressureUnit, units.TemperatureUnit);
+            };
         }
 
         public CalculationType CalculationType { get => calculationType; set => Set(ref calculationType, value); }
@@ -84,8 +119,7 @@ namespace ThermoFAST.Hydrate
             new Flash.OutputTable<Flash.CompositionRow>(row => row.ComponentName, row => row.Fractions);
 
         /// <summary>Structure, cage occupancies and hydration number of each hydrate phase.</summary>
-        public Flash.OutputTable<HydratePropertiesRow> HydratePropertiesOutput { get; } = new Flash.OutputTable<HydratePropertiesRow>(
-            row => row.Phase + "\t" + row.Structure, row => new[] { row.SmallCageOccupancy, row.LargeCageOccupancy, row.HydrationNumber });
+        public HydratePropertiesTable HydratePropertiesOutput { get; } = new HydratePropertiesTable();
 
         /// <summary>Density and molar mass of each phase.</summary>
         public PhasePropertiesTable PhasePropertiesOutput { get; } = new PhasePropertiesTable();
@@ -173,16 +207,7 @@ namespace ThermoFAST.Hydrate
                     Fractions = new[] { feed[i] }.Concat(fractions.Select(x => x[c.DllIndex - 1])).Select(x => Unit.Convert(x, standard, unit)).ToArray()
                 }));
 
-            var hydrates = Enumerable.Range(1, phases).Where(k => names[k - 1] == "Hydrate").ToList();
-            HydratePropertiesOutput.Fill(new[] { "Phase", "Structure", "Small Cage Occupancy", "Large Cage Occupancy", "Hydration Number" },
-                hydrates.Select(k => new HydratePropertiesRow
-                {
-                    Phase = names[k - 1],
-                    Structure = Wrapper.GetHydrateProperty(1, k) == 1 ? "sI" : "sII",
-                    SmallCageOccupancy = Wrapper.GetHydrateProperty(2, k),
-                    LargeCageOccupancy = Wrapper.GetHydrateProperty(3, k),
-                    HydrationNumber = Wrapper.GetHydrateProperty(4, k)
-                }));
+            HydratePropertiesOutput.FillHydrates(names);
 
             PhasePropertiesOutput.Fill(new[] { "Property" }.Concat(names).ToArray(), new[]
             {
