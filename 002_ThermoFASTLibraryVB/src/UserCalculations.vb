@@ -238,10 +238,10 @@ Public Module UserCalculations
                     ' Despite its name, Vapfrac holds the row-3 (solid) amount.
                     Vapfrac = PTx(3, 0)
 
-                    ' The solid density is a weighted sum over the solid components of (fraction /
-                    ' Vapfrac) * pure-solid density / 1000. For example, fractions of 0.02 and
-                    ' 0.06 with Vapfrac = 0.08 and densities giving 1 and 2 after the division
-                    ' combine to 0.25*1 + 0.75*2 = 1.75.
+                    ' The solid density (kmol/m³) is a weighted sum over the solid components of
+                    ' their fraction within the solid times the pure-solid density (kg/m³) divided
+                    ' by the molar mass. For example, fractions of 0.25 and 0.75 with densities
+                    ' giving 1 and 2 after the division combine to 0.25*1 + 0.75*2 = 1.75.
                     If Vapfrac <> 0 Then
                         ReDim VapComponentDens(params.NComps)
 
@@ -254,9 +254,9 @@ Public Module UserCalculations
                         For j As Integer = 0 To params.NComps
                             If SolFrac_Temp(j) <> 0 Then
                                 count = count + 1
-                                VapComponentDens(j) = PureSolidDensity(params, j, T) / 1000
+                                VapComponentDens(j) = PureSolidDensity(params, j, T) / params.MWi(j)
 
-                                VLX(i, 3, 0) += SolFrac_Temp(j) / Vapfrac * VapComponentDens(j)
+                                VLX(i, 3, 0) += SolFrac_Temp(j) * VapComponentDens(j)
                             Else
                                 VapComponentDens(j) = 0
                             End If

@@ -76,6 +76,15 @@ Public Class SolidTests
     End Sub
 
     <Fact>
+    Public Sub FlashCalculations_GivesSolidCarbonDioxideItsMolarDensity()
+        Dim params = Feed(Gas, {0.9, 0.1}, 3.0, 190.0)
+        params.FlashType = "Flash"
+
+        ' Solid carbon dioxide: 1562 kg/m³ and 44.01 g/mol, whatever the amount of solid.
+        Assert.Equal(35.5, UserCalculations.FlashCalculations(params)(0, 3, 0), 1)
+    End Sub
+
+    <Fact>
     Public Sub FlashCalculations_SkipsADewPointWithBothTemperatureAndPressureGiven()
         Dim params = Feed(Gas, {0.9, 0.1}, 3.0, 190.0)
         params.FlashType = "Dew"
