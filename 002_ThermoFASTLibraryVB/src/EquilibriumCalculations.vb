@@ -345,16 +345,17 @@ Public Module EquilibriumCalculations
 #Region "Multiphase flash"
 
     ''' <summary>
-    ''' Flash at T and P over the named phases with a stability test of each: the vapour-liquid
-    ''' flash (its tangent-plane ratios drop an unstable phase) and, where "SOL" is named and solids
-    ''' are on, the solid-liquid-vapour equilibrium. A liquid-only request returns the feed as one
-    ''' liquid.
+    ''' Flash at T and P over the named phases: where "SOL" is named and solids are on, the
+    ''' solid-liquid-vapour equilibrium; otherwise the vapour-liquid flash, after which each phase
+    ''' found passes a tangent-plane stability test (TangentPlaneStability). An unstable phase adds
+    ''' its trial phase and the feed is split again (PhaseSplit), up to three fluid phases, so that
+    ''' water condenses as an aqueous liquid. A liquid-only request returns the feed as one liquid.
     ''' </summary>
     ''' <param name="PhaseNames">Phases considered, from "VAP", "LIQ", "AQU" and "SOL"</param>
     ''' <param name="Mode">"Robust" or "Simple"; both give the same phases here</param>
     ''' <param name="TRef">A bubble or saturation temperature of the feed (0 when none)</param>
     ''' <param name="CheckSolidsOnly">Passed on to the solid equilibrium</param>
-    ''' <returns>The 5 × 5 × (NComps + 1) phase table (slot 0 vapour, 2 liquid, 3 solid)</returns>
+    ''' <returns>The 5 × 5 × (NComps + 1) phase table (slot 0 vapour, 2 liquid, 3 solid, 4 second liquid)</returns>
     Public Function FlashCalculation_StabilityMethod(ByRef params As CalculationParameters, ByVal PhaseNames() As String, ByVal T As Double, ByVal P As Double,
                                                      ByVal z() As Double, ByVal Mode As String, ByVal TRef As Double, ByVal CheckSolidsOnly As Boolean) As Double(,,)
         Dim N As Integer = params.NComps
@@ -369,13 +370,179 @@ Public Module EquilibriumCalculations
             Return Output
         End If
         Dim VLE(,) As Double = VapourLiquidEquilibrium(params, T, P, z, "Check", params.BIP_Calculations)
-        Output(0, 0, 0) = VLE(0, 0)
-        Output(2, 0, 0) = VLE(1, 0)
-        For i As Integer = 0 To N
-            Output(0, 1, i) = VLE(0, i + 1) : Output(0, 2, i) = VLE(0, i + 1) * VLE(2, i + 1) * P
-            Output(2, 1, i) = VLE(1, i + 1) : Output(2, 2, i) = VLE(1, i + 1) * VLE(3, i + 1) * P
+        Dim Roots As New List(Of EOSPhaseType), x As New List(Of Double()), Amounts As New List(Of Double)
+        For Row As Integer = 0 To 1
+            If VLE(Row, 0) > 0 Then
+                Dim Composition(N) As Double
+                For i As Integer = 0 To N : Composition(i) = VLE(Row, i + 1) : Next
+                Roots.Add(If(Row = 0, EOSPhaseType.Vapour, EOSPhaseType.Liquid)) : x.Add(Composition) : Amounts.Add(VLE(Row, 0))
+            End If
+        Next
+        ' Each phase in turn is tested; an unstable one brings in its trial phase and the feed is split again.
+        Dim Tested As Integer = 0, Splits As Integer = 0
+        Do While Tested < x.Count And x.Count < 3 And Splits < 4
+            Dim TrialRoot As EOSPhaseType
+            Dim Trial() As Double = TangentPlaneStability(params, T, P, x(Tested), Roots(Tested), params.BIP_Calculations, TrialRoot)
+            Dim Split() As Double = Nothing
+            Dim NewRoots As New List(Of EOSPhaseType)(Roots), NewX As New List(Of Double())
+            If Trial IsNot Nothing Then
+                For Each Composition As Double() In x : NewX.Add(Composition.Clone()) : Next
+                NewRoots.Add(TrialRoot) : NewX.Add(Trial)
+                Split = PhaseSplit(params, T, P, z, NewRoots.ToArray(), NewX.ToArray(), params.BIP_Calculations)
+            End If
+            ' Where that fails the unstable phase goes; a phase left without amount goes; the others are split again.
+            If Split Is Nothing And NewRoots.Count > 2 Then
+                NewRoots.RemoveAt(Tested) : NewX.RemoveAt(Tested)
+                Split = PhaseSplit(params, T, P, z, NewRoots.ToArray(), NewX.ToArray(), params.BIP_Calculations)
+            End If
+            Do While Split IsNot Nothing AndAlso Split.Min() <= 0 And NewRoots.Count > 2
+                Dim Gone As Integer = Array.IndexOf(Split, Split.Min())
+                NewRoots.RemoveAt(Gone) : NewX.RemoveAt(Gone)
+                Split = PhaseSplit(params, T, P, z, NewRoots.ToArray(), NewX.ToArray(), params.BIP_Calculations)
+            Loop
+            If Split Is Nothing OrElse Split.Min() <= 0 Then Tested += 1 : Continue Do
+            Roots.Clear() : x.Clear() : Amounts.Clear()
+            For k As Integer = 0 To Split.Length - 1
+                If Split(k) > 0 Then Roots.Add(NewRoots(k)) : x.Add(NewX(k)) : Amounts.Add(Split(k))
+            Next
+            Tested = 0 : Splits += 1
+        Loop
+        ' The first vapour takes slot 0, the liquids slots 2 and 4.
+        For k As Integer = 0 To x.Count - 1
+            Dim Slot As Integer = If(Roots(k) = EOSPhaseType.Vapour And Output(0, 0, 0) = 0, 0, If(Output(2, 0, 0) = 0, 2, If(Output(4, 0, 0) = 0, 4, 0)))
+            Dim Phi() As Double = FugacityCoefficients(params, T, P, x(k), Roots(k), params.BIP_Calculations)
+            Output(Slot, 0, 0) = Amounts(k)
+            For i As Integer = 0 To N : Output(Slot, 1, i) = x(k)(i) : Output(Slot, 2, i) = x(k)(i) * Phi(i) * P : Next
         Next
         Return Output
+    End Function
+
+    ''' <summary>
+    ''' Tangent-plane stability test (Michelsen) of a phase of composition z: trial phases start from
+    ''' the Wilson vapour-like and liquid-like estimates and from each component alone, and follow
+    ''' Yi = zi·φi(z) / φi(y) by successive substitution, y being Y normalised. The phase is unstable
+    ''' where a trial ends with ΣYi > 1, its tangent-plane distance 1 − ΣYi below zero.
+    ''' </summary>
+    ''' <param name="Phase">The root of the equation of state taken for z</param>
+    ''' <param name="TrialPhase">Returns the root of the trial phase found</param>
+    ''' <returns>The composition of the trial phase with the lowest negative distance; Nothing where z is stable</returns>
+    Public Function TangentPlaneStability(ByRef params As CalculationParameters, ByVal T As Double, ByVal P As Double, ByVal z() As Double,
+                                          ByVal Phase As EOSPhaseType, ByVal BIP As BIPType, ByRef TrialPhase As EOSPhaseType) As Double()
+        Dim N As Integer = params.NComps
+        If N = 0 Then Return Nothing
+        Dim PhiZ() As Double = FugacityCoefficients(params, T, P, z, Phase, BIP)
+        Dim K() As Double = Wilson_EstimateEquilibriumCoefficients(params, P, T)
+        Dim Best() As Double = Nothing, Lowest As Double = -0.000001
+        For Trial As Integer = -2 To N
+            If Trial >= 0 AndAlso z(Trial) = 0 Then Continue For
+            Dim Root As EOSPhaseType = If(Trial = -2, EOSPhaseType.Vapour, EOSPhaseType.Liquid)
+            Dim Y(N), yTrial() As Double
+            For i As Integer = 0 To N
+                Y(i) = If(Trial = -2, z(i) * K(i), If(Trial = -1, z(i) / K(i), If(i = Trial, 1.0, 0.0001 * z(i))))
+            Next
+            For Iteration As Integer = 1 To 200
+                yTrial = Normalise(CType(Y.Clone(), Double()))
+                Dim PhiY() As Double = FugacityCoefficients(params, T, P, yTrial, Root, BIP)
+                Dim Change As Double = 0
+                For i As Integer = 0 To N
+                    Dim Ynew As Double = z(i) * PhiZ(i) / PhiY(i)
+                    Change += Abs(Ynew - Y(i)) : Y(i) = Ynew
+                Next
+                If Change < 0.000000001 Then Exit For
+            Next
+            yTrial = Normalise(CType(Y.Clone(), Double()))
+            Dim Apart As Double = 0
+            For i As Integer = 0 To N : Apart += Abs(yTrial(i) - z(i)) : Next
+            If 1 - Y.Sum() < Lowest And Apart > 0.001 Then Lowest = 1 - Y.Sum() : Best = yTrial : TrialPhase = Root
+        Next
+        Return Best
+    End Function
+
+    ''' <summary>
+    ''' Splits the feed into the given phases by successive substitution: ratios Kk = φ0 / φk against
+    ''' phase 0, and the phase amounts βk that minimise −Σ zi·ln Ei, Ei = 1 + Σk βk·(Kki − 1)
+    ''' (SplitObjective), by damped Newton steps that keep every Ei positive. An amount may end at
+    ''' or below zero: that phase does not exist at T and P.
+    ''' </summary>
+    ''' <param name="Roots">The root of each phase, two or three phases</param>
+    ''' <param name="x">Starting compositions of the phases; they return the equilibrium compositions</param>
+    ''' <returns>The amount of each phase; Nothing where a phase ends alike phase 0</returns>
+    Public Function PhaseSplit(ByRef params As CalculationParameters, ByVal T As Double, ByVal P As Double, ByVal z() As Double,
+                               ByVal Roots() As EOSPhaseType, ByVal x()() As Double, ByVal BIP As BIPType) As Double()
+        Dim N As Integer = params.NComps, M As Integer = Roots.Length - 1
+        Dim Beta(M), E(N) As Double, Ratio(M)() As Double
+        For k As Integer = 1 To M : ReDim Ratio(k)(N) : Next
+        For Iteration As Integer = 1 To 500
+            Dim Phi0() As Double = FugacityCoefficients(params, T, P, x(0), Roots(0), BIP), Change As Double = 0
+            For k As Integer = 1 To M
+                Dim Phi() As Double = FugacityCoefficients(params, T, P, x(k), Roots(k), BIP)
+                For i As Integer = 0 To N
+                    If Iteration > 1 Then Change += Abs(Log(Phi0(i) / Phi(i) / Ratio(k)(i)))
+                    Ratio(k)(i) = Phi0(i) / Phi(i)
+                Next
+            Next
+            If Iteration > 1 And Change < 0.0000000001 Then Exit For
+            If Double.IsInfinity(SplitObjective(z, Ratio, Beta, E)) Or Iteration = 1 Then
+                For k As Integer = 1 To M : Beta(k) = 1.0 / (M + 1) : Next
+            End If
+            For Newton As Integer = 1 To 50
+                Dim g(M), H(M, M) As Double, Q0 As Double = SplitObjective(z, Ratio, Beta, E)
+                For i As Integer = 0 To N
+                    For k As Integer = 1 To M
+                        g(k) -= z(i) * (Ratio(k)(i) - 1) / E(i)
+                        For l As Integer = 1 To M : H(k, l) += z(i) * (Ratio(k)(i) - 1) * (Ratio(l)(i) - 1) / E(i) ^ 2 : Next
+                    Next
+                Next
+                Dim Det As Double = If(M = 1, H(1, 1), H(1, 1) * H(2, 2) - H(1, 2) * H(2, 1))
+                If Abs(Det) < 1.0E-300 Then Return Nothing
+                Dim Stride(M) As Double
+                If M = 1 Then
+                    Stride(1) = -g(1) / H(1, 1)
+                Else
+                    Stride(1) = -(H(2, 2) * g(1) - H(1, 2) * g(2)) / Det
+                    Stride(2) = -(H(1, 1) * g(2) - H(2, 1) * g(1)) / Det
+                End If
+                ' The step is halved until it lowers the function.
+                Dim Trial(M) As Double, Damping As Double = 1, Moved As Double = 0
+                Do
+                    For k As Integer = 1 To M : Trial(k) = Beta(k) + Damping * Stride(k) : Next
+                    If SplitObjective(z, Ratio, Trial, Nothing) <= Q0 Or Damping < 0.000001 Then Exit Do
+                    Damping /= 2
+                Loop
+                If Damping < 0.000001 Then Exit For
+                For k As Integer = 1 To M : Moved += Abs(Trial(k) - Beta(k)) : Beta(k) = Trial(k) : Next
+                If Moved < 0.000000000001 Then Exit For
+            Next
+            SplitObjective(z, Ratio, Beta, E)
+            For i As Integer = 0 To N
+                x(0)(i) = If(z(i) = 0, 0, z(i) / E(i))
+                For k As Integer = 1 To M : x(k)(i) = Ratio(k)(i) * x(0)(i) : Next
+            Next
+            For k As Integer = 0 To M : Normalise(x(k)) : Next
+        Next
+        For k As Integer = 1 To M
+            Dim Apart As Double = 0
+            For i As Integer = 0 To N : Apart += Abs(Log(Ratio(k)(i))) : Next
+            If Apart < 0.0001 Then Return Nothing
+        Next
+        Beta(0) = 1 - Beta.Sum()
+        Return Beta
+    End Function
+
+    ''' <summary>
+    ''' −Σ zi·ln Ei, Ei = 1 + Σk βk·(Kki − 1), of PhaseSplit over the components present; +∞ where
+    ''' one of their Ei is not positive. E returns the Ei when given.
+    ''' </summary>
+    Private Function SplitObjective(ByVal z() As Double, ByVal Ratio()() As Double, ByVal Beta() As Double, ByVal E() As Double) As Double
+        Dim Q As Double = 0
+        For i As Integer = 0 To Ratio(1).Length - 1
+            Dim Ei As Double = 1
+            For k As Integer = 1 To Beta.Length - 1 : Ei += Beta(k) * (Ratio(k)(i) - 1) : Next
+            If E IsNot Nothing Then E(i) = Ei
+            If z(i) > 0 And Ei <= 0 Then Return Double.PositiveInfinity
+            If z(i) > 0 Then Q -= z(i) * Log(Ei)
+        Next
+        Return Q
     End Function
 
     ''' <summary>

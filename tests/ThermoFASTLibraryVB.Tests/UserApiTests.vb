@@ -28,6 +28,16 @@ Public Class UserApiTests
     End Sub
 
     <Fact>
+    Public Sub PTFlash_CondensesTheWaterOfAGasAsAnAqueousLiquid()
+        ' Water's vapour pressure at 285 K is 1.4 kPa, so little of it stays in propane at 0.4 MPa.
+        Dim Flash(,,) As Double = UserAPI.PTFlash({"Propane", "Water"}, {0.9, 0.1}, 0.4, 285.0, PengRobinson, True)
+
+        Assert.InRange(Flash(0, 0, 3), 0.001, 0.01)
+        Assert.True(Flash(0, 1, 3) > 0.99)
+        Assert.Equal(0.1, Flash(0, 0, 1) * Flash(0, 0, 3) + Flash(0, 1, 1) * Flash(0, 1, 3), 6)
+    End Sub
+
+    <Fact>
     Public Sub PTFlash_SkipsAPointWithoutPressure()
         Dim Flash(,,) As Double = UserAPI.PTFlash(Components, Amounts, 0.0, 220.0, PengRobinson, True)
 
