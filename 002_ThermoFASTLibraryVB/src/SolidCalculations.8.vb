@@ -97,6 +97,9 @@ Partial Public Module SolidCalculations
         ' Normalising after the solute slot is zeroed leaves only solvent proportions.
         ' OverallCompositionCalculator fills in the solute slot from each trial fraction.
         OverallComp = UtilityFunctions.Normalise(OverallComp)
+        ' The solvent decides the transition compared: one below its bubble temperature is a liquid, and takes the freezing of the liquid.
+        params.PopulateActiveComponentArrays_SpecificComposition(OverallComp)
+        Dim LiquidSolvent As Boolean = Temperature < FindLowestSaturationTemperature(params, Pressure, UtilityFunctions.RemoveZeroEmpty_Double(OverallComp))(2)
         'Initialize the relevant arrays
         x1(0) = xLower
         x1(1) = xUpper
@@ -170,7 +173,7 @@ Partial Public Module SolidCalculations
                     ' The fourth argument is True for trial points and False only for the final
                     ' re-solve. Cells come back as strings and are converted to Double on
                     ' assignment, so a non-numeric cell throws InvalidCastException.
-                    ArrayBoundaryChecks = SolidRegionFinder_GibbsEnergyMinimisation(params, SearchPressure, OverallCompSpecific, True, False)
+                    ArrayBoundaryChecks = SoluteTransition(params, SearchPressure, OverallCompSpecific, LiquidSolvent)
                     TransitionBoundaryArrays(i) = ArrayBoundaryChecks(0, 1)
                     TransitionTwoCheck(i) = ArrayBoundaryChecks(0, 0)
                     solutetemp(i) = ArrayBoundaryChecks(0, 3)
@@ -242,7 +245,7 @@ Partial Public Module SolidCalculations
                         End If
                     Next
 
-                    ArrayBoundaryChecks = SolidRegionFinder_GibbsEnergyMinimisation(params, SearchPressure, OverallCompSpecific, True, False)
+                    ArrayBoundaryChecks = SoluteTransition(params, SearchPressure, OverallCompSpecific, LiquidSolvent)
                     TransitionBoundaryArrays(2) = ArrayBoundaryChecks(0, 1)
                     TransitionTwoCheck(2) = ArrayBoundaryChecks(0, 0)
                     TempDifference(2) = TransitionBoundaryArrays(2) - Temperature
@@ -487,6 +490,21 @@ Partial Public Module SolidCalculations
 
         ' A String(,) boxed as Object, so callers must cast it back before indexing.
         Return SLELocatorOutputArray
+    End Function
+
+    ''' <summary>
+    ''' The solid region of a trial composition at Pressure as LocateMaximumSoluteConcentration
+    ''' compares it: row 0 holds the first solid transition on cooling or, for a liquid solvent,
+    ''' the freezing of the liquid ("Liquid to SLE") where the full table holds one.
+    ''' </summary>
+    Private Function SoluteTransition(ByRef params As CalculationData.CalculationParameters, ByVal Pressure As Double, ByVal Composition() As Double, ByVal LiquidSolvent As Boolean) As String(,)
+        Dim Table(,) As String = SolidRegionFinder_GibbsEnergyMinimisation(params, Pressure, Composition, Not LiquidSolvent, False)
+        For Row As Integer = 1 To Table.GetLength(0) - 1
+            If LiquidSolvent And Table(Row, 0) = "Liquid to SLE" Then
+                For Column As Integer = 0 To Table.GetLength(1) - 1 : Table(0, Column) = Table(Row, Column) : Next
+            End If
+        Next
+        Return Table
     End Function
 
     ''' <summary>

@@ -105,6 +105,20 @@ Public Class SolidTests
     End Sub
 
     <Fact>
+    Public Sub SolidConcentrationCalculations_IsTheCarbonDioxideOfALiquidSaturatedWithSolid()
+        ' Methane is a liquid at 170 K and 3 MPa.
+        Dim params = Feed(Gas, {1.0, 0.0}, 3.0, 170.0)
+        params.SolidSearch_Solute = "Carbon Dioxide"
+        Dim Result(,,) As String = UserCalculations.SolidConcentrationCalculations(params)
+
+        Dim Saturated = Feed(Gas, {0.9, 0.1}, 3.0, 170.0)
+        Saturated.FlashType = "Flash"
+        Dim Liquid As Double = UserCalculations.FlashCalculations(Saturated)(0, 2, 3)
+        Assert.Equal(Liquid, CDbl(Result(0, 0, 1)), 4)
+        Assert.NotEqual("-1000", Result(0, 5, 1))
+    End Sub
+
+    <Fact>
     Public Sub SolidConcentrationCalculations_MarksAPointWithoutSolidCondition()
         Dim params = Feed(Gas, {1.0, 0.0}, 3.0, 190.0)
         params.SolidSearch_Solute = "Carbon Dioxide"
