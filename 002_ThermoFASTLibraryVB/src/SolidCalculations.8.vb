@@ -4,7 +4,7 @@ Partial Public Module SolidCalculations
     ''' Searches the solute mole fraction between xLower and xUpper at the fixed Pressure. Each
     ''' trial fraction becomes an overall composition that is solved by
     ''' SolidRegionFinder_GibbsEnergyMinimisation with only the solute allowed to form a solid. The
-    ''' transition temperature it returns in cell (0,1) is compared with Temperature. Bisection
+    ''' transition temperature SoluteTransition picks into cell (0,1) is compared with Temperature. Bisection
     ''' narrows the bracket first, then Newton Raphson steps with a central-difference slope refine
     ''' it. params is ByRef and is changed by every trial: its active component arrays and
     ''' SolidCanForm flags are overwritten. The result is a String(,) returned as Object.
