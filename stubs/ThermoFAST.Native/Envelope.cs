@@ -178,7 +178,7 @@ namespace ThermoFAST.Dll
             }
             var liquid = FlashLiquidComposition(p, t, out _);
             for (int i = 0; i < z.Length; i++)
-                if (MayFreeze(i) && z[i] > 0 && liquid[i] >= IdealSolidSolubility(i, t)) labels.Add("S" + (i + 1));
+                if (MayFreeze(i) && z[i] > 0 && liquid[i] >= SolidSolubility(i, t)) labels.Add("S" + (i + 1));
             FlashPT(p, t);
             if (State.Phases.Count == 1 && CriticalPoint(z, out double tc, out double pc) && t > tc && p > pc)
                 labels.Add("SCF");

@@ -2,9 +2,9 @@
  * Stand-in for the native calculation DLL: solid–fluid equilibrium of the current feed at a
  * pressure and temperature, as the curves along a p–T path take it. Each component allowed to
  * precipitate (one that may freeze, Solids.cs, and that the caller lets form a solid) forms its
- * pure ideal solid: as much of it leaves the fluid as brings its liquid mole fraction, from the
- * Wilson K-values and Rachford–Rice of the fluid left, down to the ideal solubility
- * x = exp(−ΔHfus/R (1/T − 1/Tm)); with several solids the amounts are found in turn until they
+ * pure solid: as much of it leaves the fluid as brings its liquid mole fraction, from the
+ * Wilson K-values and Rachford–Rice of the fluid left, down to its solubility (Solids.cs: the
+ * ideal one over the kᵢⱼ factor γ²); with several solids the amounts are found in turn until they
  * settle. The phases of the result are the fluid phases and one "Solid" per solid formed, with
  * amounts as shares of the feed. The freezing propensity of a component is ln(x / xsat) in the
  * liquid of the feed's own flash: above zero the fluid is supersaturated in it, so it would freeze.
@@ -31,7 +31,7 @@ namespace ThermoFAST.Dll
             double p = pressure, t = temperature;
             double[] z = State.Weights, solid = new double[z.Length];
             var formers = Enumerable.Range(0, z.Length).Where(i => solidFormers[i] == 1 && MayFreeze(i) && z[i] > 0).ToList();
-            double Saturation(int i) => FluidLiquid(z.Select((zi, j) => zi - solid[j]).ToArray(), p, t, out _)[i] / IdealSolidSolubility(i, t);
+            double Saturation(int i) => FluidLiquid(z.Select((zi, j) => zi - solid[j]).ToArray(), p, t, out _)[i] / SolidSolubility(i, t);
             for (int sweep = 0; sweep < (formers.Count > 1 ? 30 : 1); sweep++)
                 foreach (int i in formers)
                 {
@@ -75,7 +75,7 @@ namespace ThermoFAST.Dll
             if (error != 0) return;
             var x = FluidLiquid(State.Weights, pressure, temperature, out _);
             for (int i = 0; i < count; i++)
-                values[i] = MayFreeze(i) ? Math.Log(x[i] / IdealSolidSolubility(i, temperature)) : double.NaN;
+                values[i] = MayFreeze(i) ? Math.Log(x[i] / SolidSolubility(i, temperature)) : double.NaN;
         }
 
         /// <summary>

@@ -1,12 +1,16 @@
 /*
  * Stand-in for the native calculation DLL: solid formation in the current feed. A component may
  * freeze when the feed allows it solids and its melting point Tm and enthalpy of fusion ΔHfus are
- * known. Its pure solid is ideal: it is in equilibrium with a fluid whose liquid mole fraction of
- * the component reaches the ideal solubility x = exp(−ΔHfus/R (1/T − 1/Tm)), the liquid
- * composition coming from the Wilson K-values and Rachford–Rice of the PT flash (for a vapour,
- * zᵢ/Kᵢ, so that the solid's fugacity x Kᵢ p is met). On cooling at a pressure, the first
- * temperature at which a component meets its solubility is the solid appearance temperature; its
- * transition is named after the Baker–May pathway of the fluid it leaves ("Liquid to SLE" …).
+ * known. Its pure solid is in equilibrium with a fluid whose liquid mole fraction of the component
+ * reaches its solubility x = exp(−ΔHfus/R (1/T − 1/Tm))/γ², the liquid composition coming from the
+ * Wilson K-values and Rachford–Rice of the PT flash (for a vapour, zᵢ/Kᵢ, so that the solid's
+ * fugacity x Kᵢ p is met). γ is the kᵢⱼ factor of Tuning.cs (for a cubic model, the SFE vector
+ * where the feed allows solids): it raises the solute's fugacity in the liquid and, taken as the
+ * vapour's fugacity coefficient too, in the vapour, so a larger kᵢⱼ (weaker unlike attraction)
+ * lowers the solubility and raises the freeze-out temperature in either fluid. On cooling at a
+ * pressure, the first temperature at which a component meets its solubility is the solid
+ * appearance temperature; its transition is named after the Baker–May pathway of the fluid it
+ * leaves ("Liquid to SLE" …).
  */
 using System;
 using System.Collections.Generic;
@@ -47,8 +51,8 @@ namespace ThermoFAST.Dll
             double Excess(double t, out int solid)
             {
                 var x = FlashLiquidComposition(p, t, out _);
-                solid = freezing.OrderByDescending(i => x[i] / IdealSolidSolubility(i, t)).First();
-                return x[solid] / IdealSolidSolubility(solid, t) - 1;
+                solid = freezing.OrderByDescending(i => x[i] / SolidSolubility(i, t)).First();
+                return x[solid] / SolidSolubility(solid, t) - 1;
             }
             double high = freezing.Max(i => State.Feed[i].Properties[10]) + 1, low = high;
             do low -= 1; while (low > 2 && Excess(low, out _) < 0);
@@ -111,13 +115,17 @@ namespace ThermoFAST.Dll
             if (error == 0 && !MayFreeze(component - 1)) error = InvalidFeed;
             if (error != 0) return;
             int solute = component - 1;
-            double ideal = Math.Min(1, IdealSolidSolubility(solute, temperature));
-            // The solvent is the rest of the feed; in a vapour solvent the solid's fugacity x K p
-            // sets the solute's vapour fraction.
+            // The solvent is the rest of the feed; K-values and γ are taken at its composition. In
+            // a vapour solvent the solid's fugacity x K p sets the solute's vapour fraction.
             var solvent = State.Weights.Select((weight, i) => i == solute ? 0 : weight).ToArray();
             double solventMass = solvent.Select((s, i) => s * State.Feed[i].MolarMass).Sum(), solventMoles = solvent.Sum();
-            double k = WilsonK(pressure, temperature)[solute];
-            z = solventMoles > 0 && VapourFraction(NormalisedFractions(solvent), WilsonK(pressure, temperature)) >= 0.5 ? Math.Min(1, ideal * k) : ideal;
+            var feed = State.Weights;
+            if (solventMoles > 0) State.Weights = NormalisedFractions(solvent);
+            double solubility = Math.Min(1, SolidSolubility(solute, temperature));
+            var k = WilsonK(pressure, temperature);
+            bool vapour = solventMoles > 0 && VapourFraction(State.Weights, k) >= 0.5;
+            State.Weights = feed;
+            z = vapour ? Math.Min(1, solubility * k[solute]) : solubility;
             double soluteMass = z * State.Feed[solute].MolarMass;
             w = soluteMass / (soluteMass + (solventMoles > 0 ? (1 - z) * solventMass / solventMoles : 0));
             solidIds[0] = component;
@@ -126,9 +134,13 @@ namespace ThermoFAST.Dll
         private static bool MayFreeze(int i) =>
             State.Feed[i].SolidsAllowed && !double.IsNaN(State.Feed[i].Properties[10]) && !double.IsNaN(State.Feed[i].Properties[12]);
 
-        /// <summary>Ideal solubility (mole fraction) of feed component i at t (K).</summary>
-        private static double IdealSolidSolubility(int i, double t) =>
-            Math.Exp(-State.Feed[i].Properties[12] / (R * 1000) * (1 / t - 1 / State.Feed[i].Properties[10]));
+        /// <summary>
+        /// Solubility (mole fraction) of feed component i at t (K) in a liquid of the feed's
+        /// composition: the ideal solubility, below Tm over γᵢ² (ln γᵢ from the fluid model's kᵢⱼ).
+        /// </summary>
+        private static double SolidSolubility(int i, double t) =>
+            Math.Exp(-State.Feed[i].Properties[12] / (R * 1000) * (1 / t - 1 / State.Feed[i].Properties[10])
+                - (t < State.Feed[i].Properties[10] ? 2 * BipCorrection(t)[i] : 0));
 
         /// <summary>Unnormalised Rachford–Rice liquid composition zᵢ/(1 + β(Kᵢ − 1)) at p and t.</summary>
         private static double[] FlashLiquidComposition(double p, double t, out double beta)

@@ -106,6 +106,20 @@ namespace ThermoFAST.Tests
         }
 
         [Fact]
+        public void LargerSfeKijLowersCarbonDioxideSolubilityAndRaisesItsFreezeOutInLiquidAndVapourMethane()
+        {
+            using var operation = DllOperation.Enter();
+            var tuning = Calculator("Methane", "Carbon Dioxide").TuningCalculator;
+
+            // Liquid methane at 3 MPa and 130 K; vapour at 0.1 MPa and 150 K.
+            foreach (var (p, t, z) in new[] { (3.0, 130.0, 0.05), (0.1, 150.0, 0.001) })
+            {
+                Assert.True(tuning.SfeCalculatedSolubility(0.01, p, t, 0.99, 0.01) < tuning.SfeCalculatedSolubility(0, p, t, 0.99, 0.01));
+                Assert.InRange(tuning.SfeCalculatedTemperature(0.01, p, 1 - z, z, t) - tuning.SfeCalculatedTemperature(0, p, 1 - z, z, t), 0.1, 10);
+            }
+        }
+
+        [Fact]
         public void VleCalculateCompositionFillsLiquidAndVapour()
         {
             using var operation = DllOperation.Enter();
