@@ -82,6 +82,17 @@ namespace ThermoFAST.Tests
         }
 
         [Fact]
+        public void HydrateQuadruplePointRowsCarryTheCompositionTheComparisonReads()
+        {
+            var rows = Compare("PhaseEquilibrium", "SloanKoh2008", out var modelNames);
+
+            Assert.Equal(new[] { "temperature / K" }, modelNames);
+            Assert.All(rows, row => Assert.Equal(8.0 / 54, row.RawRow["z1"].Value, 6));
+            var methane = Assert.Single(rows, row => row.Item.Dataset.Metadata.Components[0] == "Methane");
+            Assert.InRange(methane.ModelCells[0].Value.Value, 250, 273.16);
+        }
+
+        [Fact]
         public void HydrateDataAreListedAndReadInUserUnits()
         {
             var viewer = new TFCalculator(null, null);
