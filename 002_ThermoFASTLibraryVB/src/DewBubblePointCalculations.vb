@@ -315,7 +315,7 @@ Public Module DewBubblePointCalculations
 
 
                 'Calculate the density terms for the saturated liquid
-                Density_Sat = 1 / EquationsOfState.CubicEOS(params, EquationsOfState.EOSFlashType.PT, (TSat_Low + TempRes), P, Liquid_Comp, EquationsOfState.EOSPhaseType.Vapour, EquationsOfState.EOSCalculationType.Density, params.BIP_Calculations)
+                Density_Sat = 1 / EquationsOfState.CubicEOS(params, EquationsOfState.EOSFlashType.PT, (TSat_Low + TempRes), P, Liquid_Comp, EquationsOfState.EOSPhaseType.Liquid, EquationsOfState.EOSCalculationType.Density, params.BIP_Calculations)
                 ' The same conversion as for the vapour is repeated with the liquid composition,
                 ' so the mass basis uses the liquid's mean molar mass.
                 Specific_V_Sat = PhysicalUnits.ConvertDensity(Density_Sat, Liquid_Comp, params.MWi, PhysicalUnits.MolesPerCubicMetre, PhysicalUnits.KilogramsPerCubicMetre)
@@ -346,7 +346,7 @@ Public Module DewBubblePointCalculations
                 VLV_Sat(1, 2) = Specific_V_Sat
 
                 'Refer to specific_V_Sat equation above for notes
-                Density_Sat = 1 / EquationsOfState.CubicEOS(params, EquationsOfState.EOSFlashType.PT, (TSat_High - TempRes), P, Liquid_Comp, EquationsOfState.EOSPhaseType.Vapour, EquationsOfState.EOSCalculationType.Density, params.BIP_Calculations)
+                Density_Sat = 1 / EquationsOfState.CubicEOS(params, EquationsOfState.EOSFlashType.PT, (TSat_High - TempRes), P, Liquid_Comp, EquationsOfState.EOSPhaseType.Liquid, EquationsOfState.EOSCalculationType.Density, params.BIP_Calculations)
                 ' The liquid terms at the high boundary use the same reciprocal and conversion as
                 ' above.
                 Specific_V_Sat = PhysicalUnits.ConvertDensity(Density_Sat, Liquid_Comp, params.MWi, PhysicalUnits.MolesPerCubicMetre, PhysicalUnits.KilogramsPerCubicMetre)
@@ -395,7 +395,7 @@ Public Module DewBubblePointCalculations
                     VLV_Sat(0, 2) = Specific_V_Sat
 
                     'Refer to specific_V_Sat equation above for notes
-                    Density_Sat = 1 / EquationsOfState.CubicEOS(params, EquationsOfState.EOSFlashType.PT, (TSat_High - TempRes), P, Liquid_Comp, EquationsOfState.EOSPhaseType.Vapour, EquationsOfState.EOSCalculationType.Density, params.BIP_Calculations)
+                    Density_Sat = 1 / EquationsOfState.CubicEOS(params, EquationsOfState.EOSFlashType.PT, (TSat_High - TempRes), P, Liquid_Comp, EquationsOfState.EOSPhaseType.Liquid, EquationsOfState.EOSCalculationType.Density, params.BIP_Calculations)
                     ' The liquid terms follow from the liquid composition returned by the same
                     ' equilibrium call.
                     Specific_V_Sat = PhysicalUnits.ConvertDensity(Density_Sat, Liquid_Comp, params.MWi, PhysicalUnits.MolesPerCubicMetre, PhysicalUnits.KilogramsPerCubicMetre)
@@ -425,7 +425,7 @@ Public Module DewBubblePointCalculations
                     VLV_Sat(0, 2) = Specific_V_Sat
 
                     'Refer to specific_V_Sat equation above for notes
-                    Density_Sat = 1 / EquationsOfState.CubicEOS(params, EquationsOfState.EOSFlashType.PT, (TSat_Low + TempRes), P, Liquid_Comp, EquationsOfState.EOSPhaseType.Vapour, EquationsOfState.EOSCalculationType.Density, params.BIP_Calculations)
+                    Density_Sat = 1 / EquationsOfState.CubicEOS(params, EquationsOfState.EOSFlashType.PT, (TSat_Low + TempRes), P, Liquid_Comp, EquationsOfState.EOSPhaseType.Liquid, EquationsOfState.EOSCalculationType.Density, params.BIP_Calculations)
                     ' The liquid conversion uses the liquid composition at TSat_Low + TempRes.
                     Specific_V_Sat = PhysicalUnits.ConvertDensity(Density_Sat, Liquid_Comp, params.MWi, PhysicalUnits.MolesPerCubicMetre, PhysicalUnits.KilogramsPerCubicMetre)
 
@@ -946,9 +946,8 @@ Public Module DewBubblePointCalculations
                 vals(0) = 0.5
             End If
 
-            ' This 100-pass cap applies only below 5 MPa. At higher pressures the loop depends on
-            ' the other exits.
-            If count > 100 And P < 5000000.0 Then
+            ' This 100-pass cap applies at every pressure, so the loop always ends.
+            If count > 100 Then
                 complete = True
                 vals(0) = 0.5
             End If
@@ -2027,17 +2026,17 @@ Public Module DewBubblePointCalculations
         If VF(1) < 0.00000001 And Type = "Solids Off" Then Tsat_Low_Current(2) = 0
 
         ' A cleared flag leads to a probe 0.01 K above FLSAT(2). Both outcomes set the flag back
-        ' to 1, and index 0 is set to Tsatmin or FLSAT(2) depending on whether that probe shows
+        ' to 1, and index 1 is set to Tsatmin or FLSAT(2) depending on whether that probe shows
         ' both fractions.
         If Tsat_Low_Current(2) = 0 Then
             VLE_Results = VapourLiquidEquilibrium(params, FLSAT(2) + 0.01, P, z, "Check", params.BIP_Calculations)
 
             If Not (VLE_Results(0, 0) = 0) And Not (VLE_Results(1, 0) = 0) Then
                 Tsat_Low_Current(2) = 1
-                Tsat_Low_Current(0) = Tsatmin
+                Tsat_Low_Current(1) = Tsatmin
             Else
                 Tsat_Low_Current(2) = 1
-                Tsat_Low_Current(0) = FLSAT(2)
+                Tsat_Low_Current(1) = FLSAT(2)
             End If
         End If
 
