@@ -813,16 +813,21 @@ Public Class PatelTejaValderramaModel
             Zmix = p * v / (GasConstant.Value * T)
             For i As Integer = 0 To params.NComps
                 Pr = p / params.Pc(i)
+                Tr = T / params.Tc(i)
                 a_diff_T(i) = EOSModel.OmegaA(params, i) * params_alpha(i) * Pr / Tr ^ 2
                 b_diff_T(i) = EOSModel.OmegaB(params, i) * Pr / Tr
+                c_diff_T(i) = EOSModel.OmegaC(params, i) * Pr / Tr
                 B_T += z(i) * b_diff_T(i)
+                C_T += z(i) * c_diff_T(i)
             Next
 
             For i As Integer = 0 To params.NComps
                 a_diff_R(i) = 0
+                Omega(i) = 0
                 For j As Integer = 0 To params.NComps
                     MixingRule = CubicEOS_MixingRule(params, BIPType, p, z, i, j)
                     A_T += z(i) * z(j) * MixingRule * Sqrt(a_diff_T(i) * a_diff_T(j))
+                    Omega(i) += z(j) * MixingRule * Sqrt(a_diff_T(i) * a_diff_T(j))
                 Next
             Next
         End If
@@ -1032,9 +1037,9 @@ Public Class PatelTejaValderramaModel
                 kji = params.BIP_kij_SLE(j, i)
                 Cij = params.BIP_Cij_SLE(i, j)
             End If
-            ' Raises the pressure value exactly as CubicEOS passes it to the power Cij, so the
-            ' result depends on the units of that pressure.
-            MixingRule = 1 - kij + (kij - kji) * (Pressure ^ Cij)
+            ' Raises the pressure reduced by the critical pressure of component i to the power
+            ' Cij.
+            MixingRule = 1 - kij + (kij - kji) * ((Pressure / params.Pc(i)) ^ Cij)
 
         Else
 
