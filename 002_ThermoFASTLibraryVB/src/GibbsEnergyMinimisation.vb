@@ -166,9 +166,9 @@ Public Module GibbsEnergyMinimisation
 
         'Next section deals with finding the Gibbs energy for water if ice is present
         Dim IdealGibbsEnergy As Double
-        ' The ideal water/ice Gibbs energy is found once, at the starting temperature. It is
-        ' passed to HydrateWaterFugacity in every iteration, including FindT iterations in which
-        ' the temperature has moved.
+        ' The ideal water/ice Gibbs energy is first found at the starting temperature. In FindT
+        ' it is found again at the current temperature before each hydrate water fugacity, so
+        ' HydrateWaterFugacity always receives the value for the temperature in use.
         If PhaseNames.Contains("HYD-sI") Or PhaseNames.Contains("HYD-sII") Or PhaseNames.Contains("HYD-sH") Then
             IdealGibbsEnergy = HydrateWaterCalculations.GibbsEnergy_IdealWaterIce(Temperature_)
         End If
@@ -295,11 +295,10 @@ Public Module GibbsEnergyMinimisation
                 For j = 0 To NPhases
                     ' A pure-solid phase cannot hold more than the feed of its own component, nor
                     ' an aqueous or hydrate phase more than the water feed. Its starting amount is
-                    ' therefore capped at that feed and floored at 1e-5, and the claimed feed is
+                    ' therefore capped at that feed and floored at 1e-5, and the resulting amount is
                     ' summed. Example: VAP, LIQ and AQU with water z = 0.3 start at 1/3 each; AQU
                     ' becomes 0.3, and VAP and LIQ get (1/2)*0.7 = 0.35 each in the loop below.
                     If params.CompName(i) = PhaseNames_(j) Or ((PhaseNames_(j).Contains("HYD") Or PhaseNames_(j) = "AQU") And params.CompName(i) = "Water") Then
-                        SumOfPhaseFractions = SumOfPhaseFractions + Comp(i)
 
                         If sumx(j) > Comp(i) Then 'sumx has the starting phase amounts for each phase
                             sumx(j) = Comp(i)
@@ -307,6 +306,7 @@ Public Module GibbsEnergyMinimisation
                         If sumx(j) < 0.00001 Then
                             sumx(j) = 0.00001
                         End If
+                        SumOfPhaseFractions = SumOfPhaseFractions + sumx(j)
 
                         Totals_done = Totals_done - 1
                         AqNotAloud(j) = True
@@ -727,11 +727,14 @@ Public Module GibbsEnergyMinimisation
 
 
                     'this section calculates the fugacity of water in the hydrate
+                    If CalculationType = "FindT" And (PhaseNames.Contains("HYD-sI") Or PhaseNames.Contains("HYD-sII") Or PhaseNames.Contains("HYD-sH")) Then
+                        IdealGibbsEnergy = HydrateWaterCalculations.GibbsEnergy_IdealWaterIce(Temperature_)
+                    End If
                     For i = 0 To NPhases
                         ' Water in the hydrate gets its fugacity from the occupancy of the
                         ' matching structure together with T, P and the Gibbs energy found at the
-                        ' start. It is the only entry of a hydrate phase that is not copied from
-                        ' the reference phase.
+                        ' current temperature. It is the only entry of a hydrate phase that is not
+                        ' copied from the reference phase.
                         If PhaseNames_(i) = "HYD-sI" Then
                             SolidFugacity_(i, H2OPositionInComposition) = HydrateWaterCalculations.HydrateWaterFugacity(params, PhaseNames_(i), Temperature_, Pressure_, theta_A, IdealGibbsEnergy)
                         End If
@@ -1537,7 +1540,7 @@ Public Module GibbsEnergyMinimisation
 
             If CalculationType = "FindT" Then
                 'if error is acceptable then terminate
-                If tol(0) <= 0.000001 And Diff3(0) <= 0.001 And Diff4(0) <= 0.001 And IterationNumber > 500 Or IterationNumber > 50 And Diff3(0) < Tolerance1 * 10 And Diff4(0) < Tolerance1 * 10 And Maxdh < 0.0001 Then
+                If tol(0) <= 0.000001 And Diff3(0) <= 0.001 And Diff4(0) <= 0.001 And IterationNumber > 500 Or IterationNumber > 50 And Diff3(0) < Tolerance1 * 10 And Diff4(0) < Tolerance1 * 10 And Math.Abs(Maxdh) < 0.0001 Then
 
                     tol(0) = 0
                     Diff3(0) = 0
