@@ -72,7 +72,8 @@ Public Module PhaseTransitions
         ''' that number, such as 0 or 27 for the module's table.
         ''' </summary>
         Public Shared Function FromPath(ByVal _path As String) As BakerMayPathway
-            Return If(PathLookup.ContainsKey(_path), PathLookup(_path), Nothing)
+            Dim key As Integer
+            Return If(Integer.TryParse(_path, key) AndAlso PathLookup.ContainsKey(key), PathLookup(key), Nothing)
         End Function
 
         ''' <summary>
