@@ -209,7 +209,7 @@ Partial Public Module SolidCalculations
 
             ' The suffix comes from the state 0.05 below. With no vapour, liquid and solid give
             ' "to SLE", liquid alone gives "to Liquid" and solid alone gives "to Solid". Vapour
-            ' with solid and no liquid also gives "to SLE".
+            ' with solid and no liquid gives "to SVE".
             Lqmin_T = CVLE_Local(0, 0, 0)
             QDew_Lower = CVLE_Local(2, 0, 0)
             QBubble_Lower = CVLE_Local(3, 0, 0)
@@ -225,7 +225,7 @@ Partial Public Module SolidCalculations
                 PhaseName += "to Solid"
 
             ElseIf Lqmin_T <> 0 And QDew_Lower = 0 And QBubble_Lower <> 0 Then
-                PhaseName += "to SLE"
+                PhaseName += "to SVE"
 
             End If
 
