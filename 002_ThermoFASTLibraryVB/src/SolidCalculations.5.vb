@@ -350,15 +350,15 @@ Partial Public Module SolidCalculations
         xout(0, 0) = TSelected
         xout(0, 1) = SLESelectedT
 
-        ' Row j takes the record at position j of the ascending sort.
-        For j = 1 To jmax
+        ' Row j takes the record at position j - 1 of the ascending sort.
+        For j = 1 To jmax + 1
 
             k = 0
 
             ' Exact equality is reliable here because TSort values are copied from
             ' TemperatureRecord. If two probes share a temperature, the first matching record is
             ' found each time.
-            While TSort(j) <> TemperatureRecord(k) 'Identify Index k of TSort index j
+            While TSort(j - 1) <> TemperatureRecord(k) 'Identify Index k of TSort index j
 
                 k = k + 1
 
@@ -491,8 +491,7 @@ Partial Public Module SolidCalculations
 
                     ' Sets the active-component arrays in params for this composition and drops
                     ' zero entries from yi, so NComps and MWi match the shortened vector. The
-                    ' midpoint probes skip this step and run with the state left by the last end
-                    ' evaluation.
+                    ' midpoint probes repeat this step.
                     params.PopulateActiveComponentArrays_SpecificComposition(yi)
                     yi = UtilityFunctions.RemoveZeroEmpty_Double(yi)
 
@@ -558,6 +557,8 @@ Partial Public Module SolidCalculations
                     ' Midpoint of the current bracket, evaluated at the fixed eutectic pressure.
                     TemperatureBounds(2) = (TemperatureBounds(0) + TemperatureBounds(1)) / 2
                     yi = OverallCompositionCalculator(params, TemperatureBounds(2), SelectedComponent, xMixture)
+                    params.PopulateActiveComponentArrays_SpecificComposition(yi)
+                    yi = UtilityFunctions.RemoveZeroEmpty_Double(yi)
 
                     ycomps = PhysicalUnits.ConvertComposition(yi, params.MWi, PhysicalUnits.PhysicalUnitType.MolarComposition,
                                                 PhysicalUnits.PhysicalUnitType.MassComposition)
@@ -722,11 +723,11 @@ Partial Public Module SolidCalculations
 
         ' Rows are filled from the sorted probe temperatures with the same search and column
         ' layout as LocateSLETransition.
-        For j = 1 To jmax
+        For j = 1 To jmax + 1
 
             k = 0
 
-            While TSort(j) <> TemperatureRecord(k) 'Identify Index k of TSort index j
+            While TSort(j - 1) <> TemperatureRecord(k) 'Identify Index k of TSort index j
 
                 k = k + 1
 
