@@ -20,7 +20,7 @@ Partial Public Module SolidCalculations
     ''' </summary>
     Public Function SolidPhaseDiagram(ByRef params As CalculationParameters, z#(), Pmax#, Pmin#, Nuser%)
         Dim Cc As Integer = Nuser
-        params.SolidPDPoints_Total = Cc * 100
+        params.SolidPDPoints_Total = (Cc + 1) * 100
         params.SolidPDPoints_Completed = 0
         Dim Temp(,) As String, x As Double, PhaseOutput As String, PhaseDetails As String, Pressure#, UpperLimit#
         Dim PhaseNum As Integer, SaturationPoints(,,) As String = New String(Cc, 8, 4) {}
@@ -261,16 +261,17 @@ Partial Public Module SolidCalculations
 
         counter = 0
         Qvalues = Nothing : VLEWindow = False
-        ' Each pass evaluates the upper limit and then lowers it by 3 K. When the amount is zero
-        ' or the next step would pass TLower, the bracket becomes [T-3, T] around the last
-        ' evaluated T. Example: Tupper=300 and TLower=280 evaluates 300, 297, down to 285, then
-        ' stops with the bracket [282, 285].
+        ' Each pass evaluates the upper limit and then lowers it by 3 K. When the next step would
+        ' pass TLower, the bracket becomes [T-3, T] around the last evaluated T; when the amount
+        ' at T is zero, the bracket becomes [T, T+3]. Example: Tupper=300 and TLower=280 evaluates
+        ' 300, 297, down to 285, then stops with the bracket [282, 285].
         Do Until VLEWindow
             Qvalues = SLV_Equilibrium_Improved(params, SolidAppearanceLimits(1), P, zero, TLower, False)
             Fvalues(1) = Qvalues(3, 0, 0)
             SolidAppearanceLimits(1) -= 3.0
             If Fvalues(1) = 0.0 Or SolidAppearanceLimits(1) - 3.0 < SolidAppearanceLimits(0) Then
                 VLEWindow = True
+                If Fvalues(1) = 0.0 Then SolidAppearanceLimits(1) += 3.0 : Fvalues(1) = 1.0
                 SolidAppearanceLimits(0) = SolidAppearanceLimits(1)
                 SolidAppearanceLimits(1) = SolidAppearanceLimits(0) + 3.0
             End If
@@ -351,15 +352,16 @@ Partial Public Module SolidCalculations
 
         counter = 0
         Qvalues = Nothing : VLEWindow = False
-        ' A downward 3 K scan from Tupper on the liquid amount. It ends with the bracket [T-3, T]
-        ' around the last temperature evaluated, either when that amount reaches zero or when the
-        ' next step would pass TLower.
+        ' A downward 3 K scan from Tupper on the liquid amount. It ends with the bracket [T, T+3]
+        ' when that amount reaches zero at the last temperature T evaluated, or with [T-3, T]
+        ' when the next step would pass TLower.
         Do Until VLEWindow
             Qvalues = SLV_Equilibrium_Improved(params, SolidAppearanceLimits(1), P, zero, TLower, False)
             Fvalues(1) = Qvalues(2, 0, 0) 'Fraction of liquid
             SolidAppearanceLimits(1) -= 3.0
             If Fvalues(1) = 0.0 Or SolidAppearanceLimits(1) - 3.0 < SolidAppearanceLimits(0) Then
                 VLEWindow = True
+                If Fvalues(1) = 0.0 Then SolidAppearanceLimits(1) += 3.0 : Fvalues(1) = 1.0
                 SolidAppearanceLimits(0) = SolidAppearanceLimits(1)
                 SolidAppearanceLimits(1) = SolidAppearanceLimits(0) + 3.0
             End If
