@@ -113,7 +113,7 @@ Partial Public Module SolidCalculations
             ' A zero pressure marks a missing point, which copies the previous point forward;
             ' for i = 1 that copies the untouched zero in element 0.
             For i = 1 To PhaseEnvelope_Length
-                'Extract bubble curve
+                'Extract dew curve (block 0)
                 If PhaseEnvelope_Dew(i + 1, 0, 0) = 0.0 Then
                     Tx(i) = Tx(i - 1)
                     Px(i) = Px(i - 1)
@@ -121,7 +121,7 @@ Partial Public Module SolidCalculations
                     Tx(i) = PhaseEnvelope_Dew(i + 1, 0, 1)  '[K]
                     Px(i) = PhaseEnvelope_Dew(i + 1, 0, 0) * 1000000 '[Pa]
                 End If
-                'Extract dew curve
+                'Extract bubble curve (block 1)
                 If PhaseEnvelope_Dew(i + 1, 1, 0) = 0.0 Then
                     Ty(i) = Ty(i - 1)
                     Py(i) = Py(i - 1)
@@ -286,18 +286,20 @@ Partial Public Module SolidCalculations
                 '5.iii. If no solutions exist, increment feeds away from bubble or dew point
                 If DoSolutionsExist = False Then
                     For i = 0 To 1
-                        ' Each round widens the probes: a first step of magnitude 0.01 gains 0.04
-                        ' and later steps gain 0.05, so dT(1) goes 0.01, 0.05, 0.10.
-                        dT(i) = dT(i) + If(Math.Abs(dT(i)) = 0.01, 0.04, 0.05)
+                        ' Each round widens the probes away from T: a first step of magnitude
+                        ' 0.01 gains 0.04 and later steps gain 0.05, so dT(1) goes 0.01, 0.05,
+                        ' 0.10 and dT(0) goes -0.01, -0.05, -0.10.
+                        dT(i) = dT(i) + Math.Sign(dT(i)) * If(Math.Abs(dT(i)) = 0.01, 0.04, 0.05)
                     Next
                 End If
             End While
 
             '5.iv  If solutions exist, store the dew pressure
+            Dim SolutionsFound As Boolean = DoSolutionsExist
             DoSolutionsExist = False
-            ' Output was allocated at the start of step 5, so this test passes whenever step 5
-            ' runs and Psat is stored as the result.
-            If Output IsNot Nothing AndAlso Output.Length > 5 Then
+            ' Output was allocated at the start of step 5, so this test passes whenever a round
+            ' found two phases and Psat is stored as the result.
+            If SolutionsFound AndAlso Output IsNot Nothing AndAlso Output.Length > 5 Then
                 DoSolutionsExist = True
                 Output(0, 4, 0) = Psat
             End If
