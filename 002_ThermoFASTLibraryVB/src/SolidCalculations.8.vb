@@ -348,7 +348,9 @@ Partial Public Module SolidCalculations
                     x1(2) = x1(3)
                     If LowerBoundReached And UpperBoundReached Then
                         'Both composition limits have been reached, so the full range is searched again
-                        SearchMethod = "Bisection Method"
+                        SearchMethod = "Bisection"
+                        ' The end values are solved again on the next pass, so none is held until then.
+                        TransitionBoundaryArrays(0) = Double.NaN
                         ' xLower and xUpper hold the bracket saved when Newton Raphson began, not
                         ' the limits the caller passed.
                         x1(0) = xLower
