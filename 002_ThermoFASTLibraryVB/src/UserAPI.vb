@@ -104,7 +104,9 @@ Public Module UserAPI
                     ' returns an array; a Nothing result skips that test.
                     CritPoint = PhaseEnvelope.PhaseEnvelope(params, Comps, "NORMAL", False, False, 0, 0, True)
 
-                    If (CritPoint IsNot Nothing) Then
+                    If CritPoint Is Nothing Then
+                        ReDim CritPoint(1, 2, 3)
+                    ElseIf (CritPoint IsNot Nothing) Then
                         ' A critical temperature of at most 0.1 or a critical pressure of at most
                         ' 0.5 is treated as no usable critical point. Kill is set, and the curve
                         ' sets are then inspected to tell a failed start from a partial run.
@@ -316,15 +318,14 @@ Public Module UserAPI
                             If Math.Abs(DewPointCurve(i - 1, 1) - DewPointCurve(i, 1)) > 2 Then
 
                                 ' A temperature jump of more than 2 from the previous row discards
-                                ' this point and repeats the previous row instead, with columns 3
-                                ' and 4 taking the previous row's columns 4 and 3. Example: a
-                                ' previous T of 300.0 and a current T of 303.5 are replaced; a
-                                ' current T of 301.5 is kept.
+                                ' this point and repeats the previous row instead, column for
+                                ' column. Example: a previous T of 300.0 and a current T of 303.5
+                                ' are replaced; a current T of 301.5 is kept.
                                 DewPointCurve(i, 0) = DewPointCurve(i - 1, 0)
                                 DewPointCurve(i, 1) = DewPointCurve(i - 1, 1)
                                 DewPointCurve(i, 2) = DewPointCurve(i - 1, 2)
-                                DewPointCurve(i, 3) = DewPointCurve(i - 1, 4)
-                                DewPointCurve(i, 4) = DewPointCurve(i - 1, 3)
+                                DewPointCurve(i, 3) = DewPointCurve(i - 1, 3)
+                                DewPointCurve(i, 4) = DewPointCurve(i - 1, 4)
                                 DewPointCurve(i, 5) = DewPointCurve(i - 1, 5)
 
                             End If
