@@ -20,9 +20,9 @@ Public Module UserCalculations
 
         Dim Composition() As Double
         Dim PTx(1, 1) As Double
-        ' The last dimension is sized from params.NComps on entry and gives two leading slots plus
-        ' one slot per component.
-        Dim VLX(params.NFlash, 4, params.NComps + 1 + 1) As Double
+        ' The last dimension is sized from params.Listed_NComps and gives two leading slots plus
+        ' one slot per listed component.
+        Dim VLX(params.NFlash, 4, params.Listed_NComps + 1 + 1) As Double
         ReDim params.SolidsinMixtureNumber(params.NFlash)
         Dim T, P As Double
         Dim TotalMoles As Double
@@ -307,7 +307,7 @@ Public Module UserCalculations
     ''' <summary>
     ''' For each point that has a solid condition, builds a composition and asks
     ''' LocateMaximumSoluteConcentration for the highest concentration of the chosen solute at that
-    ''' T and P. The result is a table of strings, 6 rows by (5 + 3 * (NComps + 1)) columns, which
+    ''' T and P. The result is a table of strings, 6 rows by (5 + 3 * (Listed_NComps + 1)) columns, which
     ''' is copied into params. Other points get "-" and -1.
     ''' </summary>
     Public Function SolidConcentrationCalculations(ByRef params As CalculationParameters)
@@ -318,7 +318,7 @@ Public Module UserCalculations
 
         ' The output is reallocated on every call. CalculationPointsComplete restarts at 0 and
         ' rises by one per point, so callers can track progress.
-        params.SolidConcentration_GlobalOutput_3D = New String(params.NFlash, 5, 4 + 3 * (params.NComps + 1)) {}
+        params.SolidConcentration_GlobalOutput_3D = New String(params.NFlash, 5, 4 + 3 * (params.Listed_NComps + 1)) {}
         params.CalculationPointsComplete = 0
 
         For i As Integer = 0 To params.NFlash
@@ -388,7 +388,7 @@ Public Module UserCalculations
 
         Dim GibbsEnergyMinimisationOutput As String(,)
 
-        params.Solid_GlobalOutput_3D = New String(params.NFlash, 4, 4 + 3 * (params.NComps + 1)) {}
+        params.Solid_GlobalOutput_3D = New String(params.NFlash, 4, 4 + 3 * (params.Listed_NComps + 1)) {}
         params.CalculationPointsComplete = 0
 
         For i As Integer = 0 To params.NFlash
@@ -427,7 +427,7 @@ Public Module UserCalculations
                     params.DeveloperCheckMessage = "Contact Developer: developer@support.example"
                 End If
 
-                If params.Pressure(i) <> -1 Then
+                If params.Pressure(i) <> -1 AndAlso GibbsEnergyMinimisationOutput IsNot Nothing Then
                     Dim x As Integer = 3
 
                     ' Rows 0 to 4 are copied when the search output has more than one row, and
@@ -476,10 +476,10 @@ Public Module UserCalculations
 
             params.Calculation = "Started"
 
-            ' Both output tables are sized with NComps as it stands on entry. NComps is
+            ' Both output tables are sized with Listed_NComps. NComps is
             ' overwritten with Listed_NComps right after this.
-            params.HydrateOutputs = New String(params.NFlash, 12 + params.NComps) {}
-            params.HydrateMolFractionOutputs = New String(params.NFlash, 4, params.NComps + 1) {}
+            params.HydrateOutputs = New String(params.NFlash, 12 + params.Listed_NComps) {}
+            params.HydrateMolFractionOutputs = New String(params.NFlash, 4, params.Listed_NComps + 1) {}
 
             Dim Output(,) As Double
             Dim Composition(params.NComps) As Double
@@ -537,7 +537,7 @@ Public Module UserCalculations
                         If Output Is Nothing Then
                             params.CalculationPointsComplete = params.HydrateOutputs.GetLength(0)
 
-                            params.OutputMessage = New CalculationData.CalculationOutputMessage("This software tool is only designed for low water content." & vbCrLf & vbCrLf & "If hydrate equilibrium is desired please ensure the ratio of water to potential guest components is less than 4:1.", MsgBoxStyle.Information, "ThermoFAST: Calculation Terminated at #" & CStr(params.CalculationPointsComplete + 1))
+                            params.OutputMessage = New CalculationData.CalculationOutputMessage("This software tool is only designed for low water content." & vbCrLf & vbCrLf & "If hydrate equilibrium is desired please ensure the ratio of water to potential guest components is less than 4:1.", MsgBoxStyle.Information, "ThermoFAST: Calculation Terminated at #" & CStr(i + 1))
                             params.Calculation = "Failed"
                             Exit Sub
                         End If
@@ -631,9 +631,9 @@ Public Module UserCalculations
             params.Calculation = "Finished"
 
         Catch ex As Exception
-            ' Any exception still ends with the status "Finished", keeping whatever rows were
+            ' Any exception ends with the status "Failed", keeping whatever rows were
             ' filled before the failure.
-            params.Calculation = "Finished"
+            params.Calculation = "Failed"
         End Try
 
     End Sub

@@ -34,6 +34,24 @@ Public Class HydrateTests
     End Sub
 
     <Fact>
+    Public Sub MultipleHydrateFormationConditions_RunsAgainOnTheSameParametersWithoutOneComponent()
+        Dim params As New CalculationData.CalculationParameters
+        params.SelectedModel_EOS = EquationsOfState.EquationOfStateModel.FromID(EquationsOfState.EOSModelID.Cubic_PengRobinson)
+        params.SetMixtureComposition({"Methane", "Propane", "Water"}, {0.9, 0.0, 0.1})
+        params.Pressure(0) = 3.0
+        params.HydrateConditionExists(0) = True
+        params.WaterPresentFluid(0) = True
+        UserCalculations.MultipleHydrateFormationConditions(params)
+        Dim First As String = params.HydrateOutputs(0, 5), Water As String = params.HydrateOutputs(0, 14)
+        ' The first run leaves two active components of the three listed.
+        UserCalculations.MultipleHydrateFormationConditions(params)
+
+        Assert.Equal("Finished", params.Calculation)
+        Assert.Equal(First, params.HydrateOutputs(0, 5))
+        Assert.Equal(Water, params.HydrateOutputs(0, 14))
+    End Sub
+
+    <Fact>
     Public Sub MultipleHydrateFormationConditions_SkipsAPointWithoutWater()
         Dim params = Hydrate(3.0, False)
 

@@ -98,6 +98,20 @@ Public Class PhaseEnvelopeTests
     End Sub
 
     <Fact>
+    Public Sub FlashCalculations_RunsAgainOnTheSameParametersWithoutOneComponent()
+        ' The first run leaves two active components of the three listed.
+        Dim params = Feed({0.7, 0.0, 0.3})
+        params.FlashType = "Flash"
+        params.Temperature(0) = 220.0
+        params.Pressure(0) = 3.0
+        Dim First(,,) As Double = UserCalculations.FlashCalculations(params)
+        Dim Again(,,) As Double = UserCalculations.FlashCalculations(params)
+
+        Assert.Equal(First(0, 0, 4), Again(0, 0, 4))
+        Assert.InRange(Again(0, 0, 4), 0.001, 0.3)
+    End Sub
+
+    <Fact>
     Public Sub PhaseEnvelopeData_OfAnEmptyFeedReportsNoEnvelope()
         Dim params = Feed({0.0, 0.0, 0.0})
         Dim Envelope As New UserAPI.PhaseEnvelopeData(params)
