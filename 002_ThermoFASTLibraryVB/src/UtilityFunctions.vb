@@ -107,7 +107,7 @@ Public Module UtilityFunctions
     Public Function ThetaC_3(dX As Double, dY As Double) As Double
         ' This is a four-quadrant angle in the range -pi to pi, computed from Atan plus a quadrant
         ' correction. When dX is 0 the result is ±pi/2 by the sign of dY, and 0 when both are 0.
-        ' When dY is 0 and dX is non-zero, no branch matches and Angle stays 0.
+        ' When dY is 0, the result is 0 for positive dX and pi for negative dX.
         Dim Pi As Double = 4 * Math.Atan(1)
         Dim Angle As Double
 
@@ -119,6 +119,8 @@ Public Module UtilityFunctions
             Angle = Math.Atan(dY / dX) - Pi
         ElseIf Math.Sign(dX) > 0 And Math.Sign(dY) < 0 Then
             Angle = Math.Atan(dY / dX)
+        ElseIf Math.Sign(dX) < 0 And Math.Sign(dY) = 0 Then
+            Angle = Pi
         ElseIf Math.Sign(dX) = 0 Then
             Angle = Math.Sign(dY) * Pi / 2
         End If
@@ -181,6 +183,7 @@ Public Module UtilityFunctions
         ' keeps the same layout.
         Array.Copy(sourceMatrix, sourceCopy, sourceMatrix.Length)
         sourceCopy = FormLU(params, sourceCopy, rowP, colP, dummy)
+        If sourceCopy Is Nothing Then Return 0.0#
         Determinant = 1.0#
 
         ' The determinant is the product of the U pivots. Rows and columns are never moved
@@ -687,7 +690,7 @@ Public Module UtilityFunctions
         If NumColumns = -1 Then
             NumColumns = LineData(0).Split(ColSeparator).Length - 1 - StartCol
 
-            For II As Integer = 0 To NumRows
+            For II As Integer = StartRow To StartRow + NumRows
                 If LineData(II).Split(ColSeparator).Length - 1 - StartCol > NumColumns Then
                     NumColumns = LineData(II).Split(ColSeparator).Length - 1 - StartCol
                 End If
@@ -759,8 +762,8 @@ Public Module UtilityFunctions
                 ' A row with fewer fields fills only the cells it has, and the remaining cells
                 ' keep their default 0 or Nothing. In this branch a blank numeric cell reaches
                 ' the invariant-culture parse directly, which throws.
-                If NumColumns > dataValue.Length - 1 Then
-                    ColumnCount = dataValue.Length - 1
+                If NumColumns > dataValue.Length - 1 - StartCol Then
+                    ColumnCount = dataValue.Length - 1 - StartCol
                 Else
                     ColumnCount = NumColumns
                 End If
