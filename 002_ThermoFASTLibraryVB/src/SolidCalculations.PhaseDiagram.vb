@@ -243,11 +243,10 @@ Partial Public Module SolidCalculations
     Public Function Locate_SolidRemovalPoint_GibbsEnergyMinimisation(ByRef params As CalculationParameters, Pressure#, Composition#(), TLower#, Tupper#)
         Dim SolidAppearanceLimits#() = New Double(3) {}
         Dim P# = Pressure
-        ' zero is a copy of the feed composition, not a zero vector, and every equilibrium call
-        ' uses it.
-        Dim zero#() = New Double(params.NComps) {}
+        ' Feed is a copy of the feed composition, and every equilibrium call uses it.
+        Dim Feed#() = New Double(params.NComps) {}
         For i = 0 To params.NComps
-            zero(i) = Composition(i)
+            Feed(i) = Composition(i)
         Next
         Dim Qupper#() = New Double(params.NComps) {}
         SolidAppearanceLimits(0) = TLower : SolidAppearanceLimits(1) = Tupper
@@ -266,7 +265,7 @@ Partial Public Module SolidCalculations
         ' at T is zero, the bracket becomes [T, T+3]. Example: Tupper=300 and TLower=280 evaluates
         ' 300, 297, down to 285, then stops with the bracket [282, 285].
         Do Until VLEWindow
-            Qvalues = SLV_Equilibrium_Improved(params, SolidAppearanceLimits(1), P, zero, TLower, False)
+            Qvalues = SLV_Equilibrium_Improved(params, SolidAppearanceLimits(1), P, Feed, TLower, False)
             Fvalues(1) = Qvalues(3, 0, 0)
             SolidAppearanceLimits(1) -= 3.0
             If Fvalues(1) = 0.0 Or SolidAppearanceLimits(1) - 3.0 < SolidAppearanceLimits(0) Then
@@ -285,7 +284,7 @@ Partial Public Module SolidCalculations
                     ' LimitCheck is True for both ends, so GoTo 25 jumps straight to Next. The
                     ' ends keep the amounts already held in Fvalues instead of being recomputed.
                     If LimitCheck(Count) = True Then GoTo 25
-                    Qvalues = SLV_Equilibrium_Improved(params, SolidAppearanceLimits(Count), P, zero, TLower, False)
+                    Qvalues = SLV_Equilibrium_Improved(params, SolidAppearanceLimits(Count), P, Feed, TLower, False)
                     Fvalues(Count) = Qvalues(3, 0, 0)
                     If Count = 0 Then SolidSplitComposition = Qvalues
 25:             Next
@@ -295,7 +294,7 @@ Partial Public Module SolidCalculations
                 ' that sign pattern no step is taken and the loop runs to the pass cap.
                 If Fvalues(0) = 0.0 And Fvalues(1) <> 0.0 Then
                     SolidAppearanceLimits(2) = (SolidAppearanceLimits(0) + SolidAppearanceLimits(1)) / 2.0
-                    Qvalues = SLV_Equilibrium_Improved(params, SolidAppearanceLimits(2), P, zero, TLower, False)
+                    Qvalues = SLV_Equilibrium_Improved(params, SolidAppearanceLimits(2), P, Feed, TLower, False)
                     Fvalues(2) = Qvalues(3, 0, 0)
                     If Fvalues(2) = 0.0 Then
                         Fvalues(0) = Fvalues(2)
@@ -338,9 +337,9 @@ Partial Public Module SolidCalculations
     Public Function Locate_LiquidRemovalPoint_GibbsEnergyMinimisation(ByRef params As CalculationParameters, Pressure#, Composition#(), TLower#, Tupper#)
         Dim SolidAppearanceLimits#() = New Double(3) {}
         Dim P# = Pressure
-        Dim zero#() = New Double(params.NComps) {}
+        Dim Feed#() = New Double(params.NComps) {}
         For i = 0 To params.NComps
-            zero(i) = Composition(i)
+            Feed(i) = Composition(i)
         Next
         Dim Qupper#() = New Double(params.NComps) {}
         SolidAppearanceLimits(0) = TLower : SolidAppearanceLimits(1) = Tupper
@@ -356,7 +355,7 @@ Partial Public Module SolidCalculations
         ' when that amount reaches zero at the last temperature T evaluated, or with [T-3, T]
         ' when the next step would pass TLower.
         Do Until VLEWindow
-            Qvalues = SLV_Equilibrium_Improved(params, SolidAppearanceLimits(1), P, zero, TLower, False)
+            Qvalues = SLV_Equilibrium_Improved(params, SolidAppearanceLimits(1), P, Feed, TLower, False)
             Fvalues(1) = Qvalues(2, 0, 0) 'Fraction of liquid
             SolidAppearanceLimits(1) -= 3.0
             If Fvalues(1) = 0.0 Or SolidAppearanceLimits(1) - 3.0 < SolidAppearanceLimits(0) Then
@@ -373,7 +372,7 @@ Partial Public Module SolidCalculations
             Do Until VLEWindow
                 For Count = 0 To 1
                     If LimitCheck(Count) = True Then GoTo 25
-                    Qvalues = SLV_Equilibrium_Improved(params, SolidAppearanceLimits(Count), P, zero, TLower, False)
+                    Qvalues = SLV_Equilibrium_Improved(params, SolidAppearanceLimits(Count), P, Feed, TLower, False)
                     Fvalues(Count) = Qvalues(2, 0, 0)
                     If Count = 0 Then SolidSplitComposition = Qvalues
 25:             Next
@@ -381,7 +380,7 @@ Partial Public Module SolidCalculations
                 ' a nonzero amount lowers the upper end.
                 If Fvalues(0) = 0.0 And Fvalues(1) <> 0.0 Then
                     SolidAppearanceLimits(2) = (SolidAppearanceLimits(0) + SolidAppearanceLimits(1)) / 2.0
-                    Qvalues = SLV_Equilibrium_Improved(params, SolidAppearanceLimits(2), P, zero, TLower, False)
+                    Qvalues = SLV_Equilibrium_Improved(params, SolidAppearanceLimits(2), P, Feed, TLower, False)
                     Fvalues(2) = Qvalues(2, 0, 0)
                     If Fvalues(2) = 0.0 Then
                         Fvalues(0) = Fvalues(2)
@@ -418,9 +417,9 @@ Partial Public Module SolidCalculations
     Public Function Locate_VapourAppearance_GibbsEnergyMinimisation(ByRef params As CalculationParameters, Pressure#, Composition#(), TLower#, Tupper#)
         Dim SolidAppearanceLimits#() = New Double(3) {}
         Dim P# = Pressure
-        Dim zero#() = New Double(params.NComps) {}
+        Dim Feed#() = New Double(params.NComps) {}
         For i = 0 To params.NComps
-            zero(i) = Composition(i)
+            Feed(i) = Composition(i)
         Next
         Dim Qupper#() = New Double(params.NComps) {}
         SolidAppearanceLimits(0) = TLower : SolidAppearanceLimits(1) = Tupper
@@ -438,7 +437,7 @@ Partial Public Module SolidCalculations
         Do Until VLEWindow
             For Count = 0 To 1
                 If LimitCheck(Count) = True Then GoTo 25
-                Qvalues = SLV_Equilibrium_Improved(params, SolidAppearanceLimits(Count), P, zero, 0.0, False)
+                Qvalues = SLV_Equilibrium_Improved(params, SolidAppearanceLimits(Count), P, Feed, 0.0, False)
                 Fvalues(Count) = Qvalues(0, 0, 0)
                 If Count = 0 Then SolidSplitComposition = Qvalues
 25:         Next
@@ -447,7 +446,7 @@ Partial Public Module SolidCalculations
             ' (10/16384 ≈ 0.00061).
             If Fvalues(1) = 0.0 And Fvalues(0) <> 0.0 Then
                 SolidAppearanceLimits(2) = (SolidAppearanceLimits(0) + SolidAppearanceLimits(1)) / 2.0
-                Qvalues = SLV_Equilibrium_Improved(params, SolidAppearanceLimits(2), P, zero, 0.0, False)
+                Qvalues = SLV_Equilibrium_Improved(params, SolidAppearanceLimits(2), P, Feed, 0.0, False)
                 Fvalues(2) = Qvalues(0, 0, 0)
                 If Fvalues(2) <> 0.0 Then
                     Fvalues(0) = Fvalues(2)
@@ -477,9 +476,9 @@ Partial Public Module SolidCalculations
     Public Function Locate_DewPointWithSolids_GibbsEnergyMinimisation(ByRef params As CalculationParameters, Pressure#, Composition#(), TLower#, Tupper#)
         Dim SolidAppearanceLimits#() = New Double(3) {}
         Dim P# = Pressure
-        Dim zero#() = New Double(params.NComps) {}
+        Dim Feed#() = New Double(params.NComps) {}
         For i = 0 To params.NComps
-            zero(i) = Composition(i)
+            Feed(i) = Composition(i)
         Next
         Dim Qupper#() = New Double(params.NComps) {}
         SolidAppearanceLimits(0) = TLower : SolidAppearanceLimits(1) = Tupper
@@ -495,7 +494,7 @@ Partial Public Module SolidCalculations
         Do Until VLEWindow
             For Count = 0 To 1
                 If LimitCheck(Count) = True Then GoTo 25
-                Qvalues = SLV_Equilibrium_Improved(params, SolidAppearanceLimits(Count), P, zero, 0.0, False)
+                Qvalues = SLV_Equilibrium_Improved(params, SolidAppearanceLimits(Count), P, Feed, 0.0, False)
                 Fvalues(Count) = Qvalues(2, 0, 0)
                 If Count = 0 Then SolidSplitComposition = Qvalues
 25:         Next
@@ -504,7 +503,7 @@ Partial Public Module SolidCalculations
                 ' equilibrium call stay on a fixed decimal grid. At a bracket of 0.001 this
                 ' rounding is far below the stopping width.
                 SolidAppearanceLimits(2) = Math.Round((SolidAppearanceLimits(0) + SolidAppearanceLimits(1)) / 2.0, 8)
-                Qvalues = SLV_Equilibrium_Improved(params, SolidAppearanceLimits(2), P, zero, 0.0, False)
+                Qvalues = SLV_Equilibrium_Improved(params, SolidAppearanceLimits(2), P, Feed, 0.0, False)
                 Fvalues(2) = Qvalues(2, 0, 0)
                 If Fvalues(2) <> 0.0 Then
                     Fvalues(0) = Fvalues(2)
@@ -538,9 +537,9 @@ Partial Public Module SolidCalculations
     Public Function RetrogradeSolidPoint_MulticomponentSystem(ByRef params As CalculationParameters, Pressure#, Composition#(), SLE_Temperature#, BubblePointTemperature#)
         Dim SolidAppearanceLimits#() = New Double(3) {}
         Dim P# = Pressure
-        Dim zero#() = New Double(params.NComps) {}
+        Dim Feed#() = New Double(params.NComps) {}
         For i = 0 To params.NComps
-            zero(i) = Composition(i)
+            Feed(i) = Composition(i)
         Next
         SolidAppearanceLimits(0) = params.SolidTm.Min - 10
         ' The upper end sits 0.05 below the SLE temperature, so SLE 250 gives 249.95.
@@ -555,7 +554,7 @@ Partial Public Module SolidCalculations
         'Check that a solid phase exists at a temp above the SLE line
         Dim TestSL# = 0.02, TestT# = SLE_Temperature - TestSL * 2
         For i = 0 To 1
-            Qvalues = SLV_Equilibrium_Improved(params, TestT, P, zero, BubblePointTemperature, False)
+            Qvalues = SLV_Equilibrium_Improved(params, TestT, P, Feed, BubblePointTemperature, False)
             Fvalues(i) = Qvalues(3, 0, 0) 'Liquid
             TestT += 0.02
         Next
@@ -575,7 +574,7 @@ Partial Public Module SolidCalculations
                 ' LimitCheck starts False, so the first pass evaluates both ends. After that only
                 ' ends flagged False are recomputed.
                 If LimitCheck(Count) = True Then GoTo 5
-                Qvalues = SLV_Equilibrium_Improved(params, SolidAppearanceLimits(Count), P, zero, BubblePointTemperature, False)
+                Qvalues = SLV_Equilibrium_Improved(params, SolidAppearanceLimits(Count), P, Feed, BubblePointTemperature, False)
                 Fvalues(Count) = Qvalues(3, 0, 0) 'Liquid phase amount
 5:          Next
 
@@ -591,7 +590,7 @@ Partial Public Module SolidCalculations
             If (Fvalues(1) > Fvalues(0) Or LastEntry) And Not QuadraticSearch Then 'quadratic search
                 LastEntry = True
                 For Count = 0 To 1
-                    Qvalues = SLV_Equilibrium_Improved(params, SolidAppearanceLimits(Count + 2), P, zero, BubblePointTemperature, False)
+                    Qvalues = SLV_Equilibrium_Improved(params, SolidAppearanceLimits(Count + 2), P, Feed, BubblePointTemperature, False)
                     Fvalues(Count + 2) = Qvalues(3, 0, 0)
                 Next
 
@@ -605,7 +604,7 @@ Partial Public Module SolidCalculations
                 LimitCheck(0) = True : LimitCheck(1) = True
             ElseIf (Fvalues(1) > Fvalues(0) Or LastEntry) And QuadraticSearch Then
                 LastEntry = True
-                Qvalues = SLV_Equilibrium_Improved(params, SolidAppearanceLimits(2), P, zero, BubblePointTemperature, False)
+                Qvalues = SLV_Equilibrium_Improved(params, SolidAppearanceLimits(2), P, Feed, BubblePointTemperature, False)
                 Fvalues(2) = Qvalues(3, 0, 0)
                 If Qvalues(0, 0, 0) = -3000 Then Fvalues(2) = 1.0 Else Fvalues(2) = Qvalues(3, 0, 0)
                 If Fvalues(2) = 0.0 Then
@@ -627,7 +626,7 @@ Partial Public Module SolidCalculations
         Loop
         ' The final result is recomputed at the lower end, because the loop keeps only bracket
         ' temperatures and amounts, not the matching equilibrium arrays.
-        Qvalues = SLV_Equilibrium_Improved(params, SolidAppearanceLimits(0), P, zero, BubblePointTemperature, False)
+        Qvalues = SLV_Equilibrium_Improved(params, SolidAppearanceLimits(0), P, Feed, BubblePointTemperature, False)
         Qvalues(0, 4, 0) = SolidAppearanceLimits(0) 'This is the temperature at which liquid reappears
         Return Qvalues
 

@@ -27,8 +27,8 @@ Public Module UserCalculations
         Dim T, P As Double
         Dim TotalMoles As Double
         Dim count As Integer
-        Dim VapComponentDens() As Double
-        Dim Vapfrac As Double
+        Dim SolidComponentDens() As Double
+        Dim SolidAmount As Double
 
         For i As Integer = 0 To params.NFlash
 
@@ -235,15 +235,14 @@ Public Module UserCalculations
                     VLX(i, 2, 0) = 1 / CubicEOS(params, EOSFlashType.PT, T, P, PhaseAmount, EOSPhaseType.Liquid, EOSCalculationType.Density, params.BIP_Calculations) / 1000
                     params.SelectedModel_SolidEquilibrium = HoldMyModel
 
-                    ' Despite its name, Vapfrac holds the row-3 (solid) amount.
-                    Vapfrac = PTx(3, 0)
+                    SolidAmount = PTx(3, 0)
 
                     ' The solid density (kmol/m³) is a weighted sum over the solid components of
                     ' their fraction within the solid times the pure-solid density (kg/m³) divided
                     ' by the molar mass. For example, fractions of 0.25 and 0.75 with densities
                     ' giving 1 and 2 after the division combine to 0.25*1 + 0.75*2 = 1.75.
-                    If Vapfrac <> 0 Then
-                        ReDim VapComponentDens(params.NComps)
+                    If SolidAmount <> 0 Then
+                        ReDim SolidComponentDens(params.NComps)
 
                         ' count is reused here to tally how many components have a non-zero solid
                         ' fraction.
@@ -254,11 +253,11 @@ Public Module UserCalculations
                         For j As Integer = 0 To params.NComps
                             If SolFrac_Temp(j) <> 0 Then
                                 count = count + 1
-                                VapComponentDens(j) = PureSolidDensity(params, j, T) / params.MWi(j)
+                                SolidComponentDens(j) = PureSolidDensity(params, j, T) / params.MWi(j)
 
-                                VLX(i, 3, 0) += SolFrac_Temp(j) * VapComponentDens(j)
+                                VLX(i, 3, 0) += SolFrac_Temp(j) * SolidComponentDens(j)
                             Else
-                                VapComponentDens(j) = 0
+                                SolidComponentDens(j) = 0
                             End If
                         Next
 
