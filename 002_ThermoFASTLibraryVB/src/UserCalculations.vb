@@ -527,7 +527,7 @@ Public Module UserCalculations
                         params.BIP_Calculations = BIPType.SLE
                         Dim Vals As String() = {"VAP", "LIQ"}
 
-                        Dim Vapfrac As Double = CType(BubblePoint_GibbsEnergyMinimisation(params, Vals, CDbl(params.Pressure(i)) * 1000 * 1000, Composition), Double(,,))(0, 4, 0)
+                        Dim Vapfrac As Double = CType(BubblePoint_GibbsEnergyMinimisation(params, Vals, params.Pressure(i) * 1000 * 1000, Composition), Double(,,))(0, 4, 0)
                         Output = HydrateWaterCalculations.HydrateEquilibrium_NonIdealModel(params, params.Pressure(i) * 1000 * 1000, "Temperature", Composition, Vapfrac)
 
                         ' A Nothing result stops the whole batch, not just this point. Progress is
