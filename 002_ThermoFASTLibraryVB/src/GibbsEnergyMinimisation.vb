@@ -169,7 +169,8 @@ Public Module GibbsEnergyMinimisation
         ' The ideal water/ice Gibbs energy is first found at the starting temperature. In FindT
         ' it is found again at the current temperature before each hydrate water fugacity, so
         ' HydrateWaterFugacity always receives the value for the temperature in use.
-        If PhaseNames.Contains("HYD-sI") Or PhaseNames.Contains("HYD-sII") Or PhaseNames.Contains("HYD-sH") Then
+        Dim HydratePresent As Boolean = PhaseNames.Contains("HYD-sI") Or PhaseNames.Contains("HYD-sII") Or PhaseNames.Contains("HYD-sH")
+        If HydratePresent Then
             IdealGibbsEnergy = HydrateWaterCalculations.GibbsEnergy_IdealWaterIce(Temperature_)
         End If
 
@@ -727,7 +728,7 @@ Public Module GibbsEnergyMinimisation
 
 
                     'this section calculates the fugacity of water in the hydrate
-                    If CalculationType = "FindT" And (PhaseNames.Contains("HYD-sI") Or PhaseNames.Contains("HYD-sII") Or PhaseNames.Contains("HYD-sH")) Then
+                    If CalculationType = "FindT" And HydratePresent Then
                         IdealGibbsEnergy = HydrateWaterCalculations.GibbsEnergy_IdealWaterIce(Temperature_)
                     End If
                     For i = 0 To NPhases

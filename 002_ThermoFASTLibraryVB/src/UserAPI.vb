@@ -101,12 +101,12 @@ Public Module UserAPI
                 Else
 
                     ' The mixture path is checked for plausibility below only when the routine
-                    ' returns an array; a Nothing result skips that test.
+                    ' returns an array; a Nothing result becomes an empty table and skips that test.
                     CritPoint = PhaseEnvelope.PhaseEnvelope(params, Comps, "NORMAL", False, False, 0, 0, True)
 
                     If CritPoint Is Nothing Then
                         ReDim CritPoint(1, 2, 3)
-                    ElseIf (CritPoint IsNot Nothing) Then
+                    Else
                         ' A critical temperature of at most 0.1 or a critical pressure of at most
                         ' 0.5 is treated as no usable critical point. Kill is set, and the curve
                         ' sets are then inspected to tell a failed start from a partial run.
