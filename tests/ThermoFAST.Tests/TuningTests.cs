@@ -168,6 +168,27 @@ namespace ThermoFAST.Tests
         }
 
         [Fact]
+        public void VleFractionalSquaredObjectiveSquaresTheRelativeDeviation()
+        {
+            using var operation = DllOperation.Enter();
+            var calculator = Calculator("Methane", "Propane");
+            var tuning = calculator.TuningCalculator;
+            tuning.DataType = DataType.VapourLiquidEquilibrium;
+            tuning.VleTuningVariable = TuningVariable.LiquidFractionComponent1;
+            tuning.ObjectiveFunctionType = ObjectiveFunctionType.SumOfFractionalSquaredDeviations;
+            AddVleRows(calculator, 0.05);
+            tuning.GridSearchBipMin = 0.15;
+            tuning.GridSearchBipMax = 0.25;
+            tuning.GridSearchBipCount = 2;
+
+            tuning.RunGridSearch();
+
+            Assert.All(tuning.GridSearchBipErrorTable.Items, point => Assert.Equal(tuning.VleDataTable.Items.Sum(row =>
+                Math.Pow((tuning.VleCalculatedCompositions(point.Bip, 3, row.Temperature, row.OverallComposition1, row.OverallComposition2).Item1
+                    - row.LiquidComposition1) / row.LiquidComposition1, 2)), point.Error, 12));
+        }
+
+        [Fact]
         public void SfeRowMissingAValueIsLeftOutOfPredictionsAndObjective()
         {
             using var operation = DllOperation.Enter();

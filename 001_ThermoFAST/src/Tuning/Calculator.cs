@@ -1204,21 +1204,21 @@ namespace ThermoFAST.Tuning
                 }
                 else if (ObjectiveFunctionType == ObjectiveFunctionType.SumOfFractionalSquaredDeviations)
                 {
-                    // The fractional squared form divides the squared deviation by the measured
-                    // fraction once. A zero measured fraction gives infinity (kept in the sum) or
-                    // NaN (dropped) for that row.
+                    // The fractional squared form squares the deviation relative to the measured
+                    // fraction, as the SFE objective does. A zero measured fraction gives
+                    // infinity (kept in the sum) or NaN (dropped) for that row.
                     if (TuningVariable == TuningVariable.LiquidFractionComponent1)
-                        error = deltaX1 * deltaX1 / x1;
+                        error = deltaX1 * deltaX1 / (x1 * x1);
                     else if (TuningVariable == TuningVariable.LiquidFractionComponent2)
-                        error = deltaX2 * deltaX2 / x2;
+                        error = deltaX2 * deltaX2 / (x2 * x2);
                     else if (TuningVariable == TuningVariable.VapourFractionComponent1)
-                        error = deltaY1 * deltaY1 / y1;
+                        error = deltaY1 * deltaY1 / (y1 * y1);
                     else if (TuningVariable == TuningVariable.VapourFractionComponent2)
-                        error = deltaY2 * deltaY2 / y2;
+                        error = deltaY2 * deltaY2 / (y2 * y2);
                     else if (TuningVariable == TuningVariable.LiquidAndVapourFractionsComponent1)
-                        error = deltaX1 * deltaX1 / x1 + deltaY1 * deltaY1 / y1;
+                        error = deltaX1 * deltaX1 / (x1 * x1) + deltaY1 * deltaY1 / (y1 * y1);
                     else if (TuningVariable == TuningVariable.LiquidAndVapourFractionsComponent2)
-                        error = deltaX2 * deltaX2 / x2 + deltaY2 * deltaY2 / y2;
+                        error = deltaX2 * deltaX2 / (x2 * x2) + deltaY2 * deltaY2 / (y2 * y2);
                 }
                 else if (ObjectiveFunctionType == ObjectiveFunctionType.SumOfAbsoluteDeviations)
                 {
