@@ -87,6 +87,49 @@ namespace ThermoFAST.Tests
         }
 
         [Fact]
+        public void SfeDatasetImportedInOtherUnitsIsSavedUnderItsOwnUnits()
+        {
+            var table = Calculator("Methane", "Carbon Dioxide").TuningCalculator.SfeDataTable;
+            table.ImportTsv("Weight\tTemperature / °C\tPressure / bar\tComponent 1 Fraction / mol mol⁻¹\tComponent 2 Fraction / mol mol⁻¹\n1\t-100\t20\t0.99\t0.01");
+            string path = Path.Combine(Path.GetTempPath(), Guid.NewGuid() + ".txt");
+            try
+            {
+                table.Save(path);
+                table.Load(path);
+            }
+            finally
+            {
+                File.Delete(path);
+            }
+
+            Assert.Equal(-100, Assert.Single(table.Items).Temperature, 1e-9);
+            Assert.Equal(20, table.Items[0].Pressure, 1e-9);
+        }
+
+        [Fact]
+        public void PastedDatasetsReadDotDecimalsAndTheirOwnCopyInAnyCulture()
+        {
+            var tuning = Calculator("Methane", "Carbon Dioxide").TuningCalculator;
+            var culture = System.Globalization.CultureInfo.CurrentCulture;
+            try
+            {
+                System.Globalization.CultureInfo.CurrentCulture = new System.Globalization.CultureInfo("de-DE");
+                tuning.SfeDataTable.PopulateFromString("1\t170.5\t2\t0.99\t0.01");
+                tuning.SfeDataTable.PopulateFromString(tuning.SfeDataTable.ToString());
+                tuning.VleDataTable.PopulateFromString("1\t230.5\t3\t0.2\t0.8\t0.3\t0.7\t0.25\t0.75");
+                tuning.VleDataTable.PopulateFromString(tuning.VleDataTable.ToString());
+            }
+            finally
+            {
+                System.Globalization.CultureInfo.CurrentCulture = culture;
+            }
+
+            Assert.Equal(170.5, Assert.Single(tuning.SfeDataTable.Items).Temperature);
+            Assert.Equal(230.5, Assert.Single(tuning.VleDataTable.Items).Temperature);
+            Assert.Equal(0.25, tuning.VleDataTable.Items[0].OverallComposition1);
+        }
+
+        [Fact]
         public void SfeCalculateTemperatureAndSolubilityFillThePredictedColumns()
         {
             using var operation = DllOperation.Enter();

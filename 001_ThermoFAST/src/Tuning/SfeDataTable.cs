@@ -9,6 +9,7 @@
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;
+using System.Globalization;
 using System.Threading;
 using ThermoFAST.Physical;
 
@@ -59,14 +60,14 @@ namespace ThermoFAST.Tuning
                 double solute;
                 double serve;
 
-                // Parses with the current culture. A row where any of the first five cells fails
-                // to parse is skipped silently, which also drops the header line that ToString
-                // writes.
-                if (double.TryParse(columns[0], out weight))
-                    if (double.TryParse(columns[1], out temperature))
-                        if (double.TryParse(columns[2], out pressure))
-                            if (double.TryParse(columns[3], out solute))
-                                if (double.TryParse(columns[4], out serve))
+                // Parses dot decimals, whatever the current culture. A row where any of the first
+                // five cells fails to parse is skipped silently, which also drops the header line
+                // that ToString writes.
+                if (double.TryParse(columns[0], NumberStyles.Float, CultureInfo.InvariantCulture, out weight))
+                    if (double.TryParse(columns[1], NumberStyles.Float, CultureInfo.InvariantCulture, out temperature))
+                        if (double.TryParse(columns[2], NumberStyles.Float, CultureInfo.InvariantCulture, out pressure))
+                            if (double.TryParse(columns[3], NumberStyles.Float, CultureInfo.InvariantCulture, out solute))
+                                if (double.TryParse(columns[4], NumberStyles.Float, CultureInfo.InvariantCulture, out serve))
                                 {
                                     double calculatedTemperature = double.NaN;
                                     double calculatedSolubility = double.NaN;
@@ -75,8 +76,8 @@ namespace ThermoFAST.Tuning
                                     // With seven or more cells, both calculated cells must parse
                                     // or the row is dropped.
                                     if (columns.Length < 7 ||
-                                        (double.TryParse(columns[5], out calculatedTemperature) &&
-                                         double.TryParse(columns[6], out calculatedSolubility)))
+                                        (double.TryParse(columns[5], NumberStyles.Float, CultureInfo.InvariantCulture, out calculatedTemperature) &&
+                                         double.TryParse(columns[6], NumberStyles.Float, CultureInfo.InvariantCulture, out calculatedSolubility)))
                                         Items.Add(new TuningData(weight, temperature, pressure, solute, serve, calculatedTemperature, calculatedSolubility));
                                 }
             }
@@ -90,9 +91,9 @@ namespace ThermoFAST.Tuning
         /// <returns>The string version of the dataset</returns>
         public override string ToString()
         {
-            // Values are written by Validation.FormatDouble rather than by the invariant G17
-            // formatter that Save uses.
-            return FormatDataset(false, value => Validation.FormatDouble(value, string.Empty));
+            // Values are written with the display precision rather than the G17 that Save uses,
+            // in the dot decimal format that PopulateFromString reads.
+            return FormatDataset(false, value => double.IsNaN(value) ? string.Empty : value.ToString("G" + Validation.DisplayPrecision, CultureInfo.InvariantCulture));
         }
 
 		/// <summary>

@@ -223,25 +223,26 @@ namespace ThermoFAST.Tuning
         }
 
         /// <summary>
-        /// Formats the dataset as a tab-delimited table with a header row of the user's unit headers.
+        /// Formats the dataset as a tab-delimited table with a header row naming the table's units.
         /// Each non-empty row is written with <paramref name="formatValue"/>.
         /// </summary>
         protected string FormatDataset(bool vle, Func<double, string> formatValue)
         {
-            // The header row is built from the user's unit headers and is always written, so an
-            // empty table still yields one line.
-            var sb = new StringBuilder("Weight\t" + calculator.UserUnits.TemperatureHeader
-                + "\t" + calculator.UserUnits.PressureHeader);
+            // The header row is built from the table's own units, which the values are in, and is
+            // always written, so an empty table still yields one line.
+            var units = new UnitSet { TemperatureUnit = TemperatureUnit, PressureUnit = PressureUnit, CompositionUnit = CompositionUnit };
+            var sb = new StringBuilder("Weight\t" + units.TemperatureHeader
+                + "\t" + units.PressureHeader);
 
             if (vle)
-                sb.Append("\t" + calculator.UserUnits.LiquidComposition1Header
-                    + "\t" + calculator.UserUnits.LiquidComposition2Header
-                    + "\t" + calculator.UserUnits.VapourComposition1Header
-                    + "\t" + calculator.UserUnits.VapourComposition2Header
-                    + "\t" + calculator.UserUnits.OverallComposition1Header
-                    + "\t" + calculator.UserUnits.OverallComposition2Header);
+                sb.Append("\t" + units.LiquidComposition1Header
+                    + "\t" + units.LiquidComposition2Header
+                    + "\t" + units.VapourComposition1Header
+                    + "\t" + units.VapourComposition2Header
+                    + "\t" + units.OverallComposition1Header
+                    + "\t" + units.OverallComposition2Header);
             else
-                sb.Append("\t" + calculator.UserUnits.Composition1Header + "\t" + calculator.UserUnits.Composition2Header);
+                sb.Append("\t" + units.Composition1Header + "\t" + units.Composition2Header);
 
             foreach (TuningData tuningData in Items)
             {

@@ -8,6 +8,7 @@
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;
+using System.Globalization;
 using System.Linq;
 using ThermoFAST.Physical;
 
@@ -56,9 +57,9 @@ namespace ThermoFAST.Tuning
                         calculator.TuningCalculator.VleTuningVariable == TuningVariable.VapourFractionComponent1)
                     {
                         //Expect weight, T, P, liquid composition, vapour composition, overall composition of component 1
-                        if (!double.TryParse(columns[0], out weight) || !double.TryParse(columns[1], out temperature) ||
-                            !double.TryParse(columns[2], out pressure) || !double.TryParse(columns[3], out liquidComposition1) ||
-                            !double.TryParse(columns[4], out vapourComposition1) || !double.TryParse(columns[5], out overallComposition1))
+                        if (!double.TryParse(columns[0], NumberStyles.Float, CultureInfo.InvariantCulture, out weight) || !double.TryParse(columns[1], NumberStyles.Float, CultureInfo.InvariantCulture, out temperature) ||
+                            !double.TryParse(columns[2], NumberStyles.Float, CultureInfo.InvariantCulture, out pressure) || !double.TryParse(columns[3], NumberStyles.Float, CultureInfo.InvariantCulture, out liquidComposition1) ||
+                            !double.TryParse(columns[4], NumberStyles.Float, CultureInfo.InvariantCulture, out vapourComposition1) || !double.TryParse(columns[5], NumberStyles.Float, CultureInfo.InvariantCulture, out overallComposition1))
                             continue;
 
                         liquidComposition2 = (1.0d - liquidComposition1);
@@ -70,9 +71,9 @@ namespace ThermoFAST.Tuning
                         //Expect weight, T, P, liquid composition, vapour composition, overall composition of component 2
                         if (calculator.TuningCalculator.VleTuningVariable != TuningVariable.LiquidFractionComponent2 &&
                             calculator.TuningCalculator.VleTuningVariable != TuningVariable.VapourFractionComponent2 ||
-                            !double.TryParse(columns[0], out weight) || !double.TryParse(columns[1], out temperature) ||
-                            !double.TryParse(columns[2], out pressure) || !double.TryParse(columns[3], out liquidComposition2) ||
-                            !double.TryParse(columns[4], out vapourComposition2) || !double.TryParse(columns[5], out overallComposition2))
+                            !double.TryParse(columns[0], NumberStyles.Float, CultureInfo.InvariantCulture, out weight) || !double.TryParse(columns[1], NumberStyles.Float, CultureInfo.InvariantCulture, out temperature) ||
+                            !double.TryParse(columns[2], NumberStyles.Float, CultureInfo.InvariantCulture, out pressure) || !double.TryParse(columns[3], NumberStyles.Float, CultureInfo.InvariantCulture, out liquidComposition2) ||
+                            !double.TryParse(columns[4], NumberStyles.Float, CultureInfo.InvariantCulture, out vapourComposition2) || !double.TryParse(columns[5], NumberStyles.Float, CultureInfo.InvariantCulture, out overallComposition2))
                             continue;
 
                         // This branch is used only for component-2 tuning variables. If the tuning
@@ -88,17 +89,17 @@ namespace ThermoFAST.Tuning
                 {
                     // Nine-cell rows must parse in full, in liquid, vapour, overall order with
                     // component 1 before component 2. Rows of any other width are skipped.
-                    if (!double.TryParse(columns[0], out weight) || !double.TryParse(columns[1], out temperature) ||
-                        !double.TryParse(columns[2], out pressure) || !double.TryParse(columns[3], out liquidComposition1) ||
-                        !double.TryParse(columns[4], out liquidComposition2) || !double.TryParse(columns[5], out vapourComposition1) ||
-                        !double.TryParse(columns[6], out vapourComposition2) || !double.TryParse(columns[7], out overallComposition1) ||
-                        !double.TryParse(columns[8], out overallComposition2))
+                    if (!double.TryParse(columns[0], NumberStyles.Float, CultureInfo.InvariantCulture, out weight) || !double.TryParse(columns[1], NumberStyles.Float, CultureInfo.InvariantCulture, out temperature) ||
+                        !double.TryParse(columns[2], NumberStyles.Float, CultureInfo.InvariantCulture, out pressure) || !double.TryParse(columns[3], NumberStyles.Float, CultureInfo.InvariantCulture, out liquidComposition1) ||
+                        !double.TryParse(columns[4], NumberStyles.Float, CultureInfo.InvariantCulture, out liquidComposition2) || !double.TryParse(columns[5], NumberStyles.Float, CultureInfo.InvariantCulture, out vapourComposition1) ||
+                        !double.TryParse(columns[6], NumberStyles.Float, CultureInfo.InvariantCulture, out vapourComposition2) || !double.TryParse(columns[7], NumberStyles.Float, CultureInfo.InvariantCulture, out overallComposition1) ||
+                        !double.TryParse(columns[8], NumberStyles.Float, CultureInfo.InvariantCulture, out overallComposition2))
                         continue;
                 }
                 else
                     continue;
 
-                // Parsing uses the current culture. The header line that ToString writes fails to
+                // Parsing reads dot decimals, whatever the current culture. The header line that ToString writes fails to
                 // parse and is skipped, and so is any row with an empty cell.
                 Items.Add(new TuningData(weight, temperature, pressure, liquidComposition1, liquidComposition2, vapourComposition1, vapourComposition2, overallComposition1, overallComposition2));
             }
@@ -112,9 +113,9 @@ namespace ThermoFAST.Tuning
         /// <returns>The string version of the dataset</returns>
         public override string ToString()
         {
-            // Writes the header row and nine columns per non-empty row through
-            // Validation.FormatDouble.
-            return FormatDataset(true, value => Validation.FormatDouble(value, string.Empty));
+            // Writes the header row and nine columns per non-empty row with the display
+            // precision, in dot decimal format.
+            return FormatDataset(true, value => double.IsNaN(value) ? string.Empty : value.ToString("G" + Validation.DisplayPrecision, CultureInfo.InvariantCulture));
         }
 
         /// <summary>
