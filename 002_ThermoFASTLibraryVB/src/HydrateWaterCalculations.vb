@@ -499,7 +499,7 @@ Public Module HydrateWaterCalculations
                     ElseIf PhaseName = "LIQ" Then
 
                         IdealDistributionCoefficientDerivative_i(i, j) = ((1 / EquilibriumCoefficient(j)) * IdealDistributionCoefficientDerivativeVapourAqueous(j) - _
-                                                                    (EquilibriumCoefficientWater(j) / (EquilibriumCoefficient(j) ^ 2)) * IdealDistributionCoefficientDerivativeVapourAqueous(j))
+                                                                    (EquilibriumCoefficientWater(j) / (EquilibriumCoefficient(j) ^ 2)) * IdealDistributionCoefficientDerivativeVapourLiquid(j))
 
                     ElseIf PhaseName = "AQU" Then
 

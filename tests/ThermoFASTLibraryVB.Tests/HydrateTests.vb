@@ -59,4 +59,20 @@ Public Class HydrateTests
         Assert.Equal("Finished", params.Calculation)
     End Sub
 
+    <Fact>
+    Public Sub IdealDistributionCoefficientDerivatives_OfTheLiquidAgainstTheAqueousPhaseFollowTheQuotientRule()
+        Dim params As New CalculationData.CalculationParameters
+        params.SetMixtureComposition({"Methane", "Water"}, {0.9, 0.1})
+        Dim Phases = {"VAP", "LIQ", "AQU"}
+        Dim Derivatives = Function(Reference As String) CType(HydrateWaterCalculations.IdealDistributionCoefficientDerivatives(params, Phases, Reference, "Temperature", 280.0, 5000000.0), Double(,))
+        Dim ToVapour = Derivatives("VAP"), ToLiquid = Derivatives("LIQ"), ToAqueous = Derivatives("AQU")
+
+        For j = 0 To 1
+            ' K′ of each pair, and K from the vapour reference rows, which hold −K′/K².
+            Dim dKvl = ToLiquid(0, j), dKva = ToAqueous(0, j)
+            Dim Kvl = Math.Sqrt(-dKvl / ToVapour(1, j)), Kva = Math.Sqrt(-dKva / ToVapour(2, j))
+            Assert.Equal(dKva / Kvl - Kva * dKvl / Kvl ^ 2, ToAqueous(1, j), 1.0E-9 * Math.Abs(dKva / Kvl) + 1.0E-300)
+        Next
+    End Sub
+
 End Class
