@@ -1972,9 +1972,6 @@ Public Module HydrateWaterCalculations
                         If la = 4 Then
                             Temp_Res(la + 1, MW + 1) = FlashResult(4, 1, cc)
                         End If
-                        If la <> 0 And la <> 2 And la <> 4 Then
-                            Temp_Res(la + 1, MW + 1) = 0
-                        End If
                     Next
                 Next
 
