@@ -188,6 +188,7 @@ namespace ThermoFAST.WpfViews
             dataGridIdealCpReferenceConstants.CellEditEnding += DataGridComponentProperties_CellEditEnding;
             dataGridIdealCpGerg.CellEditEnding += DataGridComponentProperties_CellEditEnding;
             dataGridIdealCpGergConstants.CellEditEnding += DataGridComponentProperties_CellEditEnding;
+            dataGridHydrate.CellEditEnding += DataGridComponentProperties_CellEditEnding;
             // Runs last, so the button's starting state reflects only stored overrides and not the
             // cage setters that InitializeDataGrids may have fired.
             buttonClearOverrides.IsEnabled = calculator.UserMixture.ComponentOverrideCount > 0;
@@ -462,8 +463,8 @@ namespace ThermoFAST.WpfViews
         }
 
         /// <summary>
-        /// Shared by every editable grid except the hydrate grid. Any cell edit that ends marks the
-        /// session as edited and allows clearing overrides.
+        /// Shared by every editable grid. Any cell edit that ends marks the session as edited and
+        /// allows clearing overrides.
         /// </summary>
         private void DataGridComponentProperties_CellEditEnding(object sender, DataGridCellEditEndingEventArgs e)
         {
