@@ -62,9 +62,9 @@ namespace ThermoFAST.WpfViews
 
         private void ButtonBipSetPasteData_Click(object sender, RoutedEventArgs e)
         {
-            // Committing first writes any half-edited cell into the collection before the pasted
-            // data is applied.
-            dataGridBip.CommitEdit();
+            // Committing the row first writes any half-edited cell into the collection and ends the
+            // row edit before the pasted data is applied and the grid refreshed.
+            dataGridBip.CommitEdit(DataGridEditingUnit.Row, true);
 
             string cs = Clipboard.GetText();
 

@@ -89,10 +89,10 @@ namespace ThermoFAST.WpfViews
 
     private void ButtonBipSetPasteData_Click(object sender, RoutedEventArgs e)
     {
-      // Open cell edits in both grids are committed first, so the table is updated from the
-      // clipboard only after every typed value has reached it.
-      dataGridBipVle.CommitEdit();
-      dataGridBipSfe.CommitEdit();
+      // Open row edits in both grids are committed first, so the table is updated from the
+      // clipboard only after every typed value has reached it and the refresh finds no open edit.
+      dataGridBipVle.CommitEdit(DataGridEditingUnit.Row, true);
+      dataGridBipSfe.CommitEdit(DataGridEditingUnit.Row, true);
       string clipboard = Clipboard.GetText();
       if (tabItemBipVle.IsSelected)
       {

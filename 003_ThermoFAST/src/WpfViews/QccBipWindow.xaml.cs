@@ -44,10 +44,10 @@ namespace ThermoFAST.WpfViews {
 		}
 
 		private void ButtonBipSetPasteData_Click(object sender, RoutedEventArgs e) {
-			// Both grids are committed so that an open cell edit is stored before the pasted text
-			// updates the table.
-			dataGridBipK.CommitEdit();
-			dataGridBipL.CommitEdit();
+			// Both grids' rows are committed so that an open cell edit is stored, and no edit is
+			// left open, before the pasted text updates the table and the grid is refreshed.
+			dataGridBipK.CommitEdit(DataGridEditingUnit.Row, true);
+			dataGridBipL.CommitEdit(DataGridEditingUnit.Row, true);
 			string text = Clipboard.GetText();
 			if (tabItemBipK.IsSelected) {
 				// On success the grid is redrawn to show the new values; otherwise the returned
