@@ -433,6 +433,13 @@ namespace ThermoFAST.WpfViews
                 return;
             }
 
+            // The name becomes the file name, so it may hold no character a file name cannot.
+            if (savedComponentSetName.IndexOfAny(Path.GetInvalidFileNameChars()) >= 0)
+            {
+                MessageBox.Show("The component set name cannot contain characters that are invalid in a file name.", "Invalid Name", MessageBoxButton.OK, MessageBoxImage.Warning);
+                return;
+            }
+
             // Rows with a blank name are left out, such as the empty row the grid keeps for
             // adding.
             var componentsToSave = viewModel.Components.Where(c => !string.IsNullOrWhiteSpace(c.Name)).ToList();
@@ -739,8 +746,8 @@ namespace ThermoFAST.WpfViews
 
         /// <summary>
         /// Returns true if any row with a blank name holds something to lose. That is metadata, a
-        /// non-NaN value in the basic or solid tables, or a non-NaN coefficient. Named rows are
-        /// skipped, and an empty list returns false.
+        /// non-NaN value in the basic or solid tables, or a coefficient other than its default.
+        /// Named rows are skipped, and an empty list returns false.
         /// </summary>
         private bool HasUnnamedComponentData()
         {
@@ -768,7 +775,7 @@ namespace ThermoFAST.WpfViews
 
                 foreach (var seriesRow in viewModel.PolynomialHeatCapacityTable.Items)
                 {
-                    if (componentIndex < seriesRow.Values.Count && !double.IsNaN(seriesRow.Values[componentIndex]))
+                    if (componentIndex < seriesRow.Values.Count && seriesRow.Values[componentIndex] != CustomPolynomialHeatCapacityRow.DefaultPolynomialHeatCapacityValue(seriesRow.Index))
                     {
                         return true;
                     }
@@ -1082,7 +1089,7 @@ namespace ThermoFAST.WpfViews
             /// Term 1 defaults to 2.5 and every other term to 0.0. New and reset entries use these
             /// values instead of NaN.
             /// </summary>
-            private static double DefaultPolynomialHeatCapacityValue(int seriesIndex)
+            public static double DefaultPolynomialHeatCapacityValue(int seriesIndex)
             {
                 return seriesIndex switch
                 {
