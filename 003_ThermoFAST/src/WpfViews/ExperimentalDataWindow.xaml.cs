@@ -1048,8 +1048,9 @@ namespace ThermoFAST.WpfViews
             var secondSelection = resetSelection ? null : comboBoxComponent2.SelectedItem as T;
             var filteredFirst = firstComponentFiltered && partners!=null && secondSelection!=null;
             // With pairs (A,B) and (A,C), picking C second makes the first list [A]; without the
-            // filter it lists A, B and C.
-            var first = filteredFirst ? partners(secondSelection).ToArray() : available.ToArray();
+            // filter it lists A, B and C. The first list keeps only entries that have the second
+            // choice among their partners, so solvents stay solvents.
+            var first = filteredFirst ? available.Where(c => partners(c).Contains(secondSelection)).ToArray() : available.ToArray();
             comboBoxComponent1.ItemsSource = first;
             firstSelection=first.Contains(firstSelection)?firstSelection:first.FirstOrDefault();
             comboBoxComponent1.SelectedItem=firstSelection;
@@ -1517,7 +1518,7 @@ namespace ThermoFAST.WpfViews
                     return;
                 }
 
-                var key = link.NavigateUri.OriginalString;
+                var key = link.NavigateUri?.OriginalString;
                 if (IsSfe)
                 {
                     // Table links carry their row; legend links carry only a key, matched against
