@@ -214,9 +214,8 @@ namespace ThermoFAST.WpfViews
             // Fits the temperature axis to the data's minimum and maximum.
             Ten.Zoom(Ten.DataMinimum, Ten.DataMaximum);
 
-            // show outputs
-            plotViewHydrateEquilibriumCurve.Visibility = Visibility.Visible;
-            dataGridHydrateEquilibriumCurve.Visibility = Visibility.Visible;
+            // show outputs, and enable Copy again
+            UnhideOutputs();
         }
 
         /// <summary>
