@@ -601,31 +601,36 @@ namespace ThermoFAST.WpfViews
         }
 
         /// <summary>
-        /// Any edit to an input hides the results because they no longer match the inputs;
-        /// OutputValid is left unchanged.
+        /// Any edit to an input invalidates and hides the results because they no longer match the
+        /// inputs; text set while the window loads is not an edit.
         /// </summary>
         private void TextBoxPMin_TextChanged(object sender, TextChangedEventArgs e)
         {
+            if (IsLoaded) calculator.OutputValid = false;
             HideOutputs();
         }
 
         private void TextBoxPMax_TextChanged(object sender, TextChangedEventArgs e)
         {
+            if (IsLoaded) calculator.OutputValid = false;
             HideOutputs();
         }
 
         private void TextBoxTMin_TextChanged(object sender, TextChangedEventArgs e)
         {
+            if (IsLoaded) calculator.OutputValid = false;
             HideOutputs();
         }
 
         private void TextBoxTMax_TextChanged(object sender, TextChangedEventArgs e)
         {
+            if (IsLoaded) calculator.OutputValid = false;
             HideOutputs();
         }
 
         private void TextBoxPoints_TextChanged(object sender, TextChangedEventArgs e)
         {
+            if (IsLoaded) calculator.OutputValid = false;
             HideOutputs();
         }
         #endregion Private Methods

@@ -607,7 +607,7 @@ namespace ThermoFAST.WpfViews {
         private void TextBoxIonicStrengthMin_TextChanged(object sender, TextChangedEventArgs e) {
             // Changing this range bound invalidates the results on show and returns to the options
             // page; the text the binding sets while the window is built is not an edit.
-            if (IsLoaded) HideOutputs();
+            if (IsLoaded) { calculator.OutputValid = false; HideOutputs(); }
         }
 
         /// <summary>
@@ -615,16 +615,16 @@ namespace ThermoFAST.WpfViews {
         /// </summary>
         private void TextBoxIonicStrengthMax_TextChanged(object sender, TextChangedEventArgs e) {
             // Handled the same way as the minimum bound.
-            if (IsLoaded) HideOutputs();
+            if (IsLoaded) { calculator.OutputValid = false; HideOutputs(); }
         }
 
         /// <summary>
         /// Clear output data and plot.
         /// </summary>
         private void TextBoxPoints_TextChanged(object sender, TextChangedEventArgs e) {
-            // Any edit to the point count hides the results, which also switches back to the
-            // options page through HideOutputs.
-            if (IsLoaded) HideOutputs();
+            // Any edit to the point count invalidates and hides the results, which also switches
+            // back to the options page through HideOutputs.
+            if (IsLoaded) { calculator.OutputValid = false; HideOutputs(); }
         }
 
         /// <summary>
@@ -656,8 +656,10 @@ namespace ThermoFAST.WpfViews {
         /// </summary>
         private void ComboBoxGraphAxis_DropDownClosed(object sender, EventArgs e) {
             // Closing either axis drop-down redraws the existing table using the calculator's
-            // current independent and dependent variables.
-            Populate();
+            // current independent and dependent variables, when that table is valid output.
+            if (calculator.OutputValid) {
+                Populate();
+            }
         }
     }
 }

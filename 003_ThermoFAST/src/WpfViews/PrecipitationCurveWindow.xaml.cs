@@ -473,17 +473,18 @@ namespace ThermoFAST.WpfViews
         private void Window_Closed(object sender, EventArgs e) { Application.Current.MainWindow?.Focus(); }
 
         /// <summary>
-        /// Any edit to a range or point-count box hides the old outputs and returns to Options.
+        /// Any edit to a range or point-count box invalidates and hides the old outputs and returns
+        /// to Options; text set while the window loads is not an edit.
         /// </summary>
-        private void TextBoxPMin_TextChanged(object sender, TextChangedEventArgs e) { HideOutputs(); }
+        private void TextBoxPMin_TextChanged(object sender, TextChangedEventArgs e) { if (IsLoaded) calculator.OutputValid = false; HideOutputs(); }
 
-        private void TextBoxPMax_TextChanged(object sender, TextChangedEventArgs e) { HideOutputs(); }
+        private void TextBoxPMax_TextChanged(object sender, TextChangedEventArgs e) { if (IsLoaded) calculator.OutputValid = false; HideOutputs(); }
 
-        private void TextBoxTMin_TextChanged(object sender, TextChangedEventArgs e) { HideOutputs(); }
+        private void TextBoxTMin_TextChanged(object sender, TextChangedEventArgs e) { if (IsLoaded) calculator.OutputValid = false; HideOutputs(); }
 
-        private void TextBoxTMax_TextChanged(object sender, TextChangedEventArgs e) { HideOutputs(); }
+        private void TextBoxTMax_TextChanged(object sender, TextChangedEventArgs e) { if (IsLoaded) calculator.OutputValid = false; HideOutputs(); }
 
-        private void TextBoxPoints_TextChanged(object sender, TextChangedEventArgs e) { HideOutputs(); }
+        private void TextBoxPoints_TextChanged(object sender, TextChangedEventArgs e) { if (IsLoaded) calculator.OutputValid = false; HideOutputs(); }
 
         /// <summary>
         /// Turns solid formation on for every component of the user mixture; the None button turns

@@ -601,13 +601,14 @@ namespace ThermoFAST.WpfViews
         }
 
         /// <summary>
-        /// Any edit to a range limit hides the outputs, since they no longer match the inputs;
-        /// IsLoaded ignores text set while the window loads.
+        /// Any edit to a range limit invalidates and hides the outputs, since they no longer match
+        /// the inputs; IsLoaded ignores text set while the window loads.
         /// </summary>
         private void TextBoxPMin_TextChanged(object sender, TextChangedEventArgs e)
         {
             if (IsLoaded)
             {
+                calculator.OutputValid = false;
                 HideOutputs();
             }
         }
@@ -616,6 +617,7 @@ namespace ThermoFAST.WpfViews
         {
             if (IsLoaded)
             {
+                calculator.OutputValid = false;
                 HideOutputs();
             }
         }
@@ -624,6 +626,7 @@ namespace ThermoFAST.WpfViews
         {
             if (IsLoaded)
             {
+                calculator.OutputValid = false;
                 HideOutputs();
             }
         }
@@ -632,6 +635,7 @@ namespace ThermoFAST.WpfViews
         {
             if (IsLoaded)
             {
+                calculator.OutputValid = false;
                 HideOutputs();
             }
         }
@@ -644,6 +648,7 @@ namespace ThermoFAST.WpfViews
         {
             if (IsLoaded)
             {
+                calculator.OutputValid = false;
                 HideOutputs();
             }
         }
