@@ -62,12 +62,12 @@ namespace ThermoFAST.WpfViews
         /// </summary>
         private bool CheckValidInput()
         {
-            bool invalid = false;
-            double molecularWeightPlus = Convert.ToDouble(molecularWeightTextBox.Text);
-            int numberPseudocomponentsPlus = Convert.ToInt32(numberPseudocomponentsTextBox.Text);
-            double moleFractionPlus = Convert.ToDouble(moleFractionTextBox.Text);
-            double alpha = Convert.ToDouble(alphaTextBox.Text);
-            int indexPlus = Convert.ToInt32(numberIndexPlusTextBox.Text);
+            // Text that is not a number, such as a lone minus or point, is invalid too.
+            bool invalid = !(double.TryParse(molecularWeightTextBox.Text, out double molecularWeightPlus)
+                & int.TryParse(numberPseudocomponentsTextBox.Text, out int numberPseudocomponentsPlus)
+                & double.TryParse(moleFractionTextBox.Text, out double moleFractionPlus)
+                & double.TryParse(alphaTextBox.Text, out double alpha)
+                & int.TryParse(numberIndexPlusTextBox.Text, out int indexPlus));
 
             // Check that userinput is valid
             if (molecularWeightPlus <= 0 || numberPseudocomponentsPlus <= 0 || moleFractionPlus <= 0 || alpha <= 0 || indexPlus <= 0)
@@ -186,7 +186,9 @@ namespace ThermoFAST.WpfViews
             CharacterisationModel characterisationModel = MainGrid.DataContext as CharacterisationModel;
             CharacterisationResultsViewModel resultsModel = dataGridCharacterisation.DataContext as CharacterisationResultsViewModel;
 
-            int numberPlusCharacterisation = characterisationModel.NumberPseudocomponentsPlus;
+            // The rows of the last characterisation are converted, even if the count box has
+            // changed since.
+            int numberPlusCharacterisation = resultsModel.CharacterisationRow.Count;
             int numberPseudocomponents = controller.PseudocomponentsCalculator.NumberPseudocomponents;
             // Overwrite pseudocomponent results with results
             for (int i = numberPseudocomponents; i < numberPlusCharacterisation + numberPseudocomponents; i++)
