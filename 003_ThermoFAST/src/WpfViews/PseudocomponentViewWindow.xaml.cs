@@ -473,14 +473,12 @@ namespace ThermoFAST.WpfViews
 
         /// <summary>
         /// Clears the grid and calculator and, for a file-backed name, loads that file and rebuilds
-        /// the rows. Re-selecting the current file-backed set reloads it from disk and drops
-        /// unsaved edits. Only re-selecting the default while it is already current is a no-op,
-        /// which keeps an unsaved working set from being wiped.
+        /// the rows. Re-selecting the current set is a no-op, which keeps unsaved edits from being
+        /// wiped.
         /// </summary>
         private void PseudocomponentSetLoad(string pseudocomponentSet)
         {
-            if (pseudocomponentSet == customPseudocomponentSet &&
-                pseudocomponentSet == defaultCustomPseudocomponentSet)
+            if (pseudocomponentSet == customPseudocomponentSet)
             {
                 return;
             }
@@ -526,8 +524,13 @@ namespace ThermoFAST.WpfViews
 
             var mc = dataGridPseudocomponents.DataContext as PseudocomponentViewModel;
 
-            // The input arrays hold 50 slots; rows are copied by index, so the loop assumes at
-            // most 50 rows, and unused slots stay null or zero.
+            // The input arrays hold 50 slots; rows are copied by index, so more than 50 rows are
+            // refused, and unused slots stay null or zero.
+            if (mc.Pseudocomponent.Count > 50)
+            {
+                Misc.ProcessMessage(new TooManyComponents());
+                return;
+            }
             var names = new string[50];
             var types = new string[50];
             var solidFormationName = new string[50];
