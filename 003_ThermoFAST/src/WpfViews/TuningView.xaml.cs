@@ -1156,6 +1156,8 @@ namespace ThermoFAST.WpfViews
     private void ComboBoxTuningSfeDataset_DropDownClosed(object sender, EventArgs e)
     {
       var dataset = comboBoxTuningSfeDataset.SelectedItem as string;
+      // A list closed without any selection changes nothing.
+      if (dataset == null) return;
       if (dataset.Equals(unsavedTuningDataset))
       {
         if (tuningSfeDataset.Equals(dataset))
@@ -1229,6 +1231,8 @@ namespace ThermoFAST.WpfViews
     private void ComboBoxTuningVleDataset_DropDownClosed(object sender, EventArgs e)
     {
       var dataset = comboBoxTuningVleDataset.SelectedItem as string;
+      // A list closed without any selection changes nothing.
+      if (dataset == null) return;
       if (dataset.Equals(unsavedTuningDataset))
       {
         if (tuningVleDataset.Equals(dataset))
