@@ -1619,10 +1619,11 @@ namespace ThermoFAST.WpfViews
                 toLeft.Remove(item);
             }
 
-            // Tracks hydrogen among the highlighted available items only. addedHydrogen records
-            // that one was accepted, hydrogenMixedSpin whether any accepted one is mixed-spin, and
-            // showWarning keeps the message to a single showing.
-            bool addedHydrogen = false, hydrogenMixedSpin = false, showWarning = false;
+            // Tracks hydrogen among the components staying selected and the highlighted available
+            // items. addedHydrogen records that one is kept or was accepted, hydrogenMixedSpin
+            // whether any of those is mixed-spin, and showWarning keeps the message to a single
+            // showing.
+            bool addedHydrogen = toLeft.Any(c => c.IsHydrogen), hydrogenMixedSpin = toLeft.Any(c => c.IsMixedSpinHydrogen), showWarning = false;
             foreach (Component item in listViewAvailableComponents.Items)
             {
                 if (listViewAvailableComponents.SelectedItems.Contains(item))
@@ -1631,7 +1632,7 @@ namespace ThermoFAST.WpfViews
                     {
                         bool isMixedSpinHydrogen = item.IsMixedSpinHydrogen;
 
-                        // A later hydrogen is skipped when either it or an earlier accepted
+                        // A later hydrogen is skipped when either it or an earlier kept or accepted
                         // hydrogen is mixed-spin. For example, highlighting a mixed-spin hydrogen
                         // and then another hydrogen keeps only the first.
                         if (addedHydrogen && (isMixedSpinHydrogen || hydrogenMixedSpin))
