@@ -167,8 +167,10 @@ namespace ThermoFAST.WpfViews
                 if (carbonNumber == 6)
                 {
                     double total = fractions[0] + fractions[1] + fractions[2];
-                    for (int k = 0; k < 3; k++)
-                        fractions[k] /= total;
+                    // An aromatic-only row keeps its zero P, I and N fractions.
+                    if (total > 0)
+                        for (int k = 0; k < 3; k++)
+                            fractions[k] /= total;
                 }
 
                 // A type with no defined component for its id is zeroed so it drops out of the
@@ -191,6 +193,12 @@ namespace ThermoFAST.WpfViews
                 // fraction. For example, a C7 row at 0.2 with 0.5/0.3/0/0.2, all types defined,
                 // adds 0.1, 0.06 and 0.04.
                 double sum = fractions.Sum();
+                // A row with no fraction left has nothing to convert to.
+                if (!(sum > 0))
+                {
+                    MessageBox.Show($"Pseudocomponent {name} has no PINA fraction with a defined component, and will not be converted to defined components.", "ThermoFAST: Warning", MessageBoxButton.OK, MessageBoxImage.Warning);
+                    continue;
+                }
                 for (int k = 0; k < 4; k++)
                 {
                     fractions[k] /= sum;
