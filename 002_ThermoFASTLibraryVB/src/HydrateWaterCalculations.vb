@@ -275,7 +275,7 @@ Public Module HydrateWaterCalculations
                     ' run first.
                     If Variable = "Temperature" Then
                         'Based on Wilson-1
-                        IdealDistributionCoefficientDerivativeVapourLiquid(iComponentIndex) = 5.73 * EquilibriumCoefficient(iComponentIndex) * (1 + params.w(iComponentIndex)) * params.Tc(iComponentIndex) / (t ^ 2)
+                        IdealDistributionCoefficientDerivativeVapourLiquid(iComponentIndex) = 5.373 * EquilibriumCoefficient(iComponentIndex) * (1 + params.w(iComponentIndex)) * params.Tc(iComponentIndex) / (t ^ 2)
                     End If
                     ' Wilson K is inversely proportional to pressure, so dK/dP = −K/p, with p in
                     ' the units passed in (Pa).
@@ -400,7 +400,7 @@ Public Module HydrateWaterCalculations
                 IdealDistributionCoefficientDerivativeAqueousHydrate_sI = IdealDistributionCoefficientDerivative_Hydrate(params, "sI", Variable, t, p, EquilibriumCoefficient_sI)
                 For iComponentIndex = 0 To params.NComps
                     If params.CompName(iComponentIndex) <> "Water" Then
-                        IdealDistributionCoefficientDerivativeVapourAqueous(iComponentIndex) = 1 / (1 - AqueousCompositionEstimateConstant) * IdealDistributionCoefficientDerivativeAqueousHydrate_sI(iComponentIndex)
+                        IdealDistributionCoefficientDerivativeHydrate_sI(iComponentIndex) = 1 / (1 - AqueousCompositionEstimateConstant) * IdealDistributionCoefficientDerivativeAqueousHydrate_sI(iComponentIndex)
                     ElseIf params.CompName(iComponentIndex) = "Water" Then
                         ' Water's hydrate K is Kw/(c·Kice). By the quotient rule its derivative is
                         ' Kw′/(c·Kice) − Kw·Kice′/(c·Kice²). Here Kw′ is the water entry of the
@@ -414,9 +414,10 @@ Public Module HydrateWaterCalculations
 
             If PhaseNames.Contains("HYD-sII") Then
                 EquilibriumCoefficient_sII = EstimateHydrateEquilibriumCoefficient(params, t, p, "sII")
+                IdealDistributionCoefficientDerivativeAqueousHydrate_sII = IdealDistributionCoefficientDerivative_Hydrate(params, "sII", Variable, t, p, EquilibriumCoefficient_sII)
                 For iComponentIndex = 0 To params.NComps
                     If params.CompName(iComponentIndex) <> "Water" Then
-                        IdealDistributionCoefficientDerivativeVapourAqueous(iComponentIndex) = 1 / (1 - AqueousCompositionEstimateConstantsII) * IdealDistributionCoefficientDerivativeAqueousHydrate_sII(iComponentIndex)
+                        IdealDistributionCoefficientDerivativeHydrate_sII(iComponentIndex) = 1 / (1 - AqueousCompositionEstimateConstantsII) * IdealDistributionCoefficientDerivativeAqueousHydrate_sII(iComponentIndex)
                     ElseIf params.CompName(iComponentIndex) = "Water" Then
                         ' Same quotient-rule form for water, using the sII factor 0.9.
                         IdealDistributionCoefficientDerivativeHydrate_sII(iComponentIndex) = 1 / (AqueousCompositionEstimateConstantsII * EquilibriumCoefficientIceAqueous) * IdealDistributionCoefficientDerivativeVapourAqueous(iWater) - (EquilibriumCoefficientWater(iWater) / (AqueousCompositionEstimateConstantsII * (EquilibriumCoefficientIceAqueous ^ 2))) * IdealDistributionCoefficientWaterDerivative
@@ -429,7 +430,7 @@ Public Module HydrateWaterCalculations
                 IdealDistributionCoefficientDerivativeAqueousHydrate_sH = IdealDistributionCoefficientDerivative_Hydrate(params, "sH", Variable, t, p, EquilibriumCoefficient_sH)
                 For iComponentIndex = 0 To params.NComps
                     If params.CompName(iComponentIndex) <> "Water" Then
-                        IdealDistributionCoefficientDerivativeVapourAqueous(iComponentIndex) = 1 / (1 - AqueousCompositionEstimateConstantsH) * IdealDistributionCoefficientDerivativeAqueousHydrate_sH(iComponentIndex)
+                        IdealDistributionCoefficientDerivativeHydrate_sH(iComponentIndex) = 1 / (1 - AqueousCompositionEstimateConstantsH) * IdealDistributionCoefficientDerivativeAqueousHydrate_sH(iComponentIndex)
                     ElseIf params.CompName(iComponentIndex) = "Water" Then
                         ' Same quotient-rule form for water, using the sH factor 0.94.
                         IdealDistributionCoefficientDerivativeHydrate_sH(iComponentIndex) = (1 / (AqueousCompositionEstimateConstantsH * EquilibriumCoefficientIceAqueous)) * _
@@ -619,23 +620,20 @@ Public Module HydrateWaterCalculations
             )
                         End If
                     ElseIf Type = "sH" Then
-                        For j = 0 To 12
-                            c(j + 1) = params.sI_a(i, j)
+                        ' sH shares the sII form and table, as in EstimateHydrateEquilibriumCoefficient.
+                        For j = 0 To 18
+                            c(j + 1) = params.sII_a(i, j)
                         Next
                         If Variable = "Temperature" Then
                             IdealDistributionCoefficientDerivativeHydrate(i) = Kwf(i) * _
             ( _
-            ((c(4) + c(5) * lnP + c(6) * lnP ^ 2 + c(7) * lnP ^ 3) / (T ^ 2)) + _
-            c(10) - 2 * c(12) * lnP / (T ^ 3) - 2 * c(13) / (T ^ 3) _
+            (c(2) - (c(4) / (T ^ 2)) + (c(6) * P) + (2 * c(7) * T) - ((c(9) * P) / (T ^ 2)) - ((c(10)) / T) + (c(12)) / (P) + ((2 * c(13) * T) / P) - ((2 * c(14) * P) / (T ^ 3)) + ((c(15)) / (P ^ 3)) + (3 * c(16) * (T ^ 2)) - ((2 * c(17) * (P ^ 3)) / (T ^ 3)) + (4 * c(18) * T ^ 3)) _
             )
                         End If
                         If Variable = "Pressure" Then
                             IdealDistributionCoefficientDerivativeHydrate(i) = Kwf(i) * _
             ( _
-            (c(2) / P) + (2 * c(3) * (lnP / P)) - _
-            ((c(5) + 2 * c(6) * lnP + 3 * c(7) * lnP ^ 2) / (P * T)) - _
-            c(8) / P ^ 2 - (2 * c(9) / P ^ 3) + _
-            c(11) + c(12) / (P * T ^ 2) _
+             c(3) - (c(5) / (P ^ 2)) + c(6) * T + 2 * c(8) * P + (c(9) / T) + (c(10) / P) - (2 * c(11) / (P ^ 3)) - ((c(12) * T) / (P ^ 2)) - ((c(13) * T ^ 2) / (P ^ 2)) + (c(14) / (T ^ 2)) - (3 * c(15) * T) / (P ^ 4) + (3 * c(17) * P ^ 2) / (T ^ 2) + (c(19) / P) _
             )
                         End If
                     End If

@@ -75,4 +75,34 @@ Public Class HydrateTests
         Next
     End Sub
 
+    <Fact>
+    Public Sub IdealDistributionCoefficientDerivatives_AreTheSlopesOfTheirOwnCoefficients()
+        Dim params As New CalculationData.CalculationParameters
+        params.SetMixtureComposition({"Methane", "Propane", "Water"}, {0.8, 0.1, 0.1})
+        ' One sII term, a1·T with T in °F, gives the sII and sH coefficients a slope.
+        params.sII_a(0, 1) = 0.05 : params.sII_a(1, 1) = 0.05
+        Dim Derivatives = Function(Phases As String(), Reference As String) CType(HydrateWaterCalculations.IdealDistributionCoefficientDerivatives(params, Phases, Reference, "Temperature", 280.0, 5000000.0), Double(,))
+        Dim Slope = Function(K As Func(Of Double, Double)) (K(280.001) - K(279.999)) / 0.002
+
+        ' The vapour row against the liquid is the slope of the Wilson K.
+        Dim dWilson = Slope(Function(T) EquilibriumCalculations.Wilson_EstimateEquilibriumCoefficients(params, 5000000.0, T)(0))
+        Assert.Equal(dWilson, Derivatives({"VAP", "LIQ"}, "LIQ")(0, 0), 1.0E-6 * Math.Abs(dWilson))
+
+        ' A hydrate phase in the list leaves the aqueous row as it is.
+        Dim Aqueous = Derivatives({"VAP", "AQU"}, "VAP")
+        For Each HydratePhase In {"HYD-sI", "HYD-sII", "HYD-sH"}
+            Dim WithHydrate = Derivatives({"VAP", "AQU", HydratePhase}, "VAP")
+            For j = 0 To 2
+                Assert.Equal(Aqueous(1, j), WithHydrate(1, j))
+            Next
+        Next
+
+        ' The sII and sH rows are −K′/((1 − c)·K²), with K′ per °F and c the water share.
+        For Each Lattice In {("sII", 0.9), ("sH", 0.94)}
+            Dim K = Function(T As Double) CType(HydrateWaterCalculations.EstimateHydrateEquilibriumCoefficient(params, T, 5000000.0, Lattice.Item1), Double())(0)
+            Dim Expected = -Slope(K) / 1.8 / ((1 - Lattice.Item2) * K(280.0) ^ 2)
+            Assert.Equal(Expected, Derivatives({"VAP", "HYD-" & Lattice.Item1}, "VAP")(1, 0), 1.0E-6 * Math.Abs(Expected))
+        Next
+    End Sub
+
 End Class

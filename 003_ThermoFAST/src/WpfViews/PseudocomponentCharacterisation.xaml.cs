@@ -127,13 +127,18 @@ namespace ThermoFAST.WpfViews
             {
                 // The native routine gets local copies, so it cannot change the model's values.
                 // Its indexPlus argument is 14 × IndexPlus − 6, not the carbon number; for C7 that
-                // is 92. Any exception is reported as DllError and the table keeps its previous
-                // rows.
+                // is 92. Any exception or nonzero ier is reported as DllError and the table keeps
+                // its previous rows.
                 Subroutine.dtlpsd(ref alpha, ref indexPlus, ref molecularWeightPlus, ref numberPseudocomponentsPlus, XM, ref ier);
             }
             catch
             {
                 controller.Messages.Enqueue(new DllError());
+                return;
+            }
+            if (ier != 0)
+            {
+                controller.Messages.Enqueue(new DllError(ier));
                 return;
             }
             CharacterisationResultsViewModel resultsModel = dataGridCharacterisation.DataContext as CharacterisationResultsViewModel;
