@@ -595,8 +595,9 @@ Public Module HydrateWaterCalculations
             c(11) + c(12) / (P * T ^ 2) _
             )
                         End If
-                    ElseIf Type = "sII" Then
+                    ElseIf Type = "sII" Or Type = "sH" Then
                         ' The nineteen sII coefficients, again shifted by one into c(1) to c(19).
+                        ' sH shares them and their form, as in EstimateHydrateEquilibriumCoefficient.
                         ' Array c holds indices up to 19.
                         For j = 0 To 18
                             c(j + 1) = params.sII_a(i, j)
@@ -614,23 +615,6 @@ Public Module HydrateWaterCalculations
                             ' Term-by-term P-derivative of the same expression. For example,
                             ' a18·lnP contributes a18/P (c(19)) and a14·T/P³ contributes
                             ' −3·a14·T/P⁴ (c(15)).
-                            IdealDistributionCoefficientDerivativeHydrate(i) = Kwf(i) * _
-            ( _
-             c(3) - (c(5) / (P ^ 2)) + c(6) * T + 2 * c(8) * P + (c(9) / T) + (c(10) / P) - (2 * c(11) / (P ^ 3)) - ((c(12) * T) / (P ^ 2)) - ((c(13) * T ^ 2) / (P ^ 2)) + (c(14) / (T ^ 2)) - (3 * c(15) * T) / (P ^ 4) + (3 * c(17) * P ^ 2) / (T ^ 2) + (c(19) / P) _
-            )
-                        End If
-                    ElseIf Type = "sH" Then
-                        ' sH shares the sII form and table, as in EstimateHydrateEquilibriumCoefficient.
-                        For j = 0 To 18
-                            c(j + 1) = params.sII_a(i, j)
-                        Next
-                        If Variable = "Temperature" Then
-                            IdealDistributionCoefficientDerivativeHydrate(i) = Kwf(i) * _
-            ( _
-            (c(2) - (c(4) / (T ^ 2)) + (c(6) * P) + (2 * c(7) * T) - ((c(9) * P) / (T ^ 2)) - ((c(10)) / T) + (c(12)) / (P) + ((2 * c(13) * T) / P) - ((2 * c(14) * P) / (T ^ 3)) + ((c(15)) / (P ^ 3)) + (3 * c(16) * (T ^ 2)) - ((2 * c(17) * (P ^ 3)) / (T ^ 3)) + (4 * c(18) * T ^ 3)) _
-            )
-                        End If
-                        If Variable = "Pressure" Then
                             IdealDistributionCoefficientDerivativeHydrate(i) = Kwf(i) * _
             ( _
              c(3) - (c(5) / (P ^ 2)) + c(6) * T + 2 * c(8) * P + (c(9) / T) + (c(10) / P) - (2 * c(11) / (P ^ 3)) - ((c(12) * T) / (P ^ 2)) - ((c(13) * T ^ 2) / (P ^ 2)) + (c(14) / (T ^ 2)) - (3 * c(15) * T) / (P ^ 4) + (3 * c(17) * P ^ 2) / (T ^ 2) + (c(19) / P) _
